@@ -1,0 +1,36 @@
+Partial Public Class AbilityListForm
+    Inherits MessageDialog
+    Private WithEvents cList As GridControl
+    Private selectedAbility As Integer
+
+    Public Sub New(ByVal formLocation As Point, ByVal formSize As Size, ByRef rows As ArrayList, Optional ByVal buttonText As String = "閉じる")
+        MyBase.New(formLocation, formSize, buttonText)
+        Me.OkButtonEnabled = False
+
+        Me.cList = New GridControl(New Point(50, 50), Me.DisplayPicture.Image, False)
+        With Me.cList
+            .[ReadOnly] = False
+            .VisibleRows = 21
+            .SetScrollImage(Globals.Images.oo("スクロール"))
+            .LoadData(Globals.Table.vd("アビリティ"), rows)
+            .Enabled = True
+            .Visible = True
+        End With
+
+        Me.DisplayPicture.Controls.Add(Me.cList)
+
+        AddHandler Me.cList.SelectRow, AddressOf Me.List_SelectRow
+    End Sub
+
+    ''' <summary>
+    ''' Activates the chosen perk first, then sets the ability from that perk's Action field.
+    ''' selectedAbility is 0 unless a row has set it.
+    ''' </summary>
+    Private Sub ApplyAbility() Handles MyBase.Confirmed
+        '選択されたアビリティを有効にする
+        Globals.Trophies.ActivatePerk(Me.selectedAbility)
+
+        '行動を返す
+        Globals.Trophies.SetAbility(Globals.Trophies.GetPerkValue(Me.selectedAbility, ItemRecord.RecordField.Action))
+    End Sub
+End Class
