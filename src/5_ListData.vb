@@ -90,21 +90,21 @@ Public Class CharacterStats3
     ''' </summary>
     Public Function GetStat(ByVal kind As CharacterStats2.StatKind) As Integer
         Select Case kind
-            Case CharacterStats2.StatKind.Technique
+            Case CharacterStats2.StatKind.Hp
                 Return technique
-            Case CharacterStats2.StatKind.Power
+            Case CharacterStats2.StatKind.Attack
                 Return power
-            Case CharacterStats2.StatKind.Wisdom
-                Return wisdom
             Case CharacterStats2.StatKind.Evasion
+                Return wisdom
+            Case CharacterStats2.StatKind.Defense
                 Return evasion
-            Case CharacterStats2.StatKind.Guard
+            Case CharacterStats2.StatKind.Accuracy
                 Return guard
-            Case CharacterStats2.StatKind.Charm
+            Case CharacterStats2.StatKind.MagicAttack
                 Return charm
-            Case CharacterStats2.StatKind.Luck
+            Case CharacterStats2.StatKind.MagicDefense
                 Return luck
-            Case CharacterStats2.StatKind.Fortune
+            Case CharacterStats2.StatKind.Agility
                 Return fortune
             Case Else
                 Return 1
@@ -378,6 +378,27 @@ Public Class SessionData
             sleepValue = val
         End Set
     End Property
+    ''' <summary>
+    ''' Reads a field by ActionType: Physical is the floor (Fatigue), Mental the slot (Focus),
+    ''' Combat the facility kind (Energy), Support the occupant (Hunger) and Special the reserved
+    ''' occupant (Sleep). The id (Morale) has no member, and any other number returns 0.
+    ''' </summary>
+    Public Function cnz(ByVal field As ActionType) As Integer
+        Dim result As Integer = 0
+        Select Case field
+            Case ActionType.Physical
+                result = fatigueValue
+            Case ActionType.Mental
+                result = focusValue
+            Case ActionType.Combat
+                result = energyValue
+            Case ActionType.Support
+                result = hungerValue
+            Case ActionType.Special
+                result = sleepValue
+        End Select
+        Return result
+    End Function
 
 End Class
 
@@ -479,5 +500,33 @@ Public Class MaterialInfo
             Return levelValue
         End Get
     End Property
+    ''' <summary>
+    ''' Returns the field that an Element member numbers (the Parse field index plus one). The name
+    ''' and any unlisted number return 0.
+    ''' </summary>
+    Public Function cpm(ByVal field As Element) As Integer
+        Dim result As Integer = 0
+        Select Case field
+            Case Element.Neutral
+                result = idValue
+            Case Element.Water
+                result = categoryValue
+            Case Element.Fire
+                result = rarityValue
+            Case Element.Wind
+                result = costValue
+            Case Element.Earth
+                result = powerValue
+            Case Element.Light
+                result = weightValue
+            Case Element.Dark
+                result = itemValue
+            Case Element.Ice
+                result = stockValue
+            Case Element.Thunder
+                result = levelValue
+        End Select
+        Return result
+    End Function
 
 End Class

@@ -11,8 +11,8 @@ Partial Public Class AbilityListForm
         With Me.cList
             .[ReadOnly] = False
             .VisibleRows = 21
-            .SetScrollImage(Globals.Images.oo("スクロール"))
-            .LoadData(Globals.Table.vd("アビリティ"), rows)
+            .SetScrollImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.GetHeadersNamed("アビリティ"), rows)
             .Enabled = True
             .Visible = True
         End With
@@ -20,6 +20,19 @@ Partial Public Class AbilityListForm
         Me.DisplayPicture.Controls.Add(Me.cList)
 
         AddHandler Me.cList.SelectRow, AddressOf Me.List_SelectRow
+    End Sub
+
+    ''' <summary>
+    ''' A checked row is chosen. OK is enabled only when its 必要pt is within the current ability
+    ''' points (the list marks dearer rows in red).
+    ''' </summary>
+    Private Sub List_SelectRow(ByVal row As Integer, ByVal column As Integer)
+        If Me.cList.IsRowChecked(row) Then
+            Me.selectedAbility = CInt(Me.cList.GetCellText(row, "ID"))
+            Me.OkButtonEnabled = CInt(Me.cList.GetCellText(row, "必要pt")) <= Globals.Trophies.GetAbility()
+        Else
+            Me.OkButtonEnabled = False
+        End If
     End Sub
 
     ''' <summary>
@@ -31,6 +44,6 @@ Partial Public Class AbilityListForm
         Globals.Trophies.ActivatePerk(Me.selectedAbility)
 
         '行動を返す
-        Globals.Trophies.SetAbility(Globals.Trophies.GetPerkValue(Me.selectedAbility, ItemRecord.RecordField.Action))
+        Globals.Trophies.SetAbility(Globals.Trophies.GetPerkValue(Me.selectedAbility, ItemRecord.RecordField.Level))
     End Sub
 End Class

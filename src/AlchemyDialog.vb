@@ -6,7 +6,7 @@ Partial Public Class AlchemyDialog
     Private num As Integer
     '-------------------------------------------------------------------------------
     Private Sub Me_OK() Handles MyBase.Confirmed
-        Dim lct As Integer = Globals.Monsters.アイテム実数(Globals.Monsters.装備実数(num, SaveData.ItemStat.種類), ItemDefinition.DefinitionStat.属性)
+        Dim lct As Integer = Globals.Monsters.GetManuscriptValue(Globals.Monsters.GetEquipmentStat(num, SaveData.ItemStat.Value), ItemDefinition.DefinitionStat.Cost)
         Dim ds As New ItemUsePanel(New Point(Me.Left, Me.Top), Size, lct, "錬金")
         If ds.ShowDialog = Windows.Forms.DialogResult.OK Then
             Dim sd() As String = ds.GetResult().Split(CChar(":"))
@@ -17,18 +17,18 @@ Partial Public Class AlchemyDialog
             Dim ここ(9) As Integer
             Dim ここここ(7) As Boolean
             Dim wariHennka(3) As Integer
-            Dim si As Integer = Globals.Monsters.アイテム実数(Globals.Monsters.装備実数(num, SaveData.ItemStat.種類), ItemDefinition.DefinitionStat.装備場所)
-            Dim sid As Integer = Globals.Monsters.アイテム実数(Globals.Monsters.装備実数(num, SaveData.ItemStat.種類), ItemDefinition.DefinitionStat.属性)
+            Dim si As Integer = Globals.Monsters.GetManuscriptValue(Globals.Monsters.GetEquipmentStat(num, SaveData.ItemStat.Value), ItemDefinition.DefinitionStat.Weight)
+            Dim sid As Integer = Globals.Monsters.GetManuscriptValue(Globals.Monsters.GetEquipmentStat(num, SaveData.ItemStat.Value), ItemDefinition.DefinitionStat.Cost)
             For i As Integer = 1 To 7
-                ここ(i) = Globals.Monsters.装備実数(num, CType(i, SaveData.ItemStat))
+                ここ(i) = Globals.Monsters.GetEquipmentStat(num, CType(i, SaveData.ItemStat))
             Next
             For i As Integer = 1 To 7
-                ここここ(i) = Globals.Monsters.装備検査(num, CType(i, SaveData.ItemFlag))
+                ここここ(i) = Globals.Monsters.GetEquipmentFlag(num, CType(i, SaveData.ItemFlag))
             Next
-            wariHennka(0) = Globals.Monsters.倍化(lv, ItemState.StatKind.幸運)
-            wariHennka(1) = Globals.Monsters.倍化(lv, ItemState.StatKind.強化回数)
-            wariHennka(2) = Globals.Monsters.倍化(lv, ItemState.StatKind.特殊強化)
-            wariHennka(3) = Globals.Monsters.倍化(lv, ItemState.StatKind.特殊回数)
+            wariHennka(0) = Globals.Monsters.GetCompanionValue(lv, ItemState.StatKind.Weight)
+            wariHennka(1) = Globals.Monsters.GetCompanionValue(lv, ItemState.StatKind.Attack)
+            wariHennka(2) = Globals.Monsters.GetCompanionValue(lv, ItemState.StatKind.Defense)
+            wariHennka(3) = Globals.Monsters.GetCompanionValue(lv, ItemState.StatKind.Magic)
             Dim まえ(ここ.Length - 1) As Integer
             For i As Integer = 0 To ここ.Length - 1
                 まえ(i) = ここ(i)
@@ -349,16 +349,16 @@ Partial Public Class AlchemyDialog
             End If
 
             For i As Integer = 1 To 7
-                Globals.Monsters.アイテム実数代入(num, CType(i, SaveData.ItemStat), ここ(i))
+                Globals.Monsters.SetEquipmentStat(num, CType(i, SaveData.ItemStat), ここ(i))
             Next
             For i As Integer = 1 To 7
-                Globals.Monsters.装備代入(num, CType(i, SaveData.ItemFlag), ここここ(i))
+                Globals.Monsters.SetEquipmentFlag(num, CType(i, SaveData.ItemFlag), ここここ(i))
             Next
-            Globals.Monsters.異能変化(num)
+            Globals.Monsters.DecreaseEquipmentCount(num)
             Dim 条件 As String = "錬金結果"
             Dim 詳細 As String = ""
             Dim fs詳細 As String = ""
-            Dim ne As Integer = Globals.Monsters.アイテム実数(Globals.Monsters.装備実数(num, SaveData.ItemStat.種類), ItemDefinition.DefinitionStat.値段)
+            Dim ne As Integer = Globals.Monsters.GetManuscriptValue(Globals.Monsters.GetEquipmentStat(num, SaveData.ItemStat.Value), ItemDefinition.DefinitionStat.Price)
 
             Select Case si
                 Case 1
@@ -371,14 +371,14 @@ Partial Public Class AlchemyDialog
                         fs詳細 = "<color=#00ffff>睡眠耐性</color>"
                     End If
                     If Boolまえ(2) Then
-                        fs詳細 = Helpers.追記(fs詳細, "")
+                        fs詳細 = Helpers.AppendLine(fs詳細, "")
                     ElseIf ここここ(2) Then
-                        fs詳細 = Helpers.追記(fs詳細, "")
+                        fs詳細 = Helpers.AppendLine(fs詳細, "")
                     End If
                     If Boolまえ(3) Then
-                        fs詳細 = Helpers.追記(fs詳細, "")
+                        fs詳細 = Helpers.AppendLine(fs詳細, "")
                     ElseIf ここここ(3) Then
-                        fs詳細 = Helpers.追記(fs詳細, "")
+                        fs詳細 = Helpers.AppendLine(fs詳細, "")
                     End If
                 Case 4
                     詳細 = 変化表示("防御", まえ(3), ここ(3), True) & vbCrLf
@@ -390,19 +390,19 @@ Partial Public Class AlchemyDialog
                         fs詳細 = "<color=#00ffff>やけど耐性</color>"
                     End If
                     If Boolまえ(5) Then
-                        fs詳細 = Helpers.追記(fs詳細, "")
+                        fs詳細 = Helpers.AppendLine(fs詳細, "")
                     ElseIf ここここ(5) Then
-                        fs詳細 = Helpers.追記(fs詳細, "")
+                        fs詳細 = Helpers.AppendLine(fs詳細, "")
                     End If
                     If Boolまえ(6) Then
-                        fs詳細 = Helpers.追記(fs詳細, "")
+                        fs詳細 = Helpers.AppendLine(fs詳細, "")
                     ElseIf ここここ(6) Then
-                        fs詳細 = Helpers.追記(fs詳細, "")
+                        fs詳細 = Helpers.AppendLine(fs詳細, "")
                     End If
                     If Boolまえ(7) Then
-                        fs詳細 = Helpers.追記(fs詳細, "")
+                        fs詳細 = Helpers.AppendLine(fs詳細, "")
                     ElseIf ここここ(7) Then
-                        fs詳細 = Helpers.追記(fs詳細, "")
+                        fs詳細 = Helpers.AppendLine(fs詳細, "")
                     End If
                 Case Else
                     詳細 = 変化表示("攻撃", まえ(1), ここ(1), True) & vbCrLf
@@ -411,10 +411,10 @@ Partial Public Class AlchemyDialog
                     詳細 = 詳細 & 変化表示("Lv", まえ(6), ここ(6), False) & vbCrLf
                     詳細 = 詳細 & 変化表示("値段", CInt(ne * (まえ(5) / 100)), CInt(ne * (ここ(5) / 100)), True)
             End Select
-            ConfirmDialog.表示(DisplayPicture, 条件, 詳細, fs詳細, 50)
-            Dim コマ As ArrayList = Globals.Monsters.装備可能一覧()
+            ConfirmDialog.ShowMessage(DisplayPicture, 条件, 詳細, fs詳細, 50)
+            Dim コマ As ArrayList = Globals.Monsters.GetEquippedRows()
             If コマ.Count > 0 Then
-                cList.LoadData(Globals.Table.列定義("装備選択"), コマ)
+                cList.LoadData(Globals.Table.GetHeadersNamed("装備選択"), コマ)
                 OkButtonEnabled = False
                 CopyBackground(50, 500, 600, 40)
                 CopyBackground(500, 50, 250, 200)
@@ -454,8 +454,8 @@ Partial Public Class AlchemyDialog
         With cList
             .[ReadOnly] = False
             .VisibleRows = 21
-            .SetScrollImage(Globals.Images.画像("スクロール"))
-            .LoadData(Globals.Table.列定義("装備選択"), c)
+            .SetScrollImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.GetHeadersNamed("装備選択"), c)
             .Enabled = True
             .Visible = True
         End With
@@ -466,7 +466,17 @@ Partial Public Class AlchemyDialog
     End Sub
     '-------------------------------------------------------------------------------
     Private Sub 表示(ByVal num As Integer)
-        DrawCaption(Globals.Monsters.装備説明(num), 650, 50, 150, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+        DrawCaption(Globals.Monsters.GetEquipmentEffectText(num), 650, 50, 150, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+    End Sub
+    '-------------------------------------------------------------------------------
+    Private Sub 欄一覧離脱()
+        ' 決定済みの行があればその効果に戻し、なければ効果欄を消す
+        If cList.SelectedIndex >= 0 Then
+            表示(num)
+        Else
+            CopyBackground(650, 50, 150, 200)
+        End If
+        DisplayPicture.Refresh()
     End Sub
     '-------------------------------------------------------------------------------
     Private Sub 欄一覧カーソル移動後(ByVal 行 As Integer, ByVal 列 As Integer) Handles cList.MouseRowChanged
@@ -478,8 +488,8 @@ Partial Public Class AlchemyDialog
         If cList.IsRowChecked(行) Then
             num = CInt(cList.GetCellText(行, "ID"))
             表示(num)
-            Dim m As Integer = Globals.Monsters.アイテム実数(Globals.Monsters.装備実数(num, SaveData.ItemStat.種類), ItemDefinition.DefinitionStat.属性)
-            If Not Globals.Monsters.マテリアルのある属性(m) Then
+            Dim m As Integer = Globals.Monsters.GetManuscriptValue(Globals.Monsters.GetEquipmentStat(num, SaveData.ItemStat.Value), ItemDefinition.DefinitionStat.Cost)
+            If Not Globals.Monsters.HasActiveCompanion(m) Then
                 OkButtonEnabled = False
                 DrawCaption("錬金に使うマテリアルがありません" & vbCrLf & "同じ属性か、無属性のマテリアルが必要です", 50, 500, 600, 40, Color.White, StringAlignment.Near, StringAlignment.Center, True)
             Else

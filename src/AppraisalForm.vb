@@ -43,8 +43,8 @@ Public Class AppraisalForm
         With cList
             .[ReadOnly] = False
             .VisibleRows = 21
-            .SetScrollImage(Globals.Images.oo("スクロール"))
-            .LoadData(Globals.Table.vd("コア"), sref)
+            .SetScrollImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.GetHeadersNamed("コア"), sref)
             .Enabled = True
             .Visible = True
         End With
@@ -68,10 +68,10 @@ Public Class AppraisalForm
 
             ' A true result shows two 140-high text blocks at y 50 and 190. Otherwise "未鑑定" fills
             ' the whole 400-high area.
-            If Globals.Monsters.azx(mt) = True Then
+            If Globals.Monsters.IsFacilityEnabled(mt) = True Then
                 '説明文設定
-                DrawCaption(Globals.Monsters.azy(mt, 0), 600, 50, 200, 140, Color.White, StringAlignment.Near, StringAlignment.Near, True)
-                DrawCaption(Globals.Monsters.azy(mt, 1), 600, 190, 200, 140, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+                DrawCaption(Globals.Monsters.GetFacilityDescription(mt, 0), 600, 50, 200, 140, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+                DrawCaption(Globals.Monsters.GetFacilityDescription(mt, 1), 600, 190, 200, 140, Color.White, StringAlignment.Near, StringAlignment.Near, True)
             Else
                 '説明文設定
                 DrawCaption("未鑑定", 600, 50, 200, 400, Color.White, StringAlignment.Near, StringAlignment.Near, True)
@@ -88,10 +88,10 @@ Public Class AppraisalForm
         Dim mt As Integer = cList.GetCellText(index, "ID")
         ' Rows with an id of 0 or less draw no description.
         If mt > 0 Then
-            If Globals.Monsters.azx(mt) = True Then
+            If Globals.Monsters.IsFacilityEnabled(mt) = True Then
                 '説明文設定
-                DrawCaption(Globals.Monsters.azy(mt, 0), 600, 50, 200, 140, Color.White, StringAlignment.Near, StringAlignment.Near, True)
-                DrawCaption(Globals.Monsters.azy(mt, 1), 600, 190, 200, 140, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+                DrawCaption(Globals.Monsters.GetFacilityDescription(mt, 0), 600, 50, 200, 140, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+                DrawCaption(Globals.Monsters.GetFacilityDescription(mt, 1), 600, 190, 200, 140, Color.White, StringAlignment.Near, StringAlignment.Near, True)
             Else
                 '説明文設定
                 DrawCaption("未鑑定", 600, 50, 200, 400, Color.White, StringAlignment.Near, StringAlignment.Near, True)
@@ -109,7 +109,7 @@ Public Class AppraisalForm
             selectedId = cList.GetCellText(index, "ID")
 
             '鑑定する
-            Dim rsk As Integer = Globals.Monsters.bai(Globals.Monsters.azz(selectedId, CoreData.CoreAttribute.kos))
+            Dim rsk As Integer = Globals.Monsters.MapRequirementToTier(Globals.Monsters.GetFacilityValue(selectedId, CoreData.CoreAttribute.Rank))
             ' A cost of 0 or less skips the ticket check and enables OK at once.
             If rsk > 0 Then
 

@@ -27,7 +27,7 @@ Partial Public Class BattleForm
         Dim enemy As Formation, id As Integer, HPrate As Integer
         ' Items were added for ids 1 to 80, so list index 0 is unit id 1.
         id = cmbEnemy.SelectedIndex + 1
-        enemy = Globals.Items.GetUnit(id)
+        enemy = Globals.Items.BuildSkill(id)
         ' Row 0 is labelled Lv and shows the rank; rows 1 to 8 map to stat kinds by number.
         pbEnemyStats(0).Text = CStr(enemy.GetRank())
         For k As Integer = 1 To 8
@@ -35,21 +35,21 @@ Partial Public Class BattleForm
         Next
         HPrate = 760 : Dim sizer As Integer = 70
         Using non As Graphics = Graphics.FromImage(Disp.Image)
-            Dim HeroSize = Globals.Images.GetImageSize(Globals.Items.GetUnitName(enemy.Tier))
+            Dim HeroSize = Globals.Images.GetImageSize(Globals.Items.GetCreatureName(enemy.Tier))
             ' Restores the 200 by 200 background at (760, 70) first, so the previous enemy
             ' portrait does not show under the new one.
             non.DrawImage(Globals.Images.GetImage("メイン"), HPrate, sizer, New Rectangle(HPrate, sizer, 200, 200), GraphicsUnit.Pixel)
             ' The portrait is copied at its full image size, but only the 200 by 200 area above is
             ' cleared beforehand.
-            non.DrawImage(Globals.Images.GetImage(Globals.Items.GetUnitName(enemy.Tier)), HPrate, sizer, New Rectangle(0, 0, HeroSize.Width, HeroSize.Height), GraphicsUnit.Pixel)
+            non.DrawImage(Globals.Images.GetImage(Globals.Items.GetCreatureName(enemy.Tier)), HPrate, sizer, New Rectangle(0, 0, HeroSize.Width, HeroSize.Height), GraphicsUnit.Pixel)
             ' Drawing into the Image does not repaint the PictureBox by itself.
             Disp.Refresh()
         End Using
-        lblName.Text = Globals.Items.GetUnitName(enemy.Tier)
+        lblName.Text = Globals.Items.GetCreatureName(enemy.Tier)
         Dim i As Integer
         For i = 0 To 5
             If enemy.IsSlotActive(i) Then
-                lblSCD(i).Text = Globals.Items.GetMemberName(enemy.GetUnitId(i)) & " / " & CStr(enemy.GetCharges(i))
+                lblSCD(i).Text = Globals.Items.GetSkillNote(enemy.GetUnitId(i)) & " / " & CStr(enemy.GetCharges(i))
             Else
                 ' Cleared so text from the previously chosen enemy does not stay on an inactive
                 ' slot.
@@ -98,7 +98,7 @@ Partial Public Class BattleForm
 
             Dim i As Integer
             For i = 1 To 80
-                .Items.Add(Globals.Items.GetUnitName(i))
+                .Items.Add(Globals.Items.GetCreatureName(i))
             Next
             .Visible = True
             .Enabled = True
@@ -117,7 +117,7 @@ Partial Public Class BattleForm
 
             Dim i As Integer
             For i = 1 To 80
-                .Items.Add(Globals.Items.GetEnemyName(i))
+                .Items.Add(Globals.Items.GetSkillName(i))
             Next
             .Visible = True
             .Enabled = True
@@ -231,16 +231,16 @@ Partial Public Class BattleForm
         Dim SizerX As Integer = 260 : Dim sizery As Integer = 70
         Using non As Graphics = Graphics.FromImage(Disp.Image)
             non.DrawImage(Globals.Images.GetImage("メイン"), SizerX, sizery, New Rectangle(SizerX, sizery, 200, 200), GraphicsUnit.Pixel)
-            Dim HeroSize = Globals.Images.GetImageSize(Globals.Items.GetUnitName(idPlayer))
-            non.DrawImage(Globals.Images.GetImage(Globals.Items.GetUnitName(idPlayer)), SizerX, sizery, New Rectangle(0, 0, HeroSize.Width, HeroSize.Height), GraphicsUnit.Pixel)
+            Dim HeroSize = Globals.Images.GetImageSize(Globals.Items.GetCreatureName(idPlayer))
+            non.DrawImage(Globals.Images.GetImage(Globals.Items.GetCreatureName(idPlayer)), SizerX, sizery, New Rectangle(0, 0, HeroSize.Width, HeroSize.Height), GraphicsUnit.Pixel)
             Disp.Refresh()
         End Using
         ' Only row 8 is filled from the unit's data; the other stat boxes keep whatever was typed.
-        Me.tbStats(8).Text = CStr(Globals.Items.GetStat(idPlayer, CharacterStats3.StatKind.Agility))
+        Me.tbStats(8).Text = CStr(Globals.Items.GetCreatureStat(idPlayer, CharacterStats3.StatKind.Speed))
 
         ' StartCD is replaced on every selection, and each slot list is cleared first so entries
         ' are not added twice.
-        StartCD = Globals.Items.GetStartRows(idPlayer)
+        StartCD = Globals.Items.BuildEntryList(idPlayer)
         Dim i As Integer
         For i = 0 To 5
             cmbSCD(i).Items.Clear()

@@ -15,32 +15,32 @@ Partial Public Class BattleForm2
     Private Function GetEffectMessage(ByVal eft As Formation.ConditionKind, ByVal vari As Integer) As String
         Dim mes As String
         Select Case eft
-            Case Formation.ConditionKind.attAdd
+            Case Formation.ConditionKind.Condition10
                 mes = "攻撃"
-            Case Formation.ConditionKind.defAdd
+            Case Formation.ConditionKind.Condition12
                 mes = "防御"
-            Case Formation.ConditionKind.aviAdd
+            Case Formation.ConditionKind.Condition15
                 mes = "回避"
-            Case Formation.ConditionKind.magAdd
+            Case Formation.ConditionKind.Condition11
                 mes = "魔攻"
-            Case Formation.ConditionKind.magDefAdd
+            Case Formation.ConditionKind.Condition13
                 mes = "魔防"
-            Case Formation.ConditionKind.hitAdd
+            Case Formation.ConditionKind.Condition14
                 mes = "命中"
-            Case Formation.ConditionKind.actSpdAdd
+            Case Formation.ConditionKind.Condition16
                 mes = "敏捷"
             Case Else
                 mes = ""
         End Select
 
         Select Case eft
-            Case Formation.ConditionKind.attAdd, _
-            Formation.ConditionKind.magAdd, _
-            Formation.ConditionKind.defAdd, _
-            Formation.ConditionKind.magDefAdd, _
-            Formation.ConditionKind.hitAdd, _
-            Formation.ConditionKind.aviAdd, _
-            Formation.ConditionKind.actSpdAdd
+            Case Formation.ConditionKind.Condition10, _
+            Formation.ConditionKind.Condition11, _
+            Formation.ConditionKind.Condition12, _
+            Formation.ConditionKind.Condition13, _
+            Formation.ConditionKind.Condition14, _
+            Formation.ConditionKind.Condition15, _
+            Formation.ConditionKind.Condition16
                 Select Case vari
                     Case 1
                         mes = "は<color=#adff2f>" & mes & "</color>が上がった"
@@ -51,22 +51,22 @@ Partial Public Class BattleForm2
                     Case -2
                         mes = "は<color=#ff69b4>" & mes & "</color>が大きく下がった"
                 End Select
-            Case Formation.ConditionKind.fightUp
+            Case Formation.ConditionKind.Condition17
 
                 mes = "は気合が入った"
-            Case Formation.ConditionKind.burn
+            Case Formation.ConditionKind.Condition6
                 mes = "はやけどした"
-            Case Formation.ConditionKind.freeze
+            Case Formation.ConditionKind.Condition8
                 mes = "は氷になった"
-            Case Formation.ConditionKind.poison
+            Case Formation.ConditionKind.Condition9
                 mes = "は毒になった"
-            Case Formation.ConditionKind.paralyze
+            Case Formation.ConditionKind.Condition7
                 mes = "は麻痺した"
-            Case Formation.ConditionKind.notVisible
+            Case Formation.ConditionKind.Condition3
                 mes = "は見えなくなった"
-            Case Formation.ConditionKind.confuse
+            Case Formation.ConditionKind.Condition4
                 mes = "は混乱した"
-            Case Formation.ConditionKind.sleep
+            Case Formation.ConditionKind.Condition5
                 mes = "は眠ってしまった"
         End Select
         Return mes
@@ -101,20 +101,20 @@ Partial Public Class BattleForm2
 
         Dim isEnemyAttack As Boolean                 '行動内容による視点
 
-        usedTech = Globals.Storage.GetActionValue(actIndex, Point3.Axis.tech)
-        picFileName = Globals.Storage.GetEffectImage(usedTech)
-        imgKazuYoko = Globals.Storage.GetEffectValue(usedTech, UnitRecord.StatField.effectKazuYoko)
-        image_width = Globals.Storage.GetEffectValue(usedTech, UnitRecord.StatField.image_width)
-        image_height = Globals.Storage.GetEffectValue(usedTech, UnitRecord.StatField.image_height)
-        pic_usui = Globals.Storage.GetEffectValue(usedTech, UnitRecord.StatField.usui)
+        usedTech = Globals.Storage.GetSkillStat(actIndex, Point3.Axis.Second)
+        picFileName = Globals.Storage.GetUnitName(usedTech)
+        imgKazuYoko = Globals.Storage.GetUnitStat(usedTech, UnitRecord.StatField.Attack)
+        image_width = Globals.Storage.GetUnitStat(usedTech, UnitRecord.StatField.Defense)
+        image_height = Globals.Storage.GetUnitStat(usedTech, UnitRecord.StatField.Hit)
+        pic_usui = Globals.Storage.GetUnitStat(usedTech, UnitRecord.StatField.Evade)
 
         isEnemyAttack = True
 
         ' The effect is centred over the player unit or the enemy unit, and its bottom is
         ' aligned to y 570 like the units. For example, a player image 200 wide with an effect
         ' 120 wide gives x = 440 - 100 - 60 = 280.
-        If (isProvoke AndAlso Globals.Storage.GetActionValue(actIndex, Point3.Axis.areaID) = 1) OrElse _
-        (isProvoke = False AndAlso Globals.Storage.GetActionValue(actIndex, Point3.Axis.areaID) = 0) Then
+        If (isProvoke AndAlso Globals.Storage.GetSkillStat(actIndex, Point3.Axis.Third) = 1) OrElse _
+        (isProvoke = False AndAlso Globals.Storage.GetSkillStat(actIndex, Point3.Axis.Third) = 0) Then
             pic_leftupX = 440 - _pic_USER.Width \ 2 - image_width \ 2
             pic_leftupY = 570 - image_height
         Else
@@ -141,7 +141,7 @@ Partial Public Class BattleForm2
 
                 If _spell_but(0).ReadValue() > 0 Then
                     '魔法詠唱の場合
-                    g2.DrawImage(Globals.Images.GetImage("闘技場" & Globals.Monsters.GetName(CInt(_spell_but(0).ReadValue()))), _
+                    g2.DrawImage(Globals.Images.GetImage("闘技場" & Globals.Monsters.GetElementName(CInt(_spell_but(0).ReadValue()))), _
                                  pic_leftupX, _
                                  pic_leftupY, _
                                  New Rectangle(pic_leftupX, _
@@ -194,6 +194,100 @@ Partial Public Class BattleForm2
         End Using
         RedrawAll()
     End Sub
+    ''' <summary>
+    ''' Carries out one action of attacker on defender. actionId is a skill id, as SelectTarget
+    ''' returns it, not a slot. One use of the skill is spent (Deploy) and the counter of its
+    ''' element 1 to 4 in _spell_but goes up by one, which is what builds up a terrain. The hit is
+    ''' rolled against ComputeHit, the 命中 figure of the action row. A hit deals the skill's power
+    ''' (GetUnitAttack) times attack over defence, or magic attack over magic defence for a skill
+    ''' of body part 0 (魔法), once per hit of a multi-hit skill (Value4), and wakes a sleeping
+    ''' defender. For example, power 20, attack 60 and defence 40 give 30, give or take 10%. Then
+    ''' each effect row of the skill applies with its chance (0 = always, else a percent): side 0
+    ''' goes to the defender and only on a hit, any other side to the attacker. Ailments 3 to 9
+    ''' fail against equipment resistance or when already held, held kinds 23 and 24 are renewed,
+    ''' and kinds 19 to 22 take 2 uses from one of the target's skills of that body part.
+    ''' </summary>
+    Private Sub ExecuteAction(ByVal attacker As Formation, ByVal actionId As Integer, ByVal defender As Formation)
+        Dim slot As Integer = attacker.FindUnitIndex(actionId)
+        If slot < 0 Then Exit Sub
+
+        '使用回数を消費する
+        attacker.Deploy(actionId)
+        ShowMessage(_color & attacker.Label & "</color>の" & Globals.Items.GetSkillNote(actionId))
+        Globals.Sounds.Play(Globals.Storage.GetUnitSummary(Globals.Storage.GetSkillStat(actionId, Point3.Axis.Second)))
+        PlayAttackAnimation(actionId, attacker.IsEnemy)
+
+        '技の属性の詠唱カウンタ（地形効果）
+        Dim element As Integer = Globals.Items.GetSkillValue(actionId, EnergyRecord.EnergySlot.Value1)
+        If element >= 1 AndAlso element <= 4 Then _spell_but(element).Advance(1)
+
+        '命中判定
+        Dim isHit As Boolean = Helpers.NextRandom(1, 100) <= attacker.ComputeHit(slot, defender.ComputeStat(CharacterStats2.StatKind.Evasion))
+        If Not isHit Then
+            ShowMessage(_color & defender.Label & "</color>は攻撃をかわした")
+        ElseIf attacker.GetUnitAttack(slot) > 0 Then
+            '物理は攻撃と防御、魔法は魔攻と魔防
+            Dim attackKind As CharacterStats2.StatKind = CharacterStats2.StatKind.Attack
+            Dim defenseKind As CharacterStats2.StatKind = CharacterStats2.StatKind.Defense
+            If Globals.Items.GetSkillValue(actionId, EnergyRecord.EnergySlot.Value5) = 0 Then
+                attackKind = CharacterStats2.StatKind.MagicAttack
+                defenseKind = CharacterStats2.StatKind.MagicDefense
+            End If
+            Dim hits As Integer = Math.Max(1, Globals.Items.GetSkillValue(actionId, EnergyRecord.EnergySlot.Value4))
+            For i As Integer = 1 To hits
+                If defender.ComputeStat(CharacterStats2.StatKind.Hp) <= 0 Then Exit For
+                Dim damage As Integer = CInt(Fix(attacker.GetUnitAttack(slot) * attacker.ComputeStat(attackKind) / Math.Max(1, defender.ComputeStat(defenseKind)) * Helpers.NextRandom(90, 110) / 100))
+                '技固有のダメージ（GetSkillDescriptionの説明どおり）
+                Select Case actionId
+                    Case 125
+                        damage = 20
+                    Case 183
+                        damage = 50
+                    Case 20
+                        damage = Math.Abs(attacker.ComputeStat(CharacterStats2.StatKind.Hp) - defender.ComputeStat(CharacterStats2.StatKind.Hp))
+                    Case 75
+                        damage = attacker.ComputeStat(CharacterStats2.StatKind.Hp) \ 10
+                    Case 93
+                        If defender.GetPercent() <= 50 Then damage = CInt(Fix(damage * 1.5))
+                End Select
+                If damage < 1 Then damage = 1
+                defender.SetCurrentGauge(damage)
+                ShowMessage(_color & defender.Label & "</color>に<color=#ff0000>" & damage & "</color>ダメージ")
+            Next
+            '攻撃を受けると目を覚ます
+            If defender.HasCondition(Formation.ConditionKind.Condition5) Then
+                defender.RemoveCondition(Formation.ConditionKind.Condition5)
+                ShowMessage(_color & defender.Label & "</color>は目を覚ました")
+            End If
+        End If
+
+        '付与効果
+        Dim chance, side, amount As Integer
+        Dim kind As Formation.ConditionKind
+        For i As Integer = 1 To Globals.Items.CountEffects(actionId)
+            If Not Globals.Items.TryGetEffect(actionId, i, chance, side, kind, amount) Then Continue For
+            If side = 0 AndAlso Not isHit Then Continue For
+            If chance > 0 AndAlso Helpers.NextRandom(1, 100) > chance Then Continue For
+            '0は相手、それ以外は自分
+            Dim target As Formation = If(side = 0, defender, attacker)
+            Select Case kind
+                Case Formation.ConditionKind.Condition19 To Formation.ConditionKind.Condition22
+                    '同じ部位の技の使用回数を減らす
+                    Dim weakenedId As Integer = target.MarkLowestId(Globals.Items.GetEffectLevel(actionId))
+                    If weakenedId > 0 Then ShowMessage(_color & target.Label & "</color>の" & Globals.Items.GetSkillNote(weakenedId) & "が弱まった")
+                    Continue For
+                Case Formation.ConditionKind.Condition3 To Formation.ConditionKind.Condition9
+                    '装備の耐性があるか、既にかかっていれば効かない
+                    If target.CheckConditionChance(kind) OrElse target.HasCondition(kind) Then Continue For
+                Case Formation.ConditionKind.Condition23, Formation.ConditionKind.Condition24
+                    '掛け直す
+                    target.RemoveCondition(kind)
+            End Select
+            target.ApplyConditionValue(kind, amount)
+            Dim message As String = GetEffectMessage(kind, amount)
+            If message <> "" Then ShowMessage(_color & target.Label & "</color>" & message)
+        Next
+    End Sub
     Private Sub DrawActionButton(ByRef g_org As Graphics, ByVal actIndex As Integer, ByVal over_flag As Boolean)
         Dim base_x As Integer
         base_x = 190
@@ -210,7 +304,7 @@ Partial Public Class BattleForm2
             End If
             g_org.DrawImage(Globals.Images.GetImage("闘技場"), base_x, 20 + actIndex * 60, New Rectangle(base_x, 20, 80, 43), GraphicsUnit.Pixel)
             If _spell_but(0).ReadValue() > 0 Then
-                g_org.DrawImage(Globals.Images.GetImage("闘技場" & Globals.Monsters.GetName(CInt(_spell_but(0).ReadValue()))), base_x, 20 + actIndex * 60, New Rectangle(base_x, 20, 80, 43), GraphicsUnit.Pixel)
+                g_org.DrawImage(Globals.Images.GetImage("闘技場" & Globals.Monsters.GetElementName(CInt(_spell_but(0).ReadValue()))), base_x, 20 + actIndex * 60, New Rectangle(base_x, 20, 80, 43), GraphicsUnit.Pixel)
             End If
             g_org.DrawImage(Globals.Images.GetImage(action_pic), base_x, 20 + actIndex * 60, New Rectangle(0, 0, 80, 43), GraphicsUnit.Pixel)
         End If
@@ -230,17 +324,17 @@ Partial Public Class BattleForm2
         If _win_ai.IsSlotActive(action_kazu) Then
 
             g_org.DrawImage(Globals.Images.GetImage("闘技場"), tempX, tempY, New Rectangle(tempX, tempY, 170, 43), GraphicsUnit.Pixel)
-            g_org.DrawImage(Globals.Images.GetImage(Globals.Monsters.GetName(Globals.Items.GetEnergyValue(_win_ai.GetUnitId(action_kazu), EnergyRecord.EnergySlot.datsu_aIcon))), tempX + 1, tempY + 1, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
+            g_org.DrawImage(Globals.Images.GetImage(Globals.Monsters.GetElementName(Globals.Items.GetSkillValue(_win_ai.GetUnitId(action_kazu), EnergyRecord.EnergySlot.Value1))), tempX + 1, tempY + 1, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
             ' A tech value of 0 picks the "魔法" icon; any other value picks "物理".
-            If Globals.Items.GetEnergyValue(_win_ai.GetUnitId(action_kazu), EnergyRecord.EnergySlot.tech) = 0 Then
+            If Globals.Items.GetSkillValue(_win_ai.GetUnitId(action_kazu), EnergyRecord.EnergySlot.Value5) = 0 Then
                 moji = "魔法"
             Else
                 moji = "物理"
             End If
             g_org.DrawImage(Globals.Images.GetImage(moji), tempX + 1, tempY + 21, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
-            Helpers.DrawAlignedText(g_org, Globals.Items.GetActionName(_win_ai.GetUnitId(action_kazu)), currentFont, New RectangleF(tempX + 23, tempY + 1, 146, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            Helpers.DrawAlignedText(g_org, Globals.Items.GetSkillNote(_win_ai.GetUnitId(action_kazu)), currentFont, New RectangleF(tempX + 23, tempY + 1, 146, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
             Helpers.DrawAlignedText(g_org, _win_ai.GetUnitAttack(action_kazu), currentFont, New RectangleF(tempX + 35, tempY + 22, 33, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-            Helpers.DrawAlignedText(g_org, _win_ai.ComputeHit(action_kazu, _eny_ai.ComputeStat(CharacterStats2.StatKind.avoid), True), currentFont, New RectangleF(tempX + 85, tempY + 22, 33, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+            Helpers.DrawAlignedText(g_org, _win_ai.ComputeHit(action_kazu, _eny_ai.ComputeStat(CharacterStats2.StatKind.Evasion), True), currentFont, New RectangleF(tempX + 85, tempY + 22, 33, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
             Helpers.DrawAlignedText(g_org, _win_ai.GetCharges(action_kazu), currentFont, New RectangleF(tempX + 135, tempY + 22, 32, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
         End If
         currentFont.Dispose()
@@ -263,16 +357,16 @@ Partial Public Class BattleForm2
 
             g_org.DrawImage(Globals.Images.GetImage("闘技場"), tempX, tempY, New Rectangle(tempX, tempY, 170, 43), GraphicsUnit.Pixel)
 
-            g_org.DrawImage(Globals.Images.GetImage(Globals.Monsters.GetName(Globals.Items.GetEnergyValue(_eny_ai.GetUnitId(action_kazu), EnergyRecord.EnergySlot.datsu_aIcon))), tempX + 1, tempY + 1, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
-            If Globals.Items.GetEnergyValue(_eny_ai.GetUnitId(action_kazu), EnergyRecord.EnergySlot.tech) = 0 Then
+            g_org.DrawImage(Globals.Images.GetImage(Globals.Monsters.GetElementName(Globals.Items.GetSkillValue(_eny_ai.GetUnitId(action_kazu), EnergyRecord.EnergySlot.Value1))), tempX + 1, tempY + 1, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
+            If Globals.Items.GetSkillValue(_eny_ai.GetUnitId(action_kazu), EnergyRecord.EnergySlot.Value5) = 0 Then
                 moji = "魔法"
             Else
                 moji = "物理"
             End If
             g_org.DrawImage(Globals.Images.GetImage(moji), tempX + 1, tempY + 22, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
-            Helpers.DrawAlignedText(g_org, Globals.Items.GetActionName(_eny_ai.GetUnitId(action_kazu)), currentFont, New RectangleF(tempX + 23, tempY + 1, 146, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            Helpers.DrawAlignedText(g_org, Globals.Items.GetSkillNote(_eny_ai.GetUnitId(action_kazu)), currentFont, New RectangleF(tempX + 23, tempY + 1, 146, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
             Helpers.DrawAlignedText(g_org, _eny_ai.GetUnitAttack(action_kazu), currentFont, New RectangleF(tempX + 35, tempY + 22, 33, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-            Helpers.DrawAlignedText(g_org, _eny_ai.ComputeHit(action_kazu, _win_ai.ComputeStat(CharacterStats2.StatKind.avoid), True), currentFont, New RectangleF(tempX + 85, tempY + 22, 33, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+            Helpers.DrawAlignedText(g_org, _eny_ai.ComputeHit(action_kazu, _win_ai.ComputeStat(CharacterStats2.StatKind.Evasion), True), currentFont, New RectangleF(tempX + 85, tempY + 22, 33, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
             Helpers.DrawAlignedText(g_org, _eny_ai.GetCharges(action_kazu), currentFont, New RectangleF(tempX + 135, tempY + 22, 32, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
 
         ElseIf _eny_ai.IsSlotActive(action_kazu) Then
@@ -296,49 +390,49 @@ Partial Public Class BattleForm2
         tempFont = New System.Drawing.Font("MS UI Gothic", 14)
         g_org.DrawImage(Globals.Images.GetImage("闘技場"), tempX, tempY, New Rectangle(tempX, tempY, 210, 180), GraphicsUnit.Pixel)
 
-        If _win_ai.HasCondition(Formation.ConditionKind.sleep) Then
+        If _win_ai.HasCondition(Formation.ConditionKind.Condition5) Then
             g_org.DrawImage(Globals.Images.GetImage("睡眠"), tempX + 50, tempY + 2, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
         End If
-        If _win_ai.HasCondition(Formation.ConditionKind.confuse) Then
+        If _win_ai.HasCondition(Formation.ConditionKind.Condition4) Then
             g_org.DrawImage(Globals.Images.GetImage("混乱"), tempX + 70, tempY + 2, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
         End If
-        If _win_ai.HasCondition(Formation.ConditionKind.notVisible) Then
+        If _win_ai.HasCondition(Formation.ConditionKind.Condition3) Then
             g_org.DrawImage(Globals.Images.GetImage("暗闇"), tempX + 90, tempY + 2, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
         End If
-        If _win_ai.HasCondition(Formation.ConditionKind.burn) Then
+        If _win_ai.HasCondition(Formation.ConditionKind.Condition6) Then
             g_org.DrawImage(Globals.Images.GetImage("火属性"), tempX + 110, tempY + 2, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
         End If
-        If _win_ai.HasCondition(Formation.ConditionKind.freeze) Then
+        If _win_ai.HasCondition(Formation.ConditionKind.Condition8) Then
             g_org.DrawImage(Globals.Images.GetImage("水属性"), tempX + 130, tempY + 2, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
         End If
-        If _win_ai.HasCondition(Formation.ConditionKind.poison) Then
+        If _win_ai.HasCondition(Formation.ConditionKind.Condition9) Then
             g_org.DrawImage(Globals.Images.GetImage("毒"), tempX + 150, tempY + 2, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
         End If
-        If _win_ai.HasCondition(Formation.ConditionKind.paralyze) Then
+        If _win_ai.HasCondition(Formation.ConditionKind.Condition7) Then
             g_org.DrawImage(Globals.Images.GetImage("麻痺"), tempX + 170, tempY + 2, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
         End If
         Helpers.DrawAlignedText(g_org, _win_ai.Label, tempFont, New RectangleF(tempX + 5, tempY + 5, 190, 30), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-        Helpers.DrawAlignedText(g_org, _win_ai.ComputeStat(CharacterStats2.StatKind.lev), tempFont, New RectangleF(tempX + 45, tempY + 45, 45, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+        Helpers.DrawAlignedText(g_org, _win_ai.ComputeStat(CharacterStats2.StatKind.Hp), tempFont, New RectangleF(tempX + 45, tempY + 45, 45, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
 
 
-        Helpers.DrawAlignedText(g_org, _win_ai.ComputeStat(CharacterStats2.StatKind.spd), tempFont, New RectangleF(tempX + 145, tempY + 45, 45, 20), _win_ai.GetStatColor(CharacterStats2.StatKind.spd), StringAlignment.Far, StringAlignment.Center, False)
+        Helpers.DrawAlignedText(g_org, _win_ai.ComputeStat(CharacterStats2.StatKind.Agility), tempFont, New RectangleF(tempX + 145, tempY + 45, 45, 20), _win_ai.GetStatColor(CharacterStats2.StatKind.Agility), StringAlignment.Far, StringAlignment.Center, False)
 
-        Helpers.DrawAlignedText(g_org, _win_ai.ComputeStat(CharacterStats2.StatKind.hp), tempFont, New RectangleF(tempX + 45, tempY + 80, 45, 20), _win_ai.GetStatColor(CharacterStats2.StatKind.hp), StringAlignment.Far, StringAlignment.Center, False)
+        Helpers.DrawAlignedText(g_org, _win_ai.ComputeStat(CharacterStats2.StatKind.Accuracy), tempFont, New RectangleF(tempX + 45, tempY + 80, 45, 20), _win_ai.GetStatColor(CharacterStats2.StatKind.Accuracy), StringAlignment.Far, StringAlignment.Center, False)
 
 
-        Helpers.DrawAlignedText(g_org, _win_ai.ComputeStat(CharacterStats2.StatKind.sp), tempFont, New RectangleF(tempX + 145, tempY + 80, 45, 20), _win_ai.GetStatColor(CharacterStats2.StatKind.sp), StringAlignment.Far, StringAlignment.Center, False)
+        Helpers.DrawAlignedText(g_org, _win_ai.ComputeStat(CharacterStats2.StatKind.MagicAttack), tempFont, New RectangleF(tempX + 145, tempY + 80, 45, 20), _win_ai.GetStatColor(CharacterStats2.StatKind.MagicAttack), StringAlignment.Far, StringAlignment.Center, False)
 
 
         Helpers.DrawAlignedText(g_org, _win_ai.ComputeStat(CharacterStats2.StatKind.attack), tempFont, New RectangleF(tempX + 45, tempY + 105, 45, 20), _win_ai.GetStatColor(CharacterStats2.StatKind.attack), StringAlignment.Far, StringAlignment.Center, False)
 
 
-        Helpers.DrawAlignedText(g_org, _win_ai.ComputeStat(CharacterStats2.StatKind.avoid), tempFont, New RectangleF(tempX + 145, tempY + 105, 45, 20), _win_ai.GetStatColor(CharacterStats2.StatKind.avoid), StringAlignment.Far, StringAlignment.Center, False)
+        Helpers.DrawAlignedText(g_org, _win_ai.ComputeStat(CharacterStats2.StatKind.Evasion), tempFont, New RectangleF(tempX + 145, tempY + 105, 45, 20), _win_ai.GetStatColor(CharacterStats2.StatKind.Evasion), StringAlignment.Far, StringAlignment.Center, False)
 
 
         Helpers.DrawAlignedText(g_org, _win_ai.ComputeStat(CharacterStats2.StatKind.defense), tempFont, New RectangleF(tempX + 45, tempY + 129, 45, 20), _win_ai.GetStatColor(CharacterStats2.StatKind.defense), StringAlignment.Far, StringAlignment.Center, False)
 
 
-        Helpers.DrawAlignedText(g_org, _win_ai.ComputeStat(CharacterStats2.StatKind.magDefense), tempFont, New RectangleF(tempX + 145, tempY + 129, 45, 20), _win_ai.GetStatColor(CharacterStats2.StatKind.magDefense), StringAlignment.Far, StringAlignment.Center, False)
+        Helpers.DrawAlignedText(g_org, _win_ai.ComputeStat(CharacterStats2.StatKind.MagicDefense), tempFont, New RectangleF(tempX + 145, tempY + 129, 45, 20), _win_ai.GetStatColor(CharacterStats2.StatKind.MagicDefense), StringAlignment.Far, StringAlignment.Center, False)
 
 
         ' The bar's source width in pixels is the value from GetPercent. For example, 75 shows
@@ -358,29 +452,29 @@ Partial Public Class BattleForm2
 
         tempFont = New System.Drawing.Font("MS UI Gothic", 14)
         Arr = New Integer() {45, 80, 105, 129}
-        yPos = New Integer() {CharacterStats2.StatKind.lev, CharacterStats2.StatKind.spd, CharacterStats2.StatKind.hp, CharacterStats2.StatKind.sp, CharacterStats2.StatKind.attack, CharacterStats2.StatKind.avoid, CharacterStats2.StatKind.defense, CharacterStats2.StatKind.magDefense}
+        yPos = New Integer() {CharacterStats2.StatKind.Hp, CharacterStats2.StatKind.Agility, CharacterStats2.StatKind.Accuracy, CharacterStats2.StatKind.MagicAttack, CharacterStats2.StatKind.attack, CharacterStats2.StatKind.Evasion, CharacterStats2.StatKind.defense, CharacterStats2.StatKind.MagicDefense}
 
         g_org.DrawImage(Globals.Images.GetImage("闘技場"), tempX, tempY, New Rectangle(tempX, tempY, 210, 180), GraphicsUnit.Pixel)
 
-        If _eny_ai.HasCondition(Formation.ConditionKind.sleep) Then
+        If _eny_ai.HasCondition(Formation.ConditionKind.Condition5) Then
             g_org.DrawImage(Globals.Images.GetImage("睡眠"), tempX + 50, tempY + 2, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
         End If
-        If _eny_ai.HasCondition(Formation.ConditionKind.confuse) Then
+        If _eny_ai.HasCondition(Formation.ConditionKind.Condition4) Then
             g_org.DrawImage(Globals.Images.GetImage("混乱"), tempX + 70, tempY + 2, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
         End If
-        If _eny_ai.HasCondition(Formation.ConditionKind.notVisible) Then
+        If _eny_ai.HasCondition(Formation.ConditionKind.Condition3) Then
             g_org.DrawImage(Globals.Images.GetImage("暗闇"), tempX + 90, tempY + 2, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
         End If
-        If _eny_ai.HasCondition(Formation.ConditionKind.burn) Then
+        If _eny_ai.HasCondition(Formation.ConditionKind.Condition6) Then
             g_org.DrawImage(Globals.Images.GetImage("火属性"), tempX + 110, tempY + 2, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
         End If
-        If _eny_ai.HasCondition(Formation.ConditionKind.freeze) Then
+        If _eny_ai.HasCondition(Formation.ConditionKind.Condition8) Then
             g_org.DrawImage(Globals.Images.GetImage("水属性"), tempX + 130, tempY + 2, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
         End If
-        If _eny_ai.HasCondition(Formation.ConditionKind.poison) Then
+        If _eny_ai.HasCondition(Formation.ConditionKind.Condition9) Then
             g_org.DrawImage(Globals.Images.GetImage("毒"), tempX + 150, tempY + 2, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
         End If
-        If _eny_ai.HasCondition(Formation.ConditionKind.paralyze) Then
+        If _eny_ai.HasCondition(Formation.ConditionKind.Condition7) Then
             g_org.DrawImage(Globals.Images.GetImage("麻痺"), tempX + 170, tempY + 2, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
         End If
         Helpers.DrawAlignedText(g_org, _eny_ai.Label, tempFont, New RectangleF(tempX + 5, tempY + 5, 190, 30), Color.White, StringAlignment.Center, StringAlignment.Center, False)
@@ -428,7 +522,7 @@ Partial Public Class BattleForm2
             ' restore draws the base arena and then this overlay, and each one must do both
             ' for the screen to match.
             If _spell_but(0).ReadValue() > 0 Then
-                g.DrawImage(Globals.Images.GetImage("闘技場" & Globals.Monsters.GetName(CInt(_spell_but(0).ReadValue()))), 0, 0, New Rectangle(0, 0, 1056, 594), GraphicsUnit.Pixel)
+                g.DrawImage(Globals.Images.GetImage("闘技場" & Globals.Monsters.GetElementName(CInt(_spell_but(0).ReadValue()))), 0, 0, New Rectangle(0, 0, 1056, 594), GraphicsUnit.Pixel)
             End If
             For i As Integer = 0 To 5
                 DrawPlayerAction(g, i)
@@ -467,7 +561,7 @@ Partial Public Class BattleForm2
         For i = 0 To 4
             ' Slot 0 is the current terrain and slots 1 to 4 are the per-element counters
             ' compared at turn end.
-            _spell_but(i) = New BoundedCounter(Globals.Monsters.GetName(i), 0, "")
+            _spell_but(i) = New BoundedCounter(Globals.Monsters.GetElementName(i), 0, "")
         Next
 
         _win_ai = win_ai
@@ -484,7 +578,7 @@ Partial Public Class BattleForm2
         ' revealed. Otherwise the shuffled flags choose which rows are revealed, and rows past
         ' the alive count are written as 0. DrawEnemyAction shows full details only for rows
         ' whose value is 1.
-        tempUnit = Globals.Trophies.CountByGrade(ItemRecord.Grade.Unit)
+        tempUnit = Globals.Trophies.SumPerkValues(ItemRecord.Grade.Grade1)
         '＝＝戦闘ユニットに代入＝＝
         If tempUnit >= _eny_ai.CountAlive() Then
             For i = 0 To _eny_ai.CountAlive() - 1
@@ -502,23 +596,23 @@ Partial Public Class BattleForm2
             Next
         End If
         '行動内容の実行順位（比較）は、Arrayの配列順とする。
-        uBase = Helpers.ShuffledFlags(8, Globals.Trophies.CountByGrade(ItemRecord.Grade.Action))
+        uBase = Helpers.ShuffledFlags(8, Globals.Trophies.SumPerkValues(ItemRecord.Grade.Grade2))
         ' _eny_act is filled from index 1, matching the 1-based loop in DrawEnemyStatus.
         For i = 0 To 7
             _eny_act(i + 1).WriteValue(uBase(i))
         Next
 
         '2.ユーザー、敵のグラフィックスを用意
-        img_size = Globals.Images.GetImageSize(Globals.Items.GetImageName(_win_ai.Tier))
+        img_size = Globals.Images.GetImageSize(Globals.Items.GetCreatureName(_win_ai.Tier))
         _pic_USER = New Bitmap(img_size.Width, img_size.Height)
         Using g As Graphics = Graphics.FromImage(_pic_USER)
-            g.DrawImage(Globals.Images.GetImage(Globals.Items.GetImageName(_win_ai.Tier)), 0, 0, New Rectangle(0, 0, img_size.Width, img_size.Height), GraphicsUnit.Pixel)
+            g.DrawImage(Globals.Images.GetImage(Globals.Items.GetCreatureName(_win_ai.Tier)), 0, 0, New Rectangle(0, 0, img_size.Width, img_size.Height), GraphicsUnit.Pixel)
         End Using
-        img_size = Globals.Images.GetImageSize(Globals.Items.GetImageName(_eny_ai.Tier))
+        img_size = Globals.Images.GetImageSize(Globals.Items.GetCreatureName(_eny_ai.Tier))
         _pic_ENEMY = New Bitmap(img_size.Width, img_size.Height)
         _pic_ENEMY.SetResolution(96.012, 96.012)
         Using g As Graphics = Graphics.FromImage(_pic_ENEMY)
-            g.DrawImage(Globals.Images.GetImage(Globals.Items.GetImageName(_eny_ai.Tier)), 0, 0, New Rectangle(0, 0, img_size.Width, img_size.Height), GraphicsUnit.Pixel)
+            g.DrawImage(Globals.Images.GetImage(Globals.Items.GetCreatureName(_eny_ai.Tier)), 0, 0, New Rectangle(0, 0, img_size.Width, img_size.Height), GraphicsUnit.Pixel)
         End Using
         ' The enemy image is mirrored horizontally once here, so each draw uses it as it is.
         _pic_ENEMY.RotateFlip(RotateFlipType.RotateNoneFlipX)
@@ -544,7 +638,7 @@ Partial Public Class BattleForm2
         ' message control takes it as its image.
         Display.Image = temp_bitmap
         '詠唱カーソル
-        _action_cursor = New GraphicalReportControl(New Point(300, 180), New Size(456, 180), GraphicalReportControl.ReportMode.ally)
+        _action_cursor = New GraphicalReportControl(New Point(300, 180), New Size(456, 180), GraphicalReportControl.ReportMode.Scrolling)
         With _action_cursor
             .SetImage(Display.Image)
             .Visible = True
@@ -587,30 +681,30 @@ Partial Public Class BattleForm2
             ' goes first. Enemy element 1 goes first unless the player is element 3. Enemy
             ' element 2 goes first only against player element 4. Every other pairing lets the
             ' player go first.
-            If _win_ai.ComputeStat(CharacterStats2.StatKind.spd) < _eny_ai.ComputeStat(CharacterStats2.StatKind.spd) Then
+            If _win_ai.ComputeStat(CharacterStats2.StatKind.Agility) < _eny_ai.ComputeStat(CharacterStats2.StatKind.Agility) Then
                 win_act_flag = False
-            ElseIf _win_ai.ComputeStat(CharacterStats2.StatKind.spd) = _eny_ai.ComputeStat(CharacterStats2.StatKind.spd) Then
-                If Globals.Items.GetStat(_win_ai.Tier, CharacterStats3.StatKind.element) = Globals.Items.GetStat(_eny_ai.Tier, CharacterStats3.StatKind.element) Then
+            ElseIf _win_ai.ComputeStat(CharacterStats2.StatKind.Agility) = _eny_ai.ComputeStat(CharacterStats2.StatKind.Agility) Then
+                If Globals.Items.GetCreatureStat(_win_ai.Tier, CharacterStats3.StatKind.Strength) = Globals.Items.GetCreatureStat(_eny_ai.Tier, CharacterStats3.StatKind.Strength) Then
                     If Helpers.NextRandom(1, 100) Mod 2 = 0 Then
                         win_act_flag = False
                     End If
-                ElseIf Globals.Items.GetStat(_eny_ai.Tier, CharacterStats3.StatKind.element) = 3 Then
+                ElseIf Globals.Items.GetCreatureStat(_eny_ai.Tier, CharacterStats3.StatKind.Strength) = 3 Then
                     win_act_flag = False
-                ElseIf Globals.Items.GetStat(_eny_ai.Tier, CharacterStats3.StatKind.element) = 1 Then
-                    If Globals.Items.GetStat(_win_ai.Tier, CharacterStats3.StatKind.element) <> 3 Then
+                ElseIf Globals.Items.GetCreatureStat(_eny_ai.Tier, CharacterStats3.StatKind.Strength) = 1 Then
+                    If Globals.Items.GetCreatureStat(_win_ai.Tier, CharacterStats3.StatKind.Strength) <> 3 Then
                         win_act_flag = False
                     End If
-                ElseIf Globals.Items.GetStat(_eny_ai.Tier, CharacterStats3.StatKind.element) = 2 Then
-                    If Globals.Items.GetStat(_win_ai.Tier, CharacterStats3.StatKind.element) = 4 Then
+                ElseIf Globals.Items.GetCreatureStat(_eny_ai.Tier, CharacterStats3.StatKind.Strength) = 2 Then
+                    If Globals.Items.GetCreatureStat(_win_ai.Tier, CharacterStats3.StatKind.Strength) = 4 Then
                         win_act_flag = False
                     End If
                 End If
             End If
             ' A priority action overrides speed only when exactly one side has one. When both
             ' or neither do, the speed result stands.
-            If Globals.Items.IsPriorityAction(win_act_no) AndAlso Globals.Items.IsPriorityAction(enemy_no) = False Then
+            If Globals.Items.HasEffectKindOne(win_act_no) AndAlso Globals.Items.HasEffectKindOne(enemy_no) = False Then
                 win_act_flag = True
-            ElseIf Globals.Items.IsPriorityAction(win_act_no) = False AndAlso Globals.Items.IsPriorityAction(enemy_no) Then
+            ElseIf Globals.Items.HasEffectKindOne(win_act_no) = False AndAlso Globals.Items.HasEffectKindOne(enemy_no) Then
                 win_act_flag = False
             End If
 
@@ -621,18 +715,18 @@ Partial Public Class BattleForm2
                 ' one ElseIf chain. A paralysed unit that passes the 50% roll therefore acts
                 ' even if it is also frozen or asleep. The second-actor blocks test freeze and
                 ' sleep first.
-                If _win_ai.HasCondition(Formation.ConditionKind.paralyze) Then
+                If _win_ai.HasCondition(Formation.ConditionKind.Condition7) Then
                     If Helpers.NextRandom(1, 100) <= 50 Then
                         act_able = False
                         ShowMessage(_color & _win_ai.Label & "</color>はしびれて体が動かない")
                         '痺れてる場合は行動できないのが正しい。
                     End If
-                ElseIf _win_ai.HasCondition(Formation.ConditionKind.freeze) Then
+                ElseIf _win_ai.HasCondition(Formation.ConditionKind.Condition8) Then
                     ShowMessage(_color & _win_ai.Label & "</color>は固まって体が動かない")
                     '攻撃の代入ないし、行動しない
 
                     act_able = False
-                ElseIf _win_ai.HasCondition(Formation.ConditionKind.sleep) Then
+                ElseIf _win_ai.HasCondition(Formation.ConditionKind.Condition5) Then
                     ShowMessage(_color & _win_ai.Label & "</color>は眠っている")
                     '攻撃の代入ないし、行動しない
                     act_able = False
@@ -648,15 +742,15 @@ Partial Public Class BattleForm2
             Else
                 Dim act_able As Boolean = True
 
-                If _eny_ai.HasCondition(Formation.ConditionKind.paralyze) Then
+                If _eny_ai.HasCondition(Formation.ConditionKind.Condition7) Then
                     If Helpers.NextRandom(1, 100) <= 50 Then
                         act_able = False
                         ShowMessage(_color & _eny_ai.Label & "</color>はしびれて体が動かない")
                     End If
-                ElseIf _eny_ai.HasCondition(Formation.ConditionKind.freeze) Then
+                ElseIf _eny_ai.HasCondition(Formation.ConditionKind.Condition8) Then
                     ShowMessage(_color & _eny_ai.Label & "</color>は固まって体が動かない")
                     act_able = False
-                ElseIf _eny_ai.HasCondition(Formation.ConditionKind.sleep) Then
+                ElseIf _eny_ai.HasCondition(Formation.ConditionKind.Condition5) Then
                     ShowMessage(_color & _eny_ai.Label & "</color>は眠っている")
                     act_able = False
                 End If
@@ -675,15 +769,15 @@ Partial Public Class BattleForm2
                 'ユーザー側が後制
                 If win_act_flag = False Then
                     Dim act_able As Boolean = True
-                    If _win_ai.HasCondition(Formation.ConditionKind.freeze) Then
+                    If _win_ai.HasCondition(Formation.ConditionKind.Condition8) Then
                         ShowMessage(_color & _win_ai.Label & "</color>は固まって体が動かない")
                         act_able = False
                         '攻撃の代入ないし、行動しない
-                    ElseIf _win_ai.HasCondition(Formation.ConditionKind.sleep) Then
+                    ElseIf _win_ai.HasCondition(Formation.ConditionKind.Condition5) Then
                         ShowMessage(_color & _win_ai.Label & "</color>は眠っている")
                         act_able = False
                         '攻撃の代入ないし、行動しない
-                    ElseIf _win_ai.HasCondition(Formation.ConditionKind.paralyze) AndAlso Helpers.NextRandom(1, 100) <= 50 Then
+                    ElseIf _win_ai.HasCondition(Formation.ConditionKind.Condition7) AndAlso Helpers.NextRandom(1, 100) <= 50 Then
                         act_able = False
                         ShowMessage(_color & _win_ai.Label & "</color>はしびれて体が動かない")
                         '痺れてる場合は行動できないのが正しい。
@@ -707,14 +801,14 @@ Partial Public Class BattleForm2
                 Else
                     Dim act_able As Boolean = True
 
-                    If _eny_ai.HasCondition(Formation.ConditionKind.freeze) Then
+                    If _eny_ai.HasCondition(Formation.ConditionKind.Condition8) Then
                         ShowMessage(_color & _eny_ai.Label & "</color>は固まって体が動かない")
                         act_able = False
                         '攻撃の代入ないし、行動しない
-                    ElseIf _eny_ai.HasCondition(Formation.ConditionKind.sleep) Then
+                    ElseIf _eny_ai.HasCondition(Formation.ConditionKind.Condition5) Then
                         ShowMessage(_color & _eny_ai.Label & "</color>は眠っている")
                         act_able = False
-                    ElseIf _eny_ai.HasCondition(Formation.ConditionKind.paralyze) AndAlso Helpers.NextRandom(1, 100) <= 50 Then
+                    ElseIf _eny_ai.HasCondition(Formation.ConditionKind.Condition7) AndAlso Helpers.NextRandom(1, 100) <= 50 Then
 
                         act_able = False
                         ShowMessage(_color & _eny_ai.Label & "</color>はしびれて体が動かない")
@@ -738,7 +832,7 @@ Partial Public Class BattleForm2
             If Not _win_ai.HasNoActiveUnits() AndAlso Not _eny_ai.HasNoActiveUnits() Then
 
                 'ターン経過による効果（火傷，地形効果）
-                If _win_ai.HasCondition(Formation.ConditionKind.burn) Then
+                If _win_ai.HasCondition(Formation.ConditionKind.Condition6) Then
                     ' Burn takes a random 20 to 40 per mille of the maximum, truncated by Fix.
                     ' For example, maximum 500 and a roll of 30 gives 500 * 0.03 = 15. Both
                     ' burn steps run with no alive check between them; the win/loss check
@@ -748,7 +842,7 @@ Partial Public Class BattleForm2
                     ShowMessage(_color & _win_ai.Label & "</color>はやけどで<color=#ff0000>" & t & "</color>ダメージ")
                     RedrawAll()
                 End If
-                If _eny_ai.HasCondition(Formation.ConditionKind.burn) Then
+                If _eny_ai.HasCondition(Formation.ConditionKind.Condition6) Then
                     Dim t As Integer = Fix(_eny_ai.GetMaxValue() * (Helpers.NextRandom(20, 40) / 1000))
                     _eny_ai.SetCurrentGauge(t)
                     ShowMessage(_color & _eny_ai.Label & "</color>はやけどで<color=#ff0000>" & t & "</color>ダメージ")
@@ -792,13 +886,13 @@ Partial Public Class BattleForm2
                     ' element, the unit lacks loseBaseEffect, and the unit had no harmful
                     ' condition when checked above. The check happens before any healing, so
                     ' healing one side cannot change the other side's result.
-                    If spell_but_Fin = Globals.Items.GetStat(_win_ai.Tier, CharacterStats3.StatKind.element) AndAlso _win_ai.HasCondition(Formation.ConditionKind.loseBaseEffect) = False Then
+                    If spell_but_Fin = Globals.Items.GetCreatureStat(_win_ai.Tier, CharacterStats3.StatKind.Strength) AndAlso _win_ai.HasCondition(Formation.ConditionKind.Condition24) = False Then
                         If is_recover_win Then
                             recover = _win_ai.RestorePercent(5)
                             ShowMessage(_color & _win_ai.Label & "</color>は地形効果で<color=#00ffff>" & recover & "</color>回復")
                         End If
                     End If
-                    If spell_but_Fin = Globals.Items.GetStat(_eny_ai.Tier, CharacterStats3.StatKind.element) AndAlso _eny_ai.HasCondition(Formation.ConditionKind.loseBaseEffect) = False Then
+                    If spell_but_Fin = Globals.Items.GetCreatureStat(_eny_ai.Tier, CharacterStats3.StatKind.Strength) AndAlso _eny_ai.HasCondition(Formation.ConditionKind.Condition24) = False Then
                         If is_recover_eny Then
                             recover = _eny_ai.RestorePercent(5)
                             ShowMessage(_color & _eny_ai.Label & "</color>は地形効果で<color=#00ffff>" & recover & "</color>回復")
@@ -807,38 +901,38 @@ Partial Public Class BattleForm2
                     'ダメージ
                     Select Case spell_but_Fin
                         Case 1
-                            If Globals.Items.GetStat(_win_ai.Tier, CharacterStats3.StatKind.element) = 2 Then
+                            If Globals.Items.GetCreatureStat(_win_ai.Tier, CharacterStats3.StatKind.Strength) = 2 Then
                                 recover = _win_ai.SpendPercent(5)
                                 ShowMessage(_color & _win_ai.Label & "</color>は地形効果で<color=#ff0000>" & recover & "</color>のダメージ")
                             End If
-                            If Globals.Items.GetStat(_eny_ai.Tier, CharacterStats3.StatKind.element) = 2 Then
+                            If Globals.Items.GetCreatureStat(_eny_ai.Tier, CharacterStats3.StatKind.Strength) = 2 Then
                                 recover = _eny_ai.SpendPercent(5)
                                 ShowMessage(_color & _eny_ai.Label & "</color>は地形効果で<color=#ff0000>" & recover & "</color>のダメージ")
                             End If
                         Case 2
-                            If Globals.Items.GetStat(_win_ai.Tier, CharacterStats3.StatKind.element) = 1 Then
+                            If Globals.Items.GetCreatureStat(_win_ai.Tier, CharacterStats3.StatKind.Strength) = 1 Then
                                 recover = _win_ai.SpendPercent(5)
                                 ShowMessage(_color & _win_ai.Label & "</color>は地形効果で<color=#ff0000>" & recover & "</color>のダメージ")
                             End If
-                            If Globals.Items.GetStat(_eny_ai.Tier, CharacterStats3.StatKind.element) = 1 Then
+                            If Globals.Items.GetCreatureStat(_eny_ai.Tier, CharacterStats3.StatKind.Strength) = 1 Then
                                 recover = _eny_ai.SpendPercent(5)
                                 ShowMessage(_color & _eny_ai.Label & "</color>は地形効果で<color=#ff0000>" & recover & "</color>のダメージ")
                             End If
                         Case 3
-                            If Globals.Items.GetStat(_win_ai.Tier, CharacterStats3.StatKind.element) = 4 Then
+                            If Globals.Items.GetCreatureStat(_win_ai.Tier, CharacterStats3.StatKind.Strength) = 4 Then
                                 recover = _win_ai.SpendPercent(5)
                                 ShowMessage(_color & _win_ai.Label & "</color>は地形効果で<color=#ff0000>" & recover & "</color>のダメージ")
                             End If
-                            If Globals.Items.GetStat(_eny_ai.Tier, CharacterStats3.StatKind.element) = 4 Then
+                            If Globals.Items.GetCreatureStat(_eny_ai.Tier, CharacterStats3.StatKind.Strength) = 4 Then
                                 recover = _eny_ai.SpendPercent(5)
                                 ShowMessage(_color & _eny_ai.Label & "</color>は地形効果で<color=#ff0000>" & recover & "</color>のダメージ")
                             End If
                         Case 4
-                            If Globals.Items.GetStat(_win_ai.Tier, CharacterStats3.StatKind.element) = 3 Then
+                            If Globals.Items.GetCreatureStat(_win_ai.Tier, CharacterStats3.StatKind.Strength) = 3 Then
                                 recover = _win_ai.SpendPercent(5)
                                 ShowMessage(_color & _win_ai.Label & "</color>は地形効果で<color=#ff0000>" & recover & "</color>のダメージ")
                             End If
-                            If Globals.Items.GetStat(_eny_ai.Tier, CharacterStats3.StatKind.element) = 3 Then
+                            If Globals.Items.GetCreatureStat(_eny_ai.Tier, CharacterStats3.StatKind.Strength) = 3 Then
                                 recover = _eny_ai.SpendPercent(5)
                                 ShowMessage(_color & _eny_ai.Label & "</color>は地形効果で<color=#ff0000>" & recover & "</color>のダメージ")
                             End If
@@ -929,11 +1023,11 @@ Partial Public Class BattleForm2
         ' that 200 by 200 area.
         If action_kazu >= 0 AndAlso action_kazu <= 5 AndAlso _win_ai.GetUnitId(action_kazu) > 0 Then
             '行動記録のインデックスを表す
-            Helpers.DrawAlignedText(g_org, Globals.Items.GetActionDescription(_win_ai.GetUnitId(action_kazu)), New System.Drawing.Font("MS UI Gothic", 12, FontStyle.Bold), r, Color.Lime, StringAlignment.Near, StringAlignment.Near, False)
+            Helpers.DrawAlignedText(g_org, Globals.Items.GetSkillDescription(_win_ai.GetUnitId(action_kazu)), New System.Drawing.Font("MS UI Gothic", 12, FontStyle.Bold), r, Color.Lime, StringAlignment.Near, StringAlignment.Near, False)
         Else
             g_org.DrawImage(Globals.Images.GetImage("闘技場"), 20, tempY, r, GraphicsUnit.Pixel)
             If _spell_but(0).ReadValue() > 0 Then
-                g_org.DrawImage(Globals.Images.GetImage("闘技場" & Globals.Monsters.GetName(CInt(_spell_but(0).ReadValue()))), 20, tempY, r, GraphicsUnit.Pixel)
+                g_org.DrawImage(Globals.Images.GetImage("闘技場" & Globals.Monsters.GetElementName(CInt(_spell_but(0).ReadValue()))), 20, tempY, r, GraphicsUnit.Pixel)
             End If
         End If
     End Sub

@@ -44,6 +44,14 @@ Public Class CachedImage
   End Property
 
 
+  ''' <summary>
+  ''' 画像のサイズを返す
+  ''' </summary>
+  Public Function GetSize() As System.Drawing.Size
+    Return Me.mybmpImage.Size
+  End Function
+
+
   Public Sub New(ByVal imageKey As String, ByRef sourceImage As System.Drawing.Bitmap)
     Me.mybmpImage = sourceImage
     Me.mystrFilename = imageKey

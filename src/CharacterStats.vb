@@ -60,6 +60,18 @@ Public Class CharacterStats
         mWins.WriteValue(CInt(parts(6)))
         mLosses.WriteValue(CInt(parts(7)))
     End Sub
+
+    ' Empties the slot: no owner, phase Stage0 (free) and every value 0, the state New leaves it in.
+    Public Sub Clear()
+        mOwnerId = 0
+        mPhase = Phase2.Stage0
+        mAttack = 0
+        mDefense = 0
+        mSpeed = 0
+        mStamina = 0
+        mWins.WriteValue(0L)
+        mLosses.WriteValue(0L)
+    End Sub
     Public Function GetStat(ByVal kind As StatKind) As Integer
         Dim result As Integer
 

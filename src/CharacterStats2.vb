@@ -471,7 +471,7 @@ Public Class CharacterStats2
         Dim completed As Boolean = False
         Dim found(3) As Boolean
         ' 48 time units make one day; only actions whose time falls on the current day count.
-        Dim day As Integer = Globals.Trophies.CurrentTime \ 48
+        Dim day As Integer = Globals.Trophies.TurnIndex \ 48
         For Each rec As GridRecord In Me._actions
             With rec
                 If .Value4 = 0 Then

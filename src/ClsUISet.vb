@@ -44,10 +44,10 @@ Partial Public Class TrainingDialog
         For Index = 0 To strTerm.Length - 1
             ' The handlers read the sender's Tag as its index, so each button's index must equal
             ' its array position.
-            mlblTerm(Index) = New GraphicalButton(New Point(50, 80 + Index * 35), New Size(100, 25), GraphicalButton.ButtonMode.RadioButton, Index)
+            mlblTerm(Index) = New GraphicalButton(New Point(50, 80 + Index * 35), New Size(100, 25), GraphicalButton.ButtonMode.Toggle, Index)
             With mlblTerm(Index)
                 .FontSize = 14
-                .SetCaption(DisplayPicture.Image, Globals.Images.BitmapStock("check"), strTerm(Index), False, True)
+                .SetCaption(DisplayPicture.Image, Globals.Images.GetImage("check"), strTerm(Index), False, True)
                 .Visible = True
                 .Enabled = True
                 AddHandler mlblTerm(Index).Changed, AddressOf Event_SelectTermClick
@@ -63,10 +63,10 @@ Partial Public Class TrainingDialog
         Dim strKind() As String = {"通常訓練", "体力限界突破", "攻撃限界突破", "命中限界突破", "防御限界突破", "回避限界突破", "魔攻限界突破", "魔防限界突破", "敏捷限界突破"}
         DrawCaption("訓練内容", 170, 50, 100, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         For Index = 0 To strKind.Length - 1
-            mlblKind(Index) = New GraphicalButton(New Point(170, 80 + Index * 35), New Size(120, 25), GraphicalButton.ButtonMode.RadioButton, Index)
+            mlblKind(Index) = New GraphicalButton(New Point(170, 80 + Index * 35), New Size(120, 25), GraphicalButton.ButtonMode.Toggle, Index)
             With mlblKind(Index)
                 .FontSize = 14
-                .SetCaption(DisplayPicture.Image, Globals.Images.BitmapStock("check"), strKind(Index), False, True)
+                .SetCaption(DisplayPicture.Image, Globals.Images.GetImage("check"), strKind(Index), False, True)
                 .Visible = True
                 .Enabled = True
                 AddHandler mlblKind(Index).Changed, AddressOf Event_SelectKindClick
@@ -80,10 +80,10 @@ Partial Public Class TrainingDialog
         Dim strRest() As String = {"休みなし", "80％", "60％", "40％", "20％"}
         DrawCaption("休息設定", 330, 50, 100, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         For Index = 0 To strRest.Length - 1
-            mlblRest(Index) = New GraphicalButton(New Point(330, 80 + Index * 35), New Size(120, 25), GraphicalButton.ButtonMode.RadioButton, Index)
+            mlblRest(Index) = New GraphicalButton(New Point(330, 80 + Index * 35), New Size(120, 25), GraphicalButton.ButtonMode.Toggle, Index)
             With mlblRest(Index)
                 .FontSize = 14
-                .SetCaption(DisplayPicture.Image, Globals.Images.BitmapStock("check"), strRest(Index), False, True)
+                .SetCaption(DisplayPicture.Image, Globals.Images.GetImage("check"), strRest(Index), False, True)
                 .Visible = True
                 .Enabled = True
                 AddHandler mlblRest(Index).Changed, AddressOf Event_SelectRestClick
@@ -95,15 +95,15 @@ Partial Public Class TrainingDialog
 
         '大会
         DrawCaption("大会スケジュール", 450, 300, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
-        DrawCaption(Globals.Trophies.TournamentSchedule(mTermNo, False), 450, 320, 350, 400, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+        DrawCaption(Globals.Trophies.BuildTournamentSchedule(mTermNo, False), 450, 320, 350, 400, Color.White, StringAlignment.Near, StringAlignment.Near, True)
 
         'モンスター情報
         Dim strStatus() As String = {"体力", "攻撃", "防御", "命中", "回避", "魔攻", "魔防", "敏捷"}
         DrawCaption("モンスター情報", 450, 50, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
-        DrawCaption("成長 " + Globals.Items.LevelName(TermID, 2), 450, 70, 200, 20, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+        DrawCaption("成長 " + Globals.Items.GetPetInfo(TermID, 2), 450, 70, 200, 20, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         ' Loop index 1 to 8 picks strStatus(0 to 7), and Train is queried with the 1-based value.
         For intIndex = 1 To 8
-            DrawCaption(strStatus(intIndex - 1) + " " + Globals.Items.Train(TermID, intIndex), 450, 70 + intIndex * 20, 250, 20, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+            DrawCaption(strStatus(intIndex - 1) + " " + Globals.Items.GetStatDisplay(TermID, intIndex), 450, 70 + intIndex * 20, 250, 20, Color.White, StringAlignment.Near, StringAlignment.Near, True)
         Next
 
 
@@ -112,6 +112,19 @@ Partial Public Class TrainingDialog
     End Sub
 
 
+    Private Sub Event_SelectTermClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+        Dim pic As PictureBox = CType(sender, PictureBox)
+        Dim i As Integer = CType(pic.Tag, Integer)
+        If i = mTermCount Then
+            mlblTerm(i).ShowPressedImage = True
+            Exit Sub
+        End If
+        mlblTerm(mTermCount).ShowPressedImage = False
+        mlblTerm(i).ShowPressedImage = True
+
+        mTermCount = i
+
+    End Sub
     Private Sub Event_SelectKindClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
         Dim pic As PictureBox = CType(sender, PictureBox)
         Dim i As Integer = CType(pic.Tag, Integer)
@@ -153,7 +166,7 @@ Partial Public Class TrainingDialog
         End If
 
         ' Kind and rest go out as raw button indices; for example, rest index 3 is 40%.
-        Globals.Items.TrainingSet(mTermNo, CharacterStats.Phase2.TrainingNoMonster, mMonster, TermNo, mKindNo, mRestCount)
+        Globals.Items.SetSlotAssignment(mTermNo, CharacterStats.Phase2.Stage4, mMonster, TermNo, mKindNo, mRestCount)
     End Sub
 End Class
 
@@ -177,8 +190,8 @@ Public Class ItemEquipDialog
         cList = New GridControl(New Point(50, 50), DisplayPicture.Image, False)
         cList.ReadOnly = False
         cList.VisibleRows = 21
-        cList.SetScrollImage(Globals.Images.BitmapStock("スクロール"))
-        cList.LoadData(Globals.Table.Resource("アイテム装備"), col)
+        cList.SetScrollImage(Globals.Images.GetImage("スクロール"))
+        cList.LoadData(Globals.Table.GetHeadersNamed("アイテム装備"), col)
         cList.Enabled = True
         cList.Visible = True
 
@@ -230,7 +243,7 @@ Public Class ItemEquipDialog
     End Sub
 
     Private Sub Event_OK() Handles MyBase.Confirmed
-        Globals.Items.MonsterOrder(mMonsterNo, mProduceID, mOrderID)
+        Globals.Items.SetPetNumeric(mMonsterNo, mProduceID, mOrderID)
     End Sub
 End Class
 '-----------------------------------
@@ -252,8 +265,8 @@ Partial Public Class SkillListDialog
         cList = New GridControl(New Point(50, 50), DisplayPicture.Image, False)
         cList.ReadOnly = False
         cList.VisibleRows = 21
-        cList.SetScrollImage(Globals.Images.BitmapStock("スクロール"))
-        cList.LoadData(Globals.Table.Resource("技表示"), Globals.Items.WazaList(MonsterNo))
+        cList.SetScrollImage(Globals.Images.GetImage("スクロール"))
+        cList.LoadData(Globals.Table.GetHeadersNamed("技表示"), Globals.Items.BuildEntryRows(MonsterNo))
         cList.Enabled = True
         cList.Visible = True
 
@@ -263,7 +276,7 @@ Partial Public Class SkillListDialog
     Private Sub Event_cListItemHover(ByVal Index As Integer, ByVal SubIndex As Integer) Handles cList.MouseRowChanged
         Dim WazaID As Integer = CType(cList.GetCellText(Index, "ID"), Integer)
         DrawCaption("技の効果", 50, 300, 250, 20, Color.White, StringAlignment.Near, StringAlignment.Near, True)
-        DrawCaption(Globals.Items.WazaString(WazaID), 50, 320, 250, 150, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+        DrawCaption(Globals.Items.GetSkillDescription(WazaID), 50, 320, 250, 150, Color.White, StringAlignment.Near, StringAlignment.Near, True)
         DisplayPicture.Refresh()
     End Sub
 
@@ -299,9 +312,9 @@ Public Class SkillForgetDialog
         cList = New GridControl(New Point(50, 50), DisplayPicture.Image, False)
         cList.ReadOnly = False
         cList.VisibleRows = 21
-        cList.SetScrollImage(Globals.Images.BitmapStock("スクロール"))
+        cList.SetScrollImage(Globals.Images.GetImage("スクロール"))
         ' str1 is passed to WazaList to build the candidate rows.
-        cList.LoadData(Globals.Table.Resource("技選択"), Globals.Items.WazaList(MonsterNo, str1))
+        cList.LoadData(Globals.Table.GetHeadersNamed("技選択"), Globals.Items.BuildEntryRows(MonsterNo, str1))
         cList.Enabled = True
         cList.Visible = True
 
@@ -317,7 +330,7 @@ Public Class SkillForgetDialog
         DrawCaption("技の効果", 50, 300, 250, 20, Color.White, StringAlignment.Near, StringAlignment.Near, True)
 
 
-        DrawCaption(Globals.Items.WazaString(WazaID), 50, 320, 250, 150, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+        DrawCaption(Globals.Items.GetSkillDescription(WazaID), 50, 320, 250, 150, Color.White, StringAlignment.Near, StringAlignment.Near, True)
         DisplayPicture.Refresh()
 
     End Sub

@@ -313,4 +313,14 @@ Public Class ConfigRecord
     End Property
 #End Region
 
+    ''' <summary>
+    ''' Writes Id, Value1 to Value18 and Label joined by semicolons, the form New(text) reads back.
+    ''' </summary>
+    Public Function Serialize() As String
+        Dim fields() As String = {CStr(_id), CStr(_value1), CStr(_value2), CStr(_value3), CStr(_value4), CStr(_value5), CStr(_value6), _
+                                  CStr(_value7), CStr(_value8), CStr(_value9), CStr(_value10), CStr(_value11), CStr(_value12), _
+                                  CStr(_value13), CStr(_value14), CStr(_value15), CStr(_value16), CStr(_value17), CStr(_value18), _label}
+        Return String.Join(";", fields)
+    End Function
+
 End Class

@@ -12,8 +12,8 @@ Partial Public Class CoreAnalysisForm
         With Me.cList
             .[ReadOnly] = False
             .VisibleRows = 21
-            .SetScrollImage(Globals.Images.imgListDef("スクロール"))
-            .LoadData(Globals.Table.prgetCollection("コア"), list)
+            .SetScrollImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.GetHeadersNamed("コア"), list)
             .Enabled = True
             .Visible = True
         End With
@@ -39,7 +39,7 @@ Partial Public Class CoreAnalysisForm
     ''' </summary>
     Private Sub coreList(ByVal n As Integer, ByVal t As Integer) Handles cList.MouseRowChanged
         Dim id As Integer = Me.cList.GetCellText(n, "ID")
-        Dim s As Integer = Globals.Monsters.getCoreStatus(id, CoreData.CoreAttribute.Rank)
+        Dim s As Integer = Globals.Monsters.GetFacilityValue(id, CoreData.CoreAttribute.Rank)
 
         ' Rank 1 cores cannot be sold. This matches coreSelect, which enables selling only for
         ' rank above 1.
@@ -52,19 +52,26 @@ Partial Public Class CoreAnalysisForm
         Dim sellP As Integer = s ^ 2 * 1000
         Me.DrawCaption(sellP & "で売却できます ", 600, 50, 200, 100, Color.White, StringAlignment.Near, StringAlignment.Center, True)
     End Sub
+    ''' <summary>
+    ''' Erases the sale-price caption that coreList draws when the mouse leaves the list.
+    ''' </summary>
+    Private Sub ListLeave()
+        Me.CopyBackground(600, 50, 200, 100)
+        Me.DisplayPicture.Refresh()
+    End Sub
     Private Sub coreSelect(ByVal n As Integer, ByVal t As Integer) Handles cList.SelectRow
         If Me.cList.IsRowChecked(n) = True Then
             Me.selsctCore = Me.cList.GetCellText(n, "ID")
 
             ' OK is enabled only when the tickets for this core's rank are enough. coreD later
             ' spends that same rank and count.
-            If Globals.Trophies.HasEnoughTickets(Globals.Monsters.getCoreStatus(Me.selsctCore, CoreData.CoreAttribute.Rank), 1) = True Then
+            If Globals.Trophies.HasEnoughTickets(Globals.Monsters.GetFacilityValue(Me.selsctCore, CoreData.CoreAttribute.Rank), 1) = True Then
                 Me.OkButtonEnabled = True
             Else
                 Me.OkButtonEnabled = False
             End If
 
-            If Globals.Monsters.getCoreStatus(Me.selsctCore, CoreData.CoreAttribute.Rank) > 1 Then
+            If Globals.Monsters.GetFacilityValue(Me.selsctCore, CoreData.CoreAttribute.Rank) > 1 Then
                 Me.cSell.Interactive = True
             Else
                 Me.cSell.Interactive = False
@@ -77,20 +84,20 @@ Partial Public Class CoreAnalysisForm
         End If
     End Sub
     Private Sub coreD() Handles MyBase.Confirmed
-        Globals.Monsters.coreAnalyzed(Me.selsctCore)
-        Globals.Trophies.AdjustTicket(Globals.Monsters.getCoreStatus(Me.selsctCore, CoreData.CoreAttribute.Rank), 1)
+        Globals.Monsters.EnableFacility(Me.selsctCore)
+        Globals.Trophies.AdjustTicket(Globals.Monsters.GetFacilityValue(Me.selsctCore, CoreData.CoreAttribute.Rank), 1)
         Dim id As Integer = Globals.Effects("messageform")
         Dim ib As New Bitmap(480, 320)
         Dim g As Graphics = Graphics.FromImage(ib)
         ' Values 1 to 5 pick a prepared background image. Any other value builds a dimmed copy of
         ' this screen with a gold border.
         If id < 1 OrElse id > 5 Then
-            Dim b As Bitmap = ImageHelper.prDrawNothing(Me.DisplayPicture)
+            Dim b As Bitmap = Helpers.CaptureControl(Me.DisplayPicture)
             Helpers.OverlayColorMatrix(b, ib, New Point(160, 137), New Size(480, 320), Color.Black, 50)
             Helpers.DrawBorder(g, ib.Width, ib.Height, 1, Color.Gold)
             b.Dispose()
         Else
-            g.DrawImage(Globals.Images.imgListDef("メッセージ画面" & id), 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
+            g.DrawImage(Globals.Images.GetImage("メッセージ画面" & id), 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
         End If
         g.Dispose()
 
@@ -100,7 +107,7 @@ Partial Public Class CoreAnalysisForm
         Dim lp As New Point(160 + lo.X, 137 + lo.Y)
 
         Dim f As New MessageForm(lp, ib, "はい", "いいえ")
-        f.ShowMessage("コアの解析が終わりました", 40, Globals.Monsters.getCoreInfo(Me.selsctCore, 0), Globals.Monsters.getCoreInfo(Me.selsctCore, 1), "結果は情報のコアの一覧でも見ることができます")
+        f.ShowMessage("コアの解析が終わりました", 40, Globals.Monsters.GetFacilityDescription(Me.selsctCore, 0), Globals.Monsters.GetFacilityDescription(Me.selsctCore, 1), "結果は情報のコアの一覧でも見ることができます")
         f.ShowDialog()
         ' ShowDialog does not dispose the form, so it is disposed here once the modal call
         ' returns.
@@ -113,17 +120,17 @@ Partial Public Class CoreAnalysisForm
         Dim ib As New Bitmap(480, 320)
         Dim g As Graphics = Graphics.FromImage(ib)
         If id < 1 OrElse id > 5 Then
-            Dim b As Bitmap = ImageHelper.prDrawNothing(Me.DisplayPicture)
+            Dim b As Bitmap = Helpers.CaptureControl(Me.DisplayPicture)
             Helpers.OverlayColorMatrix(b, ib, New Point(160, 137), New Size(480, 320), Color.Black, 50)
             Helpers.DrawBorder(g, ib.Width, ib.Height, 1, Color.Gold)
             b.Dispose()
         Else
-            g.DrawImage(Globals.Images.imgListDef("メッセージ画面" & id), 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
+            g.DrawImage(Globals.Images.GetImage("メッセージ画面" & id), 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
         End If
         g.Dispose()
 
         Dim lo As Point = Me.DisplayPicture.PointToScreen(Me.DisplayPicture.Bounds.Location)
-        Dim s As Integer = Globals.Monsters.getCoreStatus(Me.selsctCore, CoreData.CoreAttribute.Rank)
+        Dim s As Integer = Globals.Monsters.GetFacilityValue(Me.selsctCore, CoreData.CoreAttribute.Rank)
         Dim sellP As Integer = s ^ 2 * 1000
         Dim lp As New Point(160 + lo.X, 137 + lo.Y)
 

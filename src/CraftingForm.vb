@@ -58,7 +58,7 @@ Partial Public Class CraftingForm
         ' caller calls Refresh.
         Using g As Graphics = Graphics.FromImage(Me.slotBoxes(index).Image)
             '作成枠を描画
-            g.DrawImage(Globals.Images.oo("作成"), 0, 0, New Rectangle(0, 0, 200, 100), GraphicsUnit.Pixel)
+            g.DrawImage(Globals.Images.GetImage("作成"), 0, 0, New Rectangle(0, 0, 200, 100), GraphicsUnit.Pixel)
 
             '作成場所の番号を描画
             Helpers.DrawAlignedText(g, CStr(index + 1), numberFont, New RectangleF(35, 15, 30, 23), Color.Black, StringAlignment.Far, StringAlignment.Center, False)
@@ -70,11 +70,11 @@ Partial Public Class CraftingForm
                 Helpers.DrawAlignedText(g, Globals.Monsters.GetCompanionName(Me.slotMaterials(index)), nameFont, New RectangleF(0, 45, 200, 26), Color.White, StringAlignment.Center, StringAlignment.Center, False)
 
                 '作成枠にあるマテリアルを種類別に保管
-                Dim coreFactor As Integer = Globals.Monsters.GetCompanionValue(Me.slotMaterials(index), ItemState.StatKind.CoreFactor)
-                Dim coreSlots As Integer = Globals.Monsters.GetCompanionValue(Me.slotMaterials(index), ItemState.StatKind.CoreSlots)
-                Dim powerFactor As Integer = Globals.Monsters.GetCompanionValue(Me.slotMaterials(index), ItemState.StatKind.PowerFactor)
-                Dim powerSlots As Integer = Globals.Monsters.GetCompanionValue(Me.slotMaterials(index), ItemState.StatKind.PowerSlots)
-                Dim level As Integer = Globals.Monsters.GetCompanionValue(Me.slotMaterials(index), ItemState.StatKind.Level)
+                Dim coreFactor As Integer = Globals.Monsters.GetCompanionValue(Me.slotMaterials(index), ItemState.StatKind.Weight)
+                Dim coreSlots As Integer = Globals.Monsters.GetCompanionValue(Me.slotMaterials(index), ItemState.StatKind.Attack)
+                Dim powerFactor As Integer = Globals.Monsters.GetCompanionValue(Me.slotMaterials(index), ItemState.StatKind.Defense)
+                Dim powerSlots As Integer = Globals.Monsters.GetCompanionValue(Me.slotMaterials(index), ItemState.StatKind.Magic)
+                Dim level As Integer = Globals.Monsters.GetCompanionValue(Me.slotMaterials(index), ItemState.StatKind.Health)
 
                 'レシピ属性が未設定ではない場合、レシピの属性に応じた文字列を作成
                 If Me.slotRecipes(index) <> -1 Then
@@ -94,20 +94,20 @@ Partial Public Class CraftingForm
                     End Select
 
                     'レシピ属性を描画
-                    g.DrawImage(Globals.Images.oo(recipeImage), 93, 24, New Rectangle(0, 0, 37, 11), GraphicsUnit.Pixel)
+                    g.DrawImage(Globals.Images.GetImage(recipeImage), 93, 24, New Rectangle(0, 0, 37, 11), GraphicsUnit.Pixel)
                 End If
 
                 '核数20以上から核枠インデックスの因子を描画
                 If level >= 20 Then
                     ' The first core factor icon needs level 20 or more; unlike the power row, a
                     ' zero factor is still drawn.
-                    g.DrawImage(Globals.Images.oo("因子" & CStr(coreFactor)), 25, 73, New Rectangle(0, 0, 20, 25), GraphicsUnit.Pixel)
+                    g.DrawImage(Globals.Images.GetImage("因子" & CStr(coreFactor)), 25, 73, New Rectangle(0, 0, 20, 25), GraphicsUnit.Pixel)
                     '40以上から核枠拡張
                     If level >= 40 AndAlso coreSlots >= 2 Then
                         ' Extra icons step 20 px to the right, so coreSlots = 3 draws at x = 45
                         ' and x = 65 after the first at x = 25.
                         For i As Integer = 2 To coreSlots
-                            g.DrawImage(Globals.Images.oo("因子" & CStr(coreFactor)), 25 + (i - 1) * 20, 73, New Rectangle(0, 0, 20, 25), GraphicsUnit.Pixel)
+                            g.DrawImage(Globals.Images.GetImage("因子" & CStr(coreFactor)), 25 + (i - 1) * 20, 73, New Rectangle(0, 0, 20, 25), GraphicsUnit.Pixel)
                         Next
                     End If
                 End If
@@ -115,12 +115,12 @@ Partial Public Class CraftingForm
                 '60以上から力枠描画
                 If level >= 60 AndAlso powerFactor > 0 Then
                     ' The power row starts at x = 135 and draws only when powerFactor is above 0.
-                    g.DrawImage(Globals.Images.oo("因子" & CStr(powerFactor)), 135, 73, New Rectangle(0, 0, 20, 25), GraphicsUnit.Pixel)
+                    g.DrawImage(Globals.Images.GetImage("因子" & CStr(powerFactor)), 135, 73, New Rectangle(0, 0, 20, 25), GraphicsUnit.Pixel)
                     '80以上から力枠拡張
                     If level >= 80 AndAlso powerSlots >= 2 AndAlso powerFactor > 0 Then
                         For i As Integer = 2 To powerSlots
                             ' For example, powerSlots = 3 adds icons at x = 155 and x = 175.
-                            g.DrawImage(Globals.Images.oo("因子" & CStr(powerFactor)), 135 + (i - 1) * 20, 73, New Rectangle(0, 0, 20, 25), GraphicsUnit.Pixel)
+                            g.DrawImage(Globals.Images.GetImage("因子" & CStr(powerFactor)), 135 + (i - 1) * 20, 73, New Rectangle(0, 0, 20, 25), GraphicsUnit.Pixel)
                         Next
                     End If
                 End If
@@ -128,7 +128,7 @@ Partial Public Class CraftingForm
                 Dim elementImage As String = ""
                 ' Attribute values 0 to 4 map to the five element images; compare the recipe
                 ' codes, where 5 means free.
-                Select Case Globals.Monsters.GetCompanionValue(Me.slotMaterials(index), ItemState.StatKind.Attribute)
+                Select Case Globals.Monsters.GetCompanionValue(Me.slotMaterials(index), ItemState.StatKind.Cost)
                     Case 0
                         elementImage = "無のマテリアル"
                     Case 1
@@ -140,7 +140,7 @@ Partial Public Class CraftingForm
                     Case 4
                         elementImage = "土のマテリアル"
                 End Select
-                g.DrawImage(Globals.Images.oo(elementImage), 150, 2, New Rectangle(0, 0, 40, 40), GraphicsUnit.Pixel)
+                g.DrawImage(Globals.Images.GetImage(elementImage), 150, 2, New Rectangle(0, 0, 40, 40), GraphicsUnit.Pixel)
 
             Else
                 'レシピだけ入っている場合
@@ -159,7 +159,7 @@ Partial Public Class CraftingForm
                         Case 5
                             recipeImage = "レシピ自由"
                     End Select
-                    g.DrawImage(Globals.Images.oo(recipeImage), 93, 24, New Rectangle(0, 0, 37, 11), GraphicsUnit.Pixel)
+                    g.DrawImage(Globals.Images.GetImage(recipeImage), 93, 24, New Rectangle(0, 0, 37, 11), GraphicsUnit.Pixel)
                 End If
             End If
         End Using
@@ -175,7 +175,7 @@ Partial Public Class CraftingForm
         Me.OkButtonEnabled = False
         Me.coreId = selectedCoreId
         '選択したコアの属性IDを取得
-        Me.coreElement = Globals.Monsters.GetFacilityValue(selectedCoreId, CoreData.CoreAttribute.Element)
+        Me.coreElement = Globals.Monsters.GetFacilityValue(selectedCoreId, CoreData.CoreAttribute.Grade)
 
         'レシピ表示ボタン初期化
         Me.cGuide = New GraphicalLabelControl(New Point(Me.Size.Width - 100, Me.Size.Height - 70), New Size(80, 25))
@@ -189,7 +189,7 @@ Partial Public Class CraftingForm
 
         '作成枠作成
         '核の数からマテリアルの数を計算
-        Dim m As Integer = Globals.Monsters.GetFacilityValue(selectedCoreId, CoreData.CoreAttribute.CoreCount)
+        Dim m As Integer = Globals.Monsters.GetFacilityValue(selectedCoreId, CoreData.CoreAttribute.Rank)
         ' Two slots per core, plus two more at exactly 5 cores: 4 cores give 8 slots and 5 cores
         ' give 5 * 2 + 2 = 12. The slot arrays hold only 12 entries, so the result must stay at or
         ' below 12.
@@ -229,7 +229,7 @@ Partial Public Class CraftingForm
             ' The base frame is drawn 3 px outside the box, 206 x 106. Slot_MouseEnter and
             ' Slot_MouseLeave redraw this same rectangle, so the three formulas must stay the
             ' same.
-            Me.DrawOverlay(Globals.Images.oo("作成枠base"), Me.slotBoxes(i).Left - 3, Me.slotBoxes(i).Top - 3, 0, 0, 101 * 2 + 4, 106, False)
+            Me.DrawOverlay(Globals.Images.GetImage("作成枠base"), Me.slotBoxes(i).Left - 3, Me.slotBoxes(i).Top - 3, 0, 0, 101 * 2 + 4, 106, False)
 
             Me.DisplayPicture.Controls.Add(Me.slotBoxes(i))
 
@@ -240,8 +240,8 @@ Partial Public Class CraftingForm
             Me.slotBoxes(i).Refresh()
         Next i
 
-        Me.DrawOverlay(Globals.Images.oo("因子一覧"), 30, 500, 0, 0, 180 * 2, 60, False)
-        Me.DrawOverlay(Globals.Images.oo("レシピ一覧"), 390, 500, 0, 0, 150 * 2, 60, False)
+        Me.DrawOverlay(Globals.Images.GetImage("因子一覧"), 30, 500, 0, 0, 180 * 2, 60, False)
+        Me.DrawOverlay(Globals.Images.GetImage("レシピ一覧"), 390, 500, 0, 0, 150 * 2, 60, False)
 
         ' A core's description is shown only when the core is enabled; otherwise only the
         ' unappraised caption is drawn.
@@ -275,7 +275,7 @@ Partial Public Class CraftingForm
                 If j < Me.slotCount Then
 
                     '属性が合っている場合、点数を加算
-                    If Globals.Monsters.GetCompanionValue(Me.slotMaterials(j), ItemState.StatKind.Attribute) = Globals.Monsters.GetCompatibilityValue(elementID, j) Then
+                    If Globals.Monsters.GetCompanionValue(Me.slotMaterials(j), ItemState.StatKind.Cost) = Globals.Monsters.GetCompatibilityValue(elementID, j) Then
                         tmp(i) += 10
                     ElseIf Globals.Monsters.GetCompatibilityValue(elementID, j) <> 5 Then
                         ' Compatibility value 5 is the free recipe: a mismatch there costs
@@ -305,7 +305,7 @@ Partial Public Class CraftingForm
 
         'モンスター作成
         If bestid <> 0 Then
-            Dim zname As String = Globals.Items.bwe(bestid)
+            Dim zname As String = Globals.Items.GetCreatureName(bestid)
             ' Values 1 to 5 pick a message frame image. Any other value uses a dimmed snapshot of
             ' the screen with a gold border.
             Dim zvalue As Integer = CInt(Globals.Effects.Item("messageform"))
@@ -317,7 +317,7 @@ Partial Public Class CraftingForm
 
             'リザルト枠生成
             If zvalue < 1 OrElse zvalue > 5 Then
-                zimage = ImageHelper.vm(Me.DisplayPicture)
+                zimage = Helpers.CaptureControl(Me.DisplayPicture)
                 ' The snapshot uses the same (160, 137) offset and 480 x 320 size as the name
                 ' dialog below, so the backdrop matches the area the dialog covers.
                 Helpers.OverlayColorMatrix(zimage, zbit, New Point(160, 137), New Size(480, 320), Color.Black, 50)
@@ -325,11 +325,11 @@ Partial Public Class CraftingForm
                 zimage.Dispose()
             Else
                 'メッセージ枠生成
-                zg.DrawImage(Globals.Images.oo("メッセージ画面" & zvalue), 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
+                zg.DrawImage(Globals.Images.GetImage("メッセージ画面" & zvalue), 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
             End If
 
             '作成されたモンスターの画像を生成
-            zg.DrawImage(Globals.Images.oo(zname), 50, 80, New Rectangle(0, 0, Globals.Images.oq(zname).Width, Globals.Images.oq(zname).Height), GraphicsUnit.Pixel)
+            zg.DrawImage(Globals.Images.GetImage(zname), 50, 80, New Rectangle(0, 0, Globals.Images.GetImageSize(zname).Width, Globals.Images.GetImageSize(zname).Height), GraphicsUnit.Pixel)
             zg.Dispose()
 
             'モンスターの名前を入力
@@ -353,9 +353,9 @@ Partial Public Class CraftingForm
                 ' it is freed only after the loop.
                 form.Dispose()
 
-                If Globals.Items.btr(name) = False Then
+                If Globals.Items.HasPetNamed(name) = False Then
                     flag = False
-                    ConfirmDialog.bhk(Me.DisplayPicture, name & "はすでに使われています", "", "", 50)
+                    ConfirmDialog.ShowMessage(Me.DisplayPicture, name & "はすでに使われています", "", "", 50)
                 Else
                     flag = True
                 End If
@@ -365,17 +365,44 @@ Partial Public Class CraftingForm
             zbit.Dispose()
 
             '作成
-            Me.createdMonsterId = Globals.Items.bww(Me.coreId, bestid, name, True)
-            Globals.Items.bwb(bestid) '保管に加える
+            Me.createdMonsterId = Globals.Items.CreateCompanion(Me.coreId, bestid, name, True)
+            Globals.Items.ResetCreature(bestid) '保管に加える
 
             '保存したプロットをセット
-            Dim aggr As Integer = Globals.Monsters.MapRequirementToTier(Globals.Monsters.GetFacilityValue(Me.coreId, CoreData.CoreAttribute.CoreCount))
+            Dim aggr As Integer = Globals.Monsters.MapRequirementToTier(Globals.Monsters.GetFacilityValue(Me.coreId, CoreData.CoreAttribute.Rank))
             ' A tier of 0 or less gives no ticket; a positive tier is used directly as the ticket
             ' colour.
             If aggr > 0 Then
                 Globals.Trophies.AdjustTicket(CType(aggr, GameSession.TicketColor), 1)
             End If
         End If
+    End Sub
+
+    'レシピ表示
+    ''' <summary>
+    ''' Lists the obtained recipes that this core can make (its element, up to rank × 4), and marks
+    ''' each slot with the material attribute the chosen recipe asks for (0 to 4, 5 = free), the
+    ''' same values CreateMonster scores against.
+    ''' </summary>
+    Private Sub Guide_LeftClicked()
+        Dim coreRank As Integer = Globals.Monsters.GetFacilityValue(Me.coreId, CoreData.CoreAttribute.Rank)
+        Dim recipes As ArrayList = Globals.Items.GetLevelUpMoves(Me.coreElement, coreRank)
+
+        If recipes.Count = 0 Then
+            ConfirmDialog.ShowMessage(Me.DisplayPicture, "このコアで作れるレシピがありません", "", "", 50)
+            Exit Sub
+        End If
+
+        Dim selector As New MonsterSelectForm(Me.Location, Me.Size, recipes, "選択")
+        If selector.ShowDialog() = DialogResult.OK Then
+            Dim species As Integer = selector.GetSelectedMonsterId()
+            For i As Integer = 0 To Me.slotCount - 1
+                Me.slotRecipes(i) = Globals.Monsters.GetCompatibilityValue(species, i)
+                Me.DrawSlot(i)
+                Me.slotBoxes(i).Refresh()
+            Next
+        End If
+        selector.Dispose()
     End Sub
 
     '全ての作成枠にマテリアルが入っている場合のみ作成可能にする
@@ -395,13 +422,13 @@ Partial Public Class CraftingForm
         Dim slot As Integer = CType(CType(sender, PictureBox).Tag, Integer)
         ' The highlight position repeats the constructor's layout formula and must match it, or
         ' the frame drifts off the slot.
-        Me.DrawOverlay(Globals.Images.oo("作成枠over"), 10 + (slot \ 4) * 210 - 3, 50 + (slot Mod 4) * 110 - 3, 0, 0, 101 * 2 + 4, 106, False)
+        Me.DrawOverlay(Globals.Images.GetImage("作成枠over"), 10 + (slot \ 4) * 210 - 3, 50 + (slot Mod 4) * 110 - 3, 0, 0, 101 * 2 + 4, 106, False)
         Me.DisplayPicture.Refresh()
     End Sub
 
     Private Sub Slot_MouseLeave(ByVal sender As Object, ByVal e As EventArgs)
         Dim slot As Integer = CType(CType(sender, PictureBox).Tag, Integer)
-        Me.DrawOverlay(Globals.Images.oo("作成枠base"), 10 + (slot \ 4) * 210 - 3, 50 + (slot Mod 4) * 110 - 3, 0, 0, 101 * 2 + 4, 106, False)
+        Me.DrawOverlay(Globals.Images.GetImage("作成枠base"), 10 + (slot \ 4) * 210 - 3, 50 + (slot Mod 4) * 110 - 3, 0, 0, 101 * 2 + 4, 106, False)
         Me.DisplayPicture.Refresh()
     End Sub
 
@@ -463,7 +490,7 @@ Partial Public Class CraftingForm
                 '全ての作成枠が埋まっているか確認
                 Me.UpdateCreateEnabled()
             Else
-                ConfirmDialog.bhk(Me.DisplayPicture, "使用できるマテリアルがありません", "", "", 50)
+                ConfirmDialog.ShowMessage(Me.DisplayPicture, "使用できるマテリアルがありません", "", "", 50)
             End If
 
         ElseIf e.Button = Windows.Forms.MouseButtons.Right Then

@@ -8,7 +8,7 @@ Partial Public Class CreatureRoster
         Dim rows As New ArrayList
         Dim ownedValue As Integer
         Dim ownedId As Integer
-        weaponType = GetCreatureStat(GetPlayerCategoryValue(playerId, CharacterStats2.StatusField.Partner), CharacterStats3.StatKind.WeaponType)
+        weaponType = GetCreatureStat(GetPlayerCategoryValue(playerId, CharacterStats2.StatusField.Rarity), CharacterStats3.StatKind.Stamina)
         Dim canCreate As Boolean
         Dim accuracy As Integer
         Dim slot As Integer
@@ -16,8 +16,8 @@ Partial Public Class CreatureRoster
         Dim maxLevel As Integer
         ' maxLevel comes from the facility's level and category. Definitions with a higher Value8
         ' are hidden here and in the extended list.
-        maxLevel = Globals.Trophies.blq(Globals.Trophies.blj(facilityId, SessionData.ActionType.Level), Globals.Trophies.blf(Globals.Trophies.blj(facilityId, SessionData.ActionType.Workshop), MaterialInfo.Element.Category))
-        facilityType = Globals.Trophies.blf(Globals.Trophies.blj(facilityId, SessionData.ActionType.Workshop), MaterialInfo.Element.Category)
+        maxLevel = Globals.Trophies.CountFacilitySlots(Globals.Trophies.GetFacilityStat(facilityId, SessionData.ActionType.Physical), Globals.Trophies.GetMaterialStat(Globals.Trophies.GetFacilityStat(facilityId, SessionData.ActionType.Combat), MaterialInfo.Element.Fire))
+        facilityType = Globals.Trophies.GetMaterialStat(Globals.Trophies.GetFacilityStat(facilityId, SessionData.ActionType.Combat), MaterialInfo.Element.Fire)
         For Each definition As EnergyRecord In SkillDefinitions
             With definition
             If .IsFull = True AndAlso .Value8 <= maxLevel AndAlso IsSlotUnlocked(playerId, .Value5) = True Then '作成可能なら
@@ -56,7 +56,7 @@ Partial Public Class CreatureRoster
                             row.SetText(7, GetBodyPartName(.Value5))
                             ComputeAccuracy(playerId, .Id, accuracy)
                             row.SetText(8, accuracy)
-                            row.SetText(9, GetSkillLevelValue(.Id, TrainingProgress.ProgressKind.Craft))
+                            row.SetText(9, GetSkillLevelValue(.Id, TrainingProgress.ProgressKind.Tier))
                             row.SetText(10, .Id)
                             rows.Add(row)
                             row = Nothing
@@ -87,9 +87,9 @@ Partial Public Class CreatureRoster
         Dim category As Integer
         Dim maxLevel As Integer
 
-        maxLevel = Globals.Trophies.blq(Globals.Trophies.blj(facilityId, SessionData.ActionType.Level), Globals.Trophies.blf(Globals.Trophies.blj(facilityId, SessionData.ActionType.Workshop), MaterialInfo.Element.Category))
-        weaponType = GetCreatureStat(GetPlayerCategoryValue(playerId, CharacterStats2.StatusField.Partner), CharacterStats3.StatKind.WeaponType)
-        facilityType = Globals.Trophies.blf(Globals.Trophies.blj(facilityId, SessionData.ActionType.Workshop), MaterialInfo.Element.Category)
+        maxLevel = Globals.Trophies.CountFacilitySlots(Globals.Trophies.GetFacilityStat(facilityId, SessionData.ActionType.Physical), Globals.Trophies.GetMaterialStat(Globals.Trophies.GetFacilityStat(facilityId, SessionData.ActionType.Combat), MaterialInfo.Element.Fire))
+        weaponType = GetCreatureStat(GetPlayerCategoryValue(playerId, CharacterStats2.StatusField.Rarity), CharacterStats3.StatKind.Stamina)
+        facilityType = Globals.Trophies.GetMaterialStat(Globals.Trophies.GetFacilityStat(facilityId, SessionData.ActionType.Combat), MaterialInfo.Element.Fire)
         ' Rows come from owned slots, not definitions, so there is no IsFull, unlock or
         ' weapon-type check. The same item in two slots gives two rows, each with its own slot
         ' values.
@@ -98,7 +98,7 @@ Partial Public Class CreatureRoster
             ' the previous slot's id.
             ownedId = 0
             If TryGetPlayerStat(playerId, slot, ownedId, ownedValue, ownedExtra) AndAlso ownedId > 0 Then
-                category = GetSkillValue(ownedId, EnergyRecord.EnergySlot.Category)
+                category = GetSkillValue(ownedId, EnergyRecord.EnergySlot.Value1)
                 If category = facilityType Then
                     ' Every owned id in this category needs a definition keyed "ID" & id. A
                     ' missing key makes Collection throw.
@@ -118,7 +118,7 @@ Partial Public Class CreatureRoster
                         ' Shows the owned slot's value, where the craft list shows the
                         ' definition's Value7.
                         row.SetText(6, ownedValue)
-                        row.SetText(7, GetBodyPartName(GetSkillValue(ownedId, EnergyRecord.EnergySlot.BodyPart)))
+                        row.SetText(7, GetBodyPartName(GetSkillValue(ownedId, EnergyRecord.EnergySlot.Value5)))
                         GetAttackParams(playerId, ownedId, ownedExtra, attackValue, hitValue, extraValue)
                         row.SetText(8, attackValue)
                         row.SetText(9, hitValue)
@@ -186,7 +186,7 @@ Partial Public Class CreatureRoster
                         ' Only actions with Value4 = 0 count. Elements 1 to 6 add 1, 2, 4, 8, 16,
                         ' 32, and any other element adds nothing. Repeats add again, so this is a
                         ' sum, not a bitmask: elements 1, 3 and 3 give 1 + 4 + 4 = 9.
-                        Select Case Globals.Trophies.bjo(.Value2, ProgressRecord.ProgressSlot.Element)
+                        Select Case Globals.Trophies.GetTournamentValue(.Value2, ProgressRecord.ProgressSlot.Value1)
                             Case 1
                                 elementScore += 1
                             Case 2
@@ -206,7 +206,7 @@ Partial Public Class CreatureRoster
 
                 ' The fatigue needed rises with love level: 50, 100, 150, then 100 more per level
                 ' up to 750 at level 8. Any other level needs 900.
-                Select Case Globals.Monsters.azz(.Bonus, CoreData.CoreAttribute.LoveLevel)
+                Select Case Globals.Monsters.GetFacilityValue(.Bonus, CoreData.CoreAttribute.Level)
                         Case 0
                             If .Fatigue >= 50 Then
                                 loved = True
@@ -259,28 +259,28 @@ Partial Public Class CreatureRoster
                         buffId = 0
                         buffValue = 0
                     End If
-                    Globals.Monsters.azv(.Bonus, slot, buffId, buffValue)
+                    Globals.Monsters.SetFacilityBonus(.Bonus, slot, buffId, buffValue)
                 Next
 
                 Dim chaosValue As Integer
                 ' Integer division truncates before the sum: epx 200, mana 40, elementScore 5,
                 ' level 10 gives 20 + 5 + 10 = 35. Mana above epx makes the first term negative.
-                chaosValue = (Globals.Trophies.epx - .GetMana()) \ 8 + elementScore + .Level
+                chaosValue = (Globals.Trophies.TurnIndex - .GetMana()) \ 8 + elementScore + .Level
                 'if + addが0とかだとカオスパラメーターのランダムが0～になる
 
-                message = Globals.Monsters.azs(.Bonus, elementScore, chaosValue)
-                message = Helpers.ra(message, Globals.Monsters.azt())
+                message = Globals.Monsters.UpgradeFacility(.Bonus, elementScore, chaosValue)
+                message = Helpers.AppendLine(message, Globals.Monsters.BuildFacilityStatSummary())
 
                 If loved = True Then
                     '愛情込められた
                     Dim moveId As Integer
-                    moveId = FindMoveAtLevel(.Rarity, Globals.Monsters.azz(.Bonus, CoreData.CoreAttribute.Level))
-                    result = Helpers.ra(result, "<color=#bfbfdf>" & .Name & "</color>" & "は愛情に包まれていました")
+                    moveId = FindMoveAtLevel(.Rarity, Globals.Monsters.GetFacilityValue(.Bonus, CoreData.CoreAttribute.Level))
+                    result = Helpers.AppendLine(result, "<color=#bfbfdf>" & .Name & "</color>" & "は愛情に包まれていました")
                     ' The recipe is only awarded when a move exists for this rarity and level.
                     ' Otherwise only the love line is added.
                     If moveId > 0 Then
                         RefreshCreature(moveId)
-                        result = Helpers.ra(result, "<color=#98fb98>" & Globals.Items.GetCreatureName(moveId) & "</color>のレシピを入手しました")
+                        result = Helpers.AppendLine(result, "<color=#98fb98>" & Globals.Items.GetCreatureName(moveId) & "</color>のレシピを入手しました")
                     End If
                 End If
 
@@ -299,7 +299,7 @@ Partial Public Class CreatureRoster
                 If hallOfFame = True Then
                     Dim recordId As Integer
                     ' The same recordId links the main record, its buff rows and its action rows.
-                    recordId = Globals.Trophies.bkq()
+                    recordId = Globals.Trophies.NextFreeMonsterId()
                     'hof新規登録
                     Dim record As New ConfigRecord
                     record.Id = recordId
@@ -316,28 +316,28 @@ Partial Public Class CreatureRoster
                     record.Value18 = .Focus
                     record.Value14 = .Bonus
                     record.Value15 = .Karma
-                    record.Value10 = Globals.Trophies.epx
+                    record.Value10 = Globals.Trophies.TurnIndex
                     record.Value9 = .Mana
                     record.Value16 = .Fatigue
                     record.Value17 = .Hunger
                     record.Label = .Name
                     record.Value12 = .Rarity
-                    Globals.Trophies.bkr(record)
+                    Globals.Trophies.AddMonster(record)
 
                     For slot = 0 To 5
                         If .TryGetBuff(slot, buffId, buffValue) Then
-                            Globals.Trophies.bks(recordId, buffId, buffValue, .GetBuffTurns(buffId))
+                            Globals.Trophies.AddMonsterRecord(recordId, buffId, buffValue, .GetBuffTurns(buffId))
                         End If
                     Next
                     ' Every action is stored here, including those with nonzero Value4 that the
                     ' element score skipped.
                     For Each entry As GridRecord In actions
                         With entry
-                        Globals.Trophies.bkt(recordId, .Value2, .Value3, .Value4)
+                        Globals.Trophies.AddTraining(recordId, .Value2, .Value3, .Value4)
                         End With
                     Next
 
-                    result = Helpers.ra(result, "<color=#bfbfdf>" & .Name & "</color>" & "は殿堂入りしました")
+                    result = Helpers.AppendLine(result, "<color=#bfbfdf>" & .Name & "</color>" & "は殿堂入りしました")
                 End If
 
                 ' The name is taken before ClearSlotId because Attributes is keyed by name. Exit
@@ -362,25 +362,25 @@ Partial Public Class CreatureRoster
             Case 0
                 Return True
             Case 1
-                If GetPlayerCategoryValue(playerId, CharacterStats2.StatusField.Stress) >= 80 Then
+                If GetPlayerCategoryValue(playerId, CharacterStats2.StatusField.Stamina) >= 80 Then
                     Return False
                 Else
                     Return True
                 End If
             Case 2
-                If GetPlayerCategoryValue(playerId, CharacterStats2.StatusField.Stress) >= 60 Then
+                If GetPlayerCategoryValue(playerId, CharacterStats2.StatusField.Stamina) >= 60 Then
                     Return False
                 Else
                     Return True
                 End If
             Case 3
-                If GetPlayerCategoryValue(playerId, CharacterStats2.StatusField.Stress) >= 40 Then
+                If GetPlayerCategoryValue(playerId, CharacterStats2.StatusField.Stamina) >= 40 Then
                     Return False
                 Else
                     Return True
                 End If
             Case 4
-                If GetPlayerCategoryValue(playerId, CharacterStats2.StatusField.Stress) >= 20 Then
+                If GetPlayerCategoryValue(playerId, CharacterStats2.StatusField.Stamina) >= 20 Then
                     Return False
                 Else
                     Return True

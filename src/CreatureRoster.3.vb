@@ -32,7 +32,7 @@ Partial Public Class CreatureRoster
             If .OwnerId <> 0 Then
                 Select Case .Phase
                     'とりあえず休む
-                    Case CharacterStats.Phase2.Rest
+                    Case CharacterStats.Phase2.Stage9
                         '----------------------------------------------------------------------
                         '一日ごとに1をひく
                         '----------------------------------------------------------------------
@@ -43,11 +43,11 @@ Partial Public Class CreatureRoster
                             strRet = colorOpen & GetPlayerName(_slots(index).OwnerId) & colorClose & "の怪我が治りました"
                         End If
 
-                    Case CharacterStats.Phase2.Serch
+                    Case CharacterStats.Phase2.Stage8
                         '----------------------------------------------------------------------
                         '探しもの⇒見つかり次第離脱
                         '----------------------------------------------------------------------
-                        levelMS = 1 + Globals.Trophies.epy Mod 2
+                        levelMS = 1 + Globals.Trophies.Seed Mod 2
                         found = False
                         For Each tv As SortableRow In Labels
                             '属性情報読み込み:場所探し
@@ -78,34 +78,34 @@ Partial Public Class CreatureRoster
                             End If
                         End If
 
-                    Case CharacterStats.Phase2.StudentMagic
+                    Case CharacterStats.Phase2.Stage6
                         '----------------------------------------------------------------------
                         '勉強系
                         '----------------------------------------------------------------------
                         .Defense -= 1
-                        SetPetMood(_slots(index).OwnerId, 15 + Globals.Trophies.epy Mod 10 + (300 - GetSkillLevelValue(_slots(index).Attack, TrainingProgress.ProgressKind.Difficulty)) \ 9)
+                        SetPetMood(_slots(index).OwnerId, 15 + Globals.Trophies.Seed Mod 10 + (300 - GetSkillLevelValue(_slots(index).Attack, TrainingProgress.ProgressKind.Level)) \ 9)
                         '終了した場合
                         '----------------------------------------------------------------------
                         If _slots(index).Defense = 0 Then
                             '魔法完了
-                            placeName = Globals.Trophies.ble(Globals.Trophies.blj(_slots(index).Speed, SessionData.ActionType.Place))
+                            placeName = Globals.Trophies.GetMaterialName(Globals.Trophies.GetFacilityStat(_slots(index).Speed, SessionData.ActionType.Combat))
                             ComputeAccuracy(_slots(index).OwnerId, _slots(index).Attack, work)
                             strRet = "<color=#98fb98>" & placeName & "</color>から" & colorOpen & GetPlayerName(_slots(index).OwnerId) & colorClose & "がでてきました"
                             '成功判定
-                            If work >= (_slots(index).Wins + Globals.Trophies.epy) \ 2 Then
-                                strRet = Helpers.ra(strRet, "<color=#ffa500>" & GetSkillNote(_slots(index).Attack) & "</color>の習得に<color=#00ffff>成功</color>")
+                            If work >= (_slots(index).Wins + Globals.Trophies.Seed) \ 2 Then
+                                strRet = Helpers.AppendLine(strRet, "<color=#ffa500>" & GetSkillNote(_slots(index).Attack) & "</color>の習得に<color=#00ffff>成功</color>")
                                 '成功なら熟練度を上げる
                                 If GetPlayerCikValue(_slots(index).OwnerId) < 6 Then
-                                    SetPetRate(_slots(index).OwnerId, _slots(index).Attack, GetSkillValue(_slots(index).Attack, EnergyRecord.EnergySlot.Mastery))
+                                    SetPetRate(_slots(index).OwnerId, _slots(index).Attack, GetSkillValue(_slots(index).Attack, EnergyRecord.EnergySlot.Value7))
                                 Else
                                     message = _slots(index).Attack
                                 End If
                                 ResetSkillLevel(_slots(index).Attack)
-                                recovery = Helpers.NextRandom(8, 14) + (300 - GetSkillLevelValue(_slots(index).Attack, TrainingProgress.ProgressKind.Difficulty)) \ 6
-                                SetPetCounter(_slots(index).OwnerId, GetSkillValue(_slots(index).Attack, EnergyRecord.EnergySlot.Bonus) * 2)
-                                SetPetBonus(_slots(index).OwnerId, GetSkillValue(_slots(index).Attack, EnergyRecord.EnergySlot.Bonus))
+                                recovery = Helpers.NextRandom(8, 14) + (300 - GetSkillLevelValue(_slots(index).Attack, TrainingProgress.ProgressKind.Level)) \ 6
+                                SetPetCounter(_slots(index).OwnerId, GetSkillValue(_slots(index).Attack, EnergyRecord.EnergySlot.Value8) * 2)
+                                SetPetBonus(_slots(index).OwnerId, GetSkillValue(_slots(index).Attack, EnergyRecord.EnergySlot.Value8))
                             Else
-                                strRet = Helpers.ra(strRet, "<color=#ffa500>" & GetSkillNote(_slots(index).Attack) & "</color>の習得に<color=#ff0000>失敗</color>")
+                                strRet = Helpers.AppendLine(strRet, "<color=#ffa500>" & GetSkillNote(_slots(index).Attack) & "</color>の習得に<color=#ff0000>失敗</color>")
                                 recovery = Helpers.NextRandom(8, 14)
                             End If
                             '----------------------------------------------------------------------
@@ -115,14 +115,14 @@ Partial Public Class CreatureRoster
                             recovery = Helpers.NextRandom(8, 14)
                         End If
 
-                    Case CharacterStats.Phase2.Tanren
+                    Case CharacterStats.Phase2.Stage4
 
                         '----------------------------------------------------------------------
                         '訓練系
                         '----------------------------------------------------------------------
-                        placeName = Globals.Trophies.ble(Globals.Trophies.blj(_slots(index).Attack, SessionData.ActionType.Place))
-                        placeId = Globals.Trophies.blj(_slots(index).Attack, SessionData.ActionType.Place)
-                        rank = Globals.Trophies.blq(Globals.Trophies.blj(_slots(index).Attack, SessionData.ActionType.Rank), Globals.Trophies.blf(placeId, MaterialInfo.Element.Tier))
+                        placeName = Globals.Trophies.GetMaterialName(Globals.Trophies.GetFacilityStat(_slots(index).Attack, SessionData.ActionType.Combat))
+                        placeId = Globals.Trophies.GetFacilityStat(_slots(index).Attack, SessionData.ActionType.Combat)
+                        rank = Globals.Trophies.CountFacilitySlots(Globals.Trophies.GetFacilityStat(_slots(index).Attack, SessionData.ActionType.Physical), Globals.Trophies.GetMaterialStat(placeId, MaterialInfo.Element.Fire))
                         '終了していない場合
                         If _slots(index).Defense < 99 Then
                             _slots(index).Defense -= 1
@@ -135,7 +135,7 @@ Partial Public Class CreatureRoster
                         '----------------------------------------------------------------------
                         If IsWithinStatLimit(_slots(index).OwnerId, _slots(index).Stamina) = True Then
                             If _slots(index).Speed = 0 Then
-                                Select Case Globals.Trophies.blf(placeId, MaterialInfo.Element.Tier)
+                                Select Case Globals.Trophies.GetMaterialStat(placeId, MaterialInfo.Element.Fire)
                                     Case 0
                                         Select Case rank
                                             Case 1 : recovery = 5 + Helpers.NextRandom(2, 4)
@@ -149,8 +149,8 @@ Partial Public Class CreatureRoster
                                             Case 3 : recovery = 19 + Helpers.NextRandom(2, 8)
                                         End Select
                                 End Select
-                                recovery += (_slots(index).Wins + Globals.Trophies.epy) Mod 5
-                                recovery += Globals.Trophies.bkj(ItemRecord.Grade.Training)
+                                recovery += (_slots(index).Wins + Globals.Trophies.Seed) Mod 5
+                                recovery += Globals.Trophies.SumPerkValues(ItemRecord.Grade.Grade10)
                                 If _slots(index).Defense <> 99 Then
                                     recovery = Fix(recovery * (1 + CDbl((_slots(index).Losses * 2 / 100))))
                                 End If
@@ -164,16 +164,16 @@ Partial Public Class CreatureRoster
                                     work = Fix(work * (1 + CDbl((_slots(index).Losses * 2 / 100))))
                                 End If
                                 work += (rank - 1) * 10
-                                If Globals.Trophies.epy <= work Then
+                                If Globals.Trophies.Seed <= work Then
                                     work = GetPetStat(_slots(index).OwnerId, CType(_slots(index).Speed, CharacterStats2.StatKind))
-                                    strRet = Helpers.ra(strRet, GetStatName(CType(_slots(index).Speed, CharacterStats2.StatKind)) & "限界突破に<color=#00ffff>成功</color>")
+                                    strRet = Helpers.AppendLine(strRet, GetStatName(CType(_slots(index).Speed, CharacterStats2.StatKind)) & "限界突破に<color=#00ffff>成功</color>")
                                     recovery = Helpers.NextRandom(8, 12)
                                 Else
-                                    strRet = Helpers.ra(strRet, GetStatName(CType(_slots(index).Speed, CharacterStats2.StatKind)) & "限界突破に<color=#ff0000>失敗</color>")
+                                    strRet = Helpers.AppendLine(strRet, GetStatName(CType(_slots(index).Speed, CharacterStats2.StatKind)) & "限界突破に<color=#ff0000>失敗</color>")
                                     recovery = Helpers.NextRandom(4, 6)
                                 End If
                             End If
-                            SetPetMood(_slots(index).OwnerId, 10 + Globals.Trophies.epy Mod 10 + (rank * 4))
+                            SetPetMood(_slots(index).OwnerId, 10 + Globals.Trophies.Seed Mod 10 + (rank * 4))
 
                             '成長分返還
                             If rank * 30 >= Helpers.NextRandom(1, 100) Then
@@ -183,36 +183,36 @@ Partial Public Class CreatureRoster
                                 SetPetBonus(_slots(index).OwnerId, 1)
                             End If
                         Else
-                            SetPetEnergy(_slots(index).OwnerId, Pow(rank, 2) * 4 + (Globals.Trophies.epy Mod 6))
-                            strRet = Helpers.ra(strRet, "")
+                            SetPetEnergy(_slots(index).OwnerId, Pow(rank, 2) * 4 + (Globals.Trophies.Seed Mod 6))
+                            strRet = Helpers.AppendLine(strRet, "")
 
                         End If
                         '次の訓練分のデータを作成
                         _slots(index).Wins = Helpers.NextRandom(1, 100)
 
 
-                    Case CharacterStats.Phase2.Tanken
+                    Case CharacterStats.Phase2.Stage7
                         '----------------------------------------------------------------------
                         '終了した場合
                         '----------------------------------------------------------------------
                         .Defense -= 1
-                        SetPetMood(_slots(index).OwnerId, (250 - GetEquipmentValue(_slots(index).Attack, DojoRecord.DojoStat.Difficulty)) \ 9 + Globals.Trophies.epy Mod 10 + 10)
+                        SetPetMood(_slots(index).OwnerId, (250 - GetEquipmentValue(_slots(index).Attack, DojoRecord.DojoStat.Technique)) \ 9 + Globals.Trophies.Seed Mod 10 + 10)
                         If _slots(index).Defense = 0 Then
                             '出てきた場所の名前
-                            placeName = Globals.Trophies.ble(Globals.Trophies.blj(_slots(index).Speed, SessionData.ActionType.Place))
+                            placeName = Globals.Trophies.GetMaterialName(Globals.Trophies.GetFacilityStat(_slots(index).Speed, SessionData.ActionType.Combat))
                             '成功値取得
                             work = ComputeHitRate(_slots(index).OwnerId, _slots(index).Attack, GetPlayerStatValue(_slots(index).OwnerId, _slots(index).Attack))
                             strRet = "<color=#98fb98>" & placeName & "</color>から" & colorOpen & GetPlayerName(_slots(index).OwnerId) & colorClose & "が出てきました"
                             '成功判定
-                            If work >= (_slots(index).Wins + Globals.Trophies.epy) \ 2 Then
-                                strRet = Helpers.ra(strRet, "<color=#ffa500>" & GetSkillNote(_slots(index).Attack) & "</color>の回数増加に<color=#00ffff>成功</color>" & "(+" & GetEquipmentValue(_slots(index).Attack, DojoRecord.DojoStat.Increase) & ")")
+                            If work >= (_slots(index).Wins + Globals.Trophies.Seed) \ 2 Then
+                                strRet = Helpers.AppendLine(strRet, "<color=#ffa500>" & GetSkillNote(_slots(index).Attack) & "</color>の回数増加に<color=#00ffff>成功</color>" & "(+" & GetEquipmentValue(_slots(index).Attack, DojoRecord.DojoStat.Spirit) & ")")
                                 ApplyPetCare(_slots(index).OwnerId, _slots(index).Attack)
-                                recovery = Helpers.NextRandom(6, 12) + (250 - GetEquipmentValue(_slots(index).Attack, DojoRecord.DojoStat.Difficulty)) \ 6
-                                SetPetCounter(_slots(index).OwnerId, GetSkillValue(_slots(index).Attack, EnergyRecord.EnergySlot.Bonus) * 2)
-                                SetPetBonus(_slots(index).OwnerId, GetSkillValue(_slots(index).Attack, EnergyRecord.EnergySlot.Bonus))
+                                recovery = Helpers.NextRandom(6, 12) + (250 - GetEquipmentValue(_slots(index).Attack, DojoRecord.DojoStat.Technique)) \ 6
+                                SetPetCounter(_slots(index).OwnerId, GetSkillValue(_slots(index).Attack, EnergyRecord.EnergySlot.Value8) * 2)
+                                SetPetBonus(_slots(index).OwnerId, GetSkillValue(_slots(index).Attack, EnergyRecord.EnergySlot.Value8))
                                 '失敗した
                             Else
-                                strRet = Helpers.ra(strRet, "<color=#ffa500>" & GetSkillNote(_slots(index).Attack) & "</color>の技回数増加に<color=#ff0000>失敗</color>")
+                                strRet = Helpers.AppendLine(strRet, "<color=#ffa500>" & GetSkillNote(_slots(index).Attack) & "</color>の技回数増加に<color=#ff0000>失敗</color>")
                                 recovery = Helpers.NextRandom(6, 12)
                             End If
                         Else
@@ -220,7 +220,7 @@ Partial Public Class CreatureRoster
                              GetSkillNote(_slots(index).Attack) & "</color>の技回数を増やしています"
                             recovery = Helpers.NextRandom(6, 12)
                         End If
-                    Case CharacterStats.Phase2.Hosyu
+                    Case CharacterStats.Phase2.Stage2
                         '----------------------------------------------------------------------
                         '探索系
                         '----------------------------------------------------------------------
@@ -236,22 +236,22 @@ Partial Public Class CreatureRoster
                             Dim sunShin As Boolean = False
                             Dim bysLevel As Integer = Globals.Monsters.GetResearchValue(_slots(index).Attack, ItemDefinition2.ItemField.Level)
                             '体力と知力のどちらが高いか
-                            If GetPlayerStatByKind(_slots(index).OwnerId, CharacterStats2.StatKind.Vitality) > GetPlayerStatByKind(_slots(index).OwnerId, CharacterStats2.StatKind.Intellect) Then
-                                levelMS = GetPlayerStatByKind(_slots(index).OwnerId, CharacterStats2.StatKind.Vitality)
+                            If GetPlayerStatByKind(_slots(index).OwnerId, CharacterStats2.StatKind.MagicDefense) > GetPlayerStatByKind(_slots(index).OwnerId, CharacterStats2.StatKind.MagicAttack) Then
+                                levelMS = GetPlayerStatByKind(_slots(index).OwnerId, CharacterStats2.StatKind.MagicDefense)
                             Else
-                                levelMS = GetPlayerStatByKind(_slots(index).OwnerId, CharacterStats2.StatKind.Intellect)
+                                levelMS = GetPlayerStatByKind(_slots(index).OwnerId, CharacterStats2.StatKind.MagicAttack)
                             End If
                             '遭難判定
-                            If _slots(index).Wins < bysLevel + Globals.Trophies.epy Mod 5 AndAlso levelMS < Pow(bysLevel, 2) * 10 Then sunShin = True
+                            If _slots(index).Wins < bysLevel + Globals.Trophies.Seed Mod 5 AndAlso levelMS < Pow(bysLevel, 2) * 10 Then sunShin = True
 
                             '-[帰還]-----------------------------------------
                             If sunShin = False Then
 
-                                GetTraitLevels(CType(GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Personality), CharacterStats2.SkillSlot), findCount, traitLevel)
-                                element = GetCreatureStat(GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Species), CharacterStats3.StatKind.Attribute)
+                                GetTraitLevels(CType(GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Karma), CharacterStats2.SkillSlot), findCount, traitLevel)
+                                element = GetCreatureStat(GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Rarity), CharacterStats3.StatKind.Strength)
                                 strRet = colorOpen & GetPlayerName(_slots(index).OwnerId) & colorClose & "は<color=#c0c0c0>" & Globals.Monsters.GetResearchName(_slots(index).Attack) & "</color>から帰還"
                                 'ランダムイベント⇒ランダム出現
-                                If GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Personality) <> 24 AndAlso (6 - traitLevel) * 4 >= _slots(index).Wins Then
+                                If GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Karma) <> 24 AndAlso (6 - traitLevel) * 4 >= _slots(index).Wins Then
 
                                     'ランダム出現:ランダムアイテム or ランダム採取
                                     Select Case _slots(index).Wins Mod 4
@@ -285,17 +285,17 @@ Partial Public Class CreatureRoster
                                                 '専用素材
                                                 gains(2) = Globals.Monsters.RollCompanionDrop(_slots(index).Attack, element, traitLevel)
                                                 Globals.Monsters.ApplyCompanionGain(gains(2), 1)
-                                                strRet = Helpers.ra(strRet, "<color=#ff69b4>" & Globals.Monsters.GetCompanionName(gains(2)) & "</color>を見つけました")
+                                                strRet = Helpers.AppendLine(strRet, "<color=#ff69b4>" & Globals.Monsters.GetCompanionName(gains(2)) & "</color>を見つけました")
                                             Case Else
                                         End Select
 
                                     Next
                                     If gains(0) > 0 Then
-                                        strRet = Helpers.ra(strRet, "無属性素材" & gains(0) & "個を手に入れました")
+                                        strRet = Helpers.AppendLine(strRet, "無属性素材" & gains(0) & "個を手に入れました")
                                         Globals.Monsters.AddGauge(GameDataStore.Element.None, gains(0))
                                     End If
                                     If gains(1) > 0 Then
-                                        strRet = Helpers.ra(strRet, Globals.Monsters.GetElementName(element) & "素材" & gains(1) & "個を手に入れました")
+                                        strRet = Helpers.AppendLine(strRet, Globals.Monsters.GetElementName(element) & "素材" & gains(1) & "個を手に入れました")
                                         Globals.Monsters.AddGauge(CType(element, GameDataStore.Element), gains(1))
 
                                     End If
@@ -336,12 +336,12 @@ Partial Public Class CreatureRoster
                                 End If
 
                                 '----------------------物事色々解禁------------------------
-                                Dim unlockId As Integer = Globals.Monsters.GetResearchValue(_slots(index).Attack, ItemDefinition2.ItemField.Unlock)
+                                Dim unlockId As Integer = Globals.Monsters.GetResearchValue(_slots(index).Attack, ItemDefinition2.ItemField.Limit)
                                 Dim unlockScore As Integer
                                 If unlockId > 0 Then
                                     unlockScore = Globals.Monsters.GetResearchValue(_slots(index).Attack, ItemDefinition2.ItemField.Level) * 3
                                     unlockScore += traitLevel + findCount + _slots(index).Wins Mod 10
-                                    If unlockScore >= Globals.Trophies.epy Then
+                                    If unlockScore >= Globals.Trophies.Seed Then
                                         'それは獲得可能になった
                                         GetPetStat(_slots(index).OwnerId, CType(unlockId, CharacterStats2.StatKind))
                                     End If
@@ -349,10 +349,10 @@ Partial Public Class CreatureRoster
                             Else
                                 '----------------------------------------------------------------------
                                 '遭難
-                                If GetPlayerStatByKind(_slots(index).OwnerId, CharacterStats2.StatKind.Agility) > GetPlayerStatByKind(_slots(index).OwnerId, CharacterStats2.StatKind.Endurance) Then
-                                    levelMS = GetPlayerStatByKind(_slots(index).OwnerId, CharacterStats2.StatKind.Agility)
+                                If GetPlayerStatByKind(_slots(index).OwnerId, CharacterStats2.StatKind.Defense) > GetPlayerStatByKind(_slots(index).OwnerId, CharacterStats2.StatKind.Attack) Then
+                                    levelMS = GetPlayerStatByKind(_slots(index).OwnerId, CharacterStats2.StatKind.Defense)
                                 Else
-                                    levelMS = GetPlayerStatByKind(_slots(index).OwnerId, CharacterStats2.StatKind.Endurance)
+                                    levelMS = GetPlayerStatByKind(_slots(index).OwnerId, CharacterStats2.StatKind.Attack)
                                 End If
 
                                 '計算
@@ -369,19 +369,19 @@ Partial Public Class CreatureRoster
                         End If
 
 
-                    Case CharacterStats.Phase2.Tekito
+                    Case CharacterStats.Phase2.Stage0
                         'ただ時間がたてば良い
-                        placeId = Globals.Trophies.blj(Globals.Trophies.blk(_slots(index).OwnerId), SessionData.ActionType.Place)
-                        rank = Globals.Trophies.blq(Globals.Trophies.blj(Globals.Trophies.blk(_slots(index).OwnerId), SessionData.ActionType.Rank), Globals.Trophies.blf(placeId, MaterialInfo.Element.Tier))
-                        element = GetCreatureStat(GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Species), CharacterStats3.StatKind.Attribute)
+                        placeId = Globals.Trophies.GetFacilityStat(Globals.Trophies.GetFacilityIdByUse(_slots(index).OwnerId), SessionData.ActionType.Combat)
+                        rank = Globals.Trophies.CountFacilitySlots(Globals.Trophies.GetFacilityStat(Globals.Trophies.GetFacilityIdByUse(_slots(index).OwnerId), SessionData.ActionType.Physical), Globals.Trophies.GetMaterialStat(placeId, MaterialInfo.Element.Fire))
+                        element = GetCreatureStat(GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Rarity), CharacterStats3.StatKind.Strength)
                         '----------------------------------------------------------------------
                         If GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Fatigue) > 0 Then
-                            Select Case Globals.Trophies.blf(placeId, MaterialInfo.Element.Category)
+                            Select Case Globals.Trophies.GetMaterialStat(placeId, MaterialInfo.Element.Water)
                                 Case 1
-                                    If Globals.Trophies.blf(placeId, MaterialInfo.Element.Tier) = 0 Then
-                                        work = rank * 4 + Globals.Trophies.epy Mod (rank * 3)
+                                    If Globals.Trophies.GetMaterialStat(placeId, MaterialInfo.Element.Fire) = 0 Then
+                                        work = rank * 4 + Globals.Trophies.Seed Mod (rank * 3)
                                     Else
-                                        work = rank * 7 + Globals.Trophies.epy Mod (rank * 3)
+                                        work = rank * 7 + Globals.Trophies.Seed Mod (rank * 3)
                                     End If
                                 Case 16
                                     work = 4 + Helpers.NextRandom(0, 2)
@@ -397,12 +397,12 @@ Partial Public Class CreatureRoster
                                     '探索をせず属性素材を手に入れる
                                     If _slots(index).Wins Mod 2 = 0 Then
                                         '無属性素材
-                                        work = Globals.Trophies.epy Mod 5 + 1
+                                        work = Globals.Trophies.Seed Mod 5 + 1
                                         Globals.Monsters.AddGauge(GameDataStore.Element.None, work)
                                         strRet = colorOpen & GetPlayerName(_slots(index).OwnerId) & colorClose & "は散歩をした" & vbCrLf & "無属性素材を" & work & "個集めてきました"
                                     Else
                                         '属性素材
-                                        work = Globals.Trophies.epy Mod 5 + 1
+                                        work = Globals.Trophies.Seed Mod 5 + 1
                                         Globals.Monsters.AddGauge(CType(element, GameDataStore.Element), work)
                                         strRet = colorOpen & GetPlayerName(_slots(index).OwnerId) & colorClose & "は散歩をした" & vbCrLf & _
                                         Globals.Monsters.GetElementName(element) & "素材を" & work & "個集めてきました"
@@ -425,15 +425,15 @@ Partial Public Class CreatureRoster
 
                         _slots(index).Wins = Helpers.NextRandom(1, 100)
 
-                    Case CharacterStats.Phase2.Arubaito
+                    Case CharacterStats.Phase2.Stage1
                         'アルバイトの内容:時給
-                        GetTraitLevels(CType(GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Personality), CharacterStats2.SkillSlot), posX, posY)
+                        GetTraitLevels(CType(GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Karma), CharacterStats2.SkillSlot), posX, posY)
 
-                        Dim mainStat As Integer = Globals.Trophies.bjg(_slots(index).Attack, SlotRecord.SlotField.MainStat)
-                        Dim requiredValue As Integer = Globals.Trophies.bjg(_slots(index).Attack, SlotRecord.SlotField.RequiredValue)
-                        Dim wage As Integer = Globals.Trophies.bjg(_slots(index).Attack, SlotRecord.SlotField.Wage)
-                        Dim targetX As Integer = Globals.Trophies.bjg(_slots(index).Attack, SlotRecord.SlotField.PositionX)
-                        Dim targetY As Integer = Globals.Trophies.bjg(_slots(index).Attack, SlotRecord.SlotField.PositionY)
+                        Dim mainStat As Integer = Globals.Trophies.GetItemFlag(_slots(index).Attack, SlotRecord.SlotField.Value3)
+                        Dim requiredValue As Integer = Globals.Trophies.GetItemFlag(_slots(index).Attack, SlotRecord.SlotField.Value4)
+                        Dim wage As Integer = Globals.Trophies.GetItemFlag(_slots(index).Attack, SlotRecord.SlotField.Value1)
+                        Dim targetX As Integer = Globals.Trophies.GetItemFlag(_slots(index).Attack, SlotRecord.SlotField.Value5)
+                        Dim targetY As Integer = Globals.Trophies.GetItemFlag(_slots(index).Attack, SlotRecord.SlotField.Value6)
 
                         If posX = targetX Then
                             work += 3
@@ -462,20 +462,20 @@ Partial Public Class CreatureRoster
                         End If
 
 
-                        If work * 8 >= (Globals.Trophies.epy + _slots(index).Wins) \ 2 Then
-                            strRet = colorOpen & GetPlayerName(_slots(index).OwnerId) & colorClose & "は<color=#ffb6c1>" & Globals.Trophies.bjh(_slots(index).Attack) & "</color>に<color=#ff7d00>大成功</color>しました"
+                        If work * 8 >= (Globals.Trophies.Seed + _slots(index).Wins) \ 2 Then
+                            strRet = colorOpen & GetPlayerName(_slots(index).OwnerId) & colorClose & "は<color=#ffb6c1>" & Globals.Trophies.GetItemName(_slots(index).Attack) & "</color>に<color=#ff7d00>大成功</color>しました"
                             strRet &= vbCrLf & "アルバイト料" & wage * 1.5 & "を貰いました"
-                            Globals.Trophies.bmk(CInt(wage * 1.5))
-                        ElseIf (4 - work) * 10 >= (Globals.Trophies.epy + _slots(index).Wins) \ 2 Then
-                            strRet = colorOpen & GetPlayerName(_slots(index).OwnerId) & colorClose & "は<color=#ffb6c1>" & Globals.Trophies.bjh(_slots(index).Attack) & "</color>に<color=#ff0000>失敗</color>しました"
+                            Globals.Trophies.SetMoney(CInt(wage * 1.5))
+                        ElseIf (4 - work) * 10 >= (Globals.Trophies.Seed + _slots(index).Wins) \ 2 Then
+                            strRet = colorOpen & GetPlayerName(_slots(index).OwnerId) & colorClose & "は<color=#ffb6c1>" & Globals.Trophies.GetItemName(_slots(index).Attack) & "</color>に<color=#ff0000>失敗</color>しました"
                             strRet &= vbCrLf & "アルバイト料" & wage \ 2 & "を貰いました"
-                            Globals.Trophies.bmk(wage \ 2)
+                            Globals.Trophies.SetMoney(wage \ 2)
                         Else
-                            strRet = colorOpen & GetPlayerName(_slots(index).OwnerId) & colorClose & "は<color=#ffb6c1>" & Globals.Trophies.bjh(_slots(index).Attack) & "</color>に<color=#00ffff>成功</color>しました"
+                            strRet = colorOpen & GetPlayerName(_slots(index).OwnerId) & colorClose & "は<color=#ffb6c1>" & Globals.Trophies.GetItemName(_slots(index).Attack) & "</color>に<color=#00ffff>成功</color>しました"
                             strRet &= vbCrLf & "アルバイト料" & wage & "を貰いました"
-                            Globals.Trophies.bmk(wage)
+                            Globals.Trophies.SetMoney(wage)
                         End If
-                        SetPetMood(_slots(index).OwnerId, wage \ 10 + (Globals.Trophies.epy Mod (wage \ 10)))
+                        SetPetMood(_slots(index).OwnerId, wage \ 10 + (Globals.Trophies.Seed Mod (wage \ 10)))
                         .Defense -= 1
                         _slots(index).Wins = Helpers.NextRandom(1, 100)
                         If wage < 50 Then
@@ -485,14 +485,14 @@ Partial Public Class CreatureRoster
                         End If
 
                         Globals.Sounds.Play("お金")
-                    Case CharacterStats.Phase2.Sodateru
+                    Case CharacterStats.Phase2.Stage5
                         '育成
-                        placeId = Globals.Trophies.blj(_slots(index).Attack, SessionData.ActionType.Place)
+                        placeId = Globals.Trophies.GetFacilityStat(_slots(index).Attack, SessionData.ActionType.Combat)
 
-                        Select Case Globals.Trophies.blf(placeId, MaterialInfo.Element.Category)
+                        Select Case Globals.Trophies.GetMaterialStat(placeId, MaterialInfo.Element.Water)
                             Case 2
-                                If Globals.Trophies.blf(placeId, MaterialInfo.Element.Tier) = 0 Then
-                                    Select Case Globals.Trophies.blq(Globals.Trophies.blj(_slots(index).Attack, SessionData.ActionType.Rank), 0)
+                                If Globals.Trophies.GetMaterialStat(placeId, MaterialInfo.Element.Fire) = 0 Then
+                                    Select Case Globals.Trophies.CountFacilitySlots(Globals.Trophies.GetFacilityStat(_slots(index).Attack, SessionData.ActionType.Physical), 0)
                                         Case 1
                                             work = 8 + Helpers.NextRandom(3, 5)
                                         Case 2
@@ -501,7 +501,7 @@ Partial Public Class CreatureRoster
                                             work = 14 + Helpers.NextRandom(3, 5)
                                     End Select
                                 Else
-                                    Select Case Globals.Trophies.blq(Globals.Trophies.blj(_slots(index).Attack, SessionData.ActionType.Rank), CInt(Globals.Trophies.bjo(placeId, ProgressRecord.ProgressSlot.Offset)))
+                                    Select Case Globals.Trophies.CountFacilitySlots(Globals.Trophies.GetFacilityStat(_slots(index).Attack, SessionData.ActionType.Physical), CInt(Globals.Trophies.GetMaterialStat(placeId, MaterialInfo.Element.Fire)))
                                         Case 1
                                             work = 10 + Helpers.NextRandom(3, 5)
                                         Case 2
@@ -513,52 +513,52 @@ Partial Public Class CreatureRoster
                             Case 16
                                 work = 6 + Helpers.NextRandom(3, 5)
                         End Select
-                        work += Globals.Trophies.bkj(ItemRecord.Grade.Nurture) * 3
+                        work += Globals.Trophies.SumPerkValues(ItemRecord.Grade.Grade9) * 3
 
                         SetPetFlag(_slots(index).OwnerId, work)
 
-                        Dim nurtureLevel As Integer = GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Upbringing)
+                        Dim nurtureLevel As Integer = GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.HpPercent)
                         strRet = colorOpen & GetPlayerName(_slots(index).OwnerId) & colorClose & "の育成をしています"
                         '初期のみ(10/30/50/70/90)
                         '10
                         If nurtureLevel >= 10 AndAlso GetMemberStage(_slots(index).OwnerId, 0) = 0 Then
-                            strRet = Helpers.ra(strRet, "<color=#adff2f>成長</color>は" & GetSpeciesShortName(GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.GrowthType)) & "のようです")
-                            strRet = Helpers.ra(strRet, "<color=#adff2f>" & GetStatName(CharacterStats2.StatKind.Strength) & "</color>は" & GetStatGradeText(_slots(index).OwnerId, CharacterStats2.StatKind.Strength, False))
+                            strRet = Helpers.AppendLine(strRet, "<color=#adff2f>成長</color>は" & GetSpeciesShortName(GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Focus)) & "のようです")
+                            strRet = Helpers.AppendLine(strRet, "<color=#adff2f>" & GetStatName(CharacterStats2.StatKind.Hp) & "</color>は" & GetStatGradeText(_slots(index).OwnerId, CharacterStats2.StatKind.Hp, False))
                             SetMemberStage(_slots(index).OwnerId, 0)
                         End If
                         '30
                         If nurtureLevel >= 30 AndAlso GetMemberStage(_slots(index).OwnerId, 1) = 0 Then
-                            strRet = Helpers.ra(strRet, "<color=#adff2f>" & GetStatName(CharacterStats2.StatKind.Agility) & "</color>は" & GetStatGradeText(_slots(index).OwnerId, CharacterStats2.StatKind.Agility, False))
-                            strRet = Helpers.ra(strRet, "<color=#adff2f>" & GetStatName(CharacterStats2.StatKind.Endurance) & "</color>は" & GetStatGradeText(_slots(index).OwnerId, CharacterStats2.StatKind.Endurance, False))
+                            strRet = Helpers.AppendLine(strRet, "<color=#adff2f>" & GetStatName(CharacterStats2.StatKind.Defense) & "</color>は" & GetStatGradeText(_slots(index).OwnerId, CharacterStats2.StatKind.Defense, False))
+                            strRet = Helpers.AppendLine(strRet, "<color=#adff2f>" & GetStatName(CharacterStats2.StatKind.Attack) & "</color>は" & GetStatGradeText(_slots(index).OwnerId, CharacterStats2.StatKind.Attack, False))
                             SetMemberStage(_slots(index).OwnerId, 1)
                         End If
                         '50
                         If nurtureLevel >= 50 AndAlso GetMemberStage(_slots(index).OwnerId, 2) = 0 Then
-                            strRet = Helpers.ra(strRet, "<color=#adff2f>" & GetStatName(CharacterStats2.StatKind.Dexterity) & "</color>は" & GetStatGradeText(_slots(index).OwnerId, CharacterStats2.StatKind.Dexterity, False))
-                            strRet = Helpers.ra(strRet, "<color=#adff2f>" & GetStatName(CharacterStats2.StatKind.Luck) & "</color>は" & GetStatGradeText(_slots(index).OwnerId, CharacterStats2.StatKind.Luck, False))
+                            strRet = Helpers.AppendLine(strRet, "<color=#adff2f>" & GetStatName(CharacterStats2.StatKind.Accuracy) & "</color>は" & GetStatGradeText(_slots(index).OwnerId, CharacterStats2.StatKind.Accuracy, False))
+                            strRet = Helpers.AppendLine(strRet, "<color=#adff2f>" & GetStatName(CharacterStats2.StatKind.Evasion) & "</color>は" & GetStatGradeText(_slots(index).OwnerId, CharacterStats2.StatKind.Evasion, False))
                             SetMemberStage(_slots(index).OwnerId, 2)
                         End If
                         '70
                         If nurtureLevel >= 70 AndAlso GetMemberStage(_slots(index).OwnerId, 3) = 0 Then
-                            strRet = Helpers.ra(strRet, "<color=#adff2f>" & GetStatName(CharacterStats2.StatKind.Vitality) & "</color>は" & GetStatGradeText(_slots(index).OwnerId, CharacterStats2.StatKind.Vitality, False))
-                            strRet = Helpers.ra(strRet, "<color=#adff2f>" & GetStatName(CharacterStats2.StatKind.Intellect) & "</color>は" & GetStatGradeText(_slots(index).OwnerId, CharacterStats2.StatKind.Intellect, False))
+                            strRet = Helpers.AppendLine(strRet, "<color=#adff2f>" & GetStatName(CharacterStats2.StatKind.MagicDefense) & "</color>は" & GetStatGradeText(_slots(index).OwnerId, CharacterStats2.StatKind.MagicDefense, False))
+                            strRet = Helpers.AppendLine(strRet, "<color=#adff2f>" & GetStatName(CharacterStats2.StatKind.MagicAttack) & "</color>は" & GetStatGradeText(_slots(index).OwnerId, CharacterStats2.StatKind.MagicAttack, False))
                             SetMemberStage(_slots(index).OwnerId, 3)
                         End If
                         '90
                         If nurtureLevel >= 90 AndAlso GetMemberStage(_slots(index).OwnerId, 4) = 0 Then
                             '-----------------性格と覚えている技------------------
-                            strRet = Helpers.ra(strRet, "<color=#adff2f>性格</color>は" & GetTraitName(CType(GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Personality), CharacterStats2.SkillSlot)) & "のようです")
+                            strRet = Helpers.AppendLine(strRet, "<color=#adff2f>性格</color>は" & GetTraitName(CType(GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Karma), CharacterStats2.SkillSlot)) & "のようです")
                             For slot As Integer = 0 To 5
                                 If TryGetPlayerStat(_slots(index).OwnerId, slot, skillId, skillLevel) = True Then
-                                    strRet = Helpers.ra(strRet, GetSkillNote(skillId) & "(" & skillLevel & ")を覚えています")
+                                    strRet = Helpers.AppendLine(strRet, GetSkillNote(skillId) & "(" & skillLevel & ")を覚えています")
                                 End If
                             Next
                             SetMemberStage(_slots(index).OwnerId, 4)
 
                         End If
-                        If GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Remaining) <= 0 Then
+                        If GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.CurrentHp) <= 0 Then
                             .Defense = 0
-                            strRet = Helpers.ra(strRet, colorOpen & GetPlayerName(_slots(index).OwnerId) & colorClose & "の育成が終わりました")
+                            strRet = Helpers.AppendLine(strRet, colorOpen & GetPlayerName(_slots(index).OwnerId) & colorClose & "の育成が終わりました")
 
                         End If
                 End Select

@@ -89,7 +89,7 @@ Partial Public Class CreatureRoster
 			With pet
 				If .Generation = id Then
 					' The value is set before its turn counter is cleared for the same slot.
-					.SetBuffValue(slot, GetEquipmentValue(slot, DojoRecord.DojoStat._3))
+					.SetBuffValue(slot, GetEquipmentValue(slot, DojoRecord.DojoStat.Spirit))
 					.ClearBuffTurns(slot)
 					Exit Sub
 				End If
@@ -228,7 +228,7 @@ Partial Public Class CreatureRoster
 			With pet
 				If .Generation = id Then
 					' Records the action at the current epx tick.
-					.AddAction(Globals.Trophies.epx, slot, itemId)
+					.AddAction(Globals.Trophies.TurnIndex, slot, itemId)
 					Exit Sub
 				End If
 			End With
@@ -245,7 +245,7 @@ Partial Public Class CreatureRoster
 		Dim result As Boolean = True
 		For i As Integer = 0 To 3
 			With _slots(i)
-				If .Phase = CharacterStats.Phase2._3 Then
+				If .Phase = CharacterStats.Phase2.Stage3 Then
 					If .Attack = unitId Then
 						result = False
 						Exit For
@@ -263,7 +263,7 @@ Partial Public Class CreatureRoster
 		Dim result As String = ""
 		For i As Integer = 0 To 3
 			With _slots(i)
-				If .Phase = CharacterStats.Phase2._3 Then
+				If .Phase = CharacterStats.Phase2.Stage3 Then
 					If .Attack = unitId Then
 						' Returns the name for the slot's OwnerId, or "" when no slot in phase _3
 						' holds unitId.
@@ -351,11 +351,11 @@ Partial Public Class CreatureRoster
 		Dim rate As Double
 		Dim speciesId As Integer
 		Dim weeks As Integer
-		speciesId = GetPlayerCategoryValue(id, CharacterStats2.StatusField._6)
+		speciesId = GetPlayerCategoryValue(id, CharacterStats2.StatusField.Focus)
 		' Age counts whole spans of 48 ticks of epx since the _9 value, and weeks holds the
 		' remainder (0 to 47). With 100 ticks elapsed, age is 2 and weeks is 4.
-		age = (Globals.Trophies.epx - (GetPlayerCategoryValue(id, CharacterStats2.StatusField._9))) \ 48
-		weeks = (Globals.Trophies.epx - GetPlayerCategoryValue(id, CharacterStats2.StatusField._9) - age * 48)
+		age = (Globals.Trophies.TurnIndex - (GetPlayerCategoryValue(id, CharacterStats2.StatusField.Mana))) \ 48
+		weeks = (Globals.Trophies.TurnIndex - GetPlayerCategoryValue(id, CharacterStats2.StatusField.Mana) - age * 48)
 		' Linear blend between the factors for age and age + 1. At age 2 with weeks 4 it is 0.7 +
 		' (0.9 - 0.7) / 48 * 4, about 0.717. An age past the table end takes the raw-stat fallback
 		' of GetGrowthFactor.
@@ -367,9 +367,9 @@ Partial Public Class CreatureRoster
 		Dim stat As Double
 		Dim speciesId As Integer
 		Dim weeks As Integer
-		speciesId = GetPlayerCategoryValue(id, CharacterStats2.StatusField._6)
-		age = (Globals.Trophies.epx - (GetPlayerCategoryValue(id, CharacterStats2.StatusField._9))) \ 48
-		weeks = (Globals.Trophies.epx - GetPlayerCategoryValue(id, CharacterStats2.StatusField._9) - age * 48)
+		speciesId = GetPlayerCategoryValue(id, CharacterStats2.StatusField.Focus)
+		age = (Globals.Trophies.TurnIndex - (GetPlayerCategoryValue(id, CharacterStats2.StatusField.Mana))) \ 48
+		weeks = (Globals.Trophies.TurnIndex - GetPlayerCategoryValue(id, CharacterStats2.StatusField.Mana) - age * 48)
 		' Same blend as GetGrowthRate, over the raw species values. "/" is floating division, so
 		' the integer difference keeps its fraction.
 		stat = (GetSpeciesValue(speciesId, age + 1) - GetSpeciesValue(speciesId, age)) / 48 * weeks + GetSpeciesValue(speciesId, age)
@@ -381,7 +381,7 @@ Partial Public Class CreatureRoster
 	'===============================================================================
 	Public Function GetPetAge(ByVal id As Integer) As Integer
 		Dim age As Integer
-		age = (Globals.Trophies.epx - (GetPlayerCategoryValue(id, CharacterStats2.StatusField._9))) \ 48
+		age = (Globals.Trophies.TurnIndex - (GetPlayerCategoryValue(id, CharacterStats2.StatusField.Mana))) \ 48
 		Return age
 	End Function
 	'===============================================================================
@@ -426,11 +426,11 @@ Partial Public Class CreatureRoster
 				result = CStr(GetPetAge(id)) & "歳"
 				' With flag 31 set the raw _5 value is shown; otherwise it is banded at 48, 36, 24
 				' and 12 into a mark.
-				If Globals.Trophies.bkh(31) = True Then
-					result &= "(" & CStr(GetPlayerCategoryValue(id, CharacterStats2.StatusField._5)) & ")"
+				If Globals.Trophies.IsPerkActive(31) = True Then
+					result &= "(" & CStr(GetPlayerCategoryValue(id, CharacterStats2.StatusField.TotalExp)) & ")"
 				Else
 					Dim mark As String = ""
-					Select Case GetPlayerCategoryValue(id, CharacterStats2.StatusField._5)
+					Select Case GetPlayerCategoryValue(id, CharacterStats2.StatusField.TotalExp)
 						Case Is >= 48
 							mark = "☆"
 						Case Is >= 36
@@ -446,12 +446,12 @@ Partial Public Class CreatureRoster
 				End If
 			Case 1
 				Dim birthWeek As Integer
-				birthWeek = GetPlayerCategoryValue(id, CharacterStats2.StatusField._9)
+				birthWeek = GetPlayerCategoryValue(id, CharacterStats2.StatusField.Mana)
 				' A year is 48 ticks: 12 months of 4 weeks. For 100, 100 Mod 48 = 4 gives month 4
 				' \ 4 + 1 = 2, and 100 Mod 4 = 0 gives week 1, so "2月1週".
 				result = (birthWeek Mod 48) \ 4 + 1 & "月" & birthWeek Mod 4 + 1 & "週"
 			Case 2
-				With CType(Traits.Item("ID" & CStr(GetPlayerCategoryValue(id, CharacterStats2.StatusField._6))), UnitData)
+				With CType(Traits.Item("ID" & CStr(GetPlayerCategoryValue(id, CharacterStats2.StatusField.Focus))), UnitData)
 					Dim rate As Double
 					rate = GetGrowthRate(id)
 					Dim mark As String
@@ -471,7 +471,7 @@ Partial Public Class CreatureRoster
 
 					' Flag 33 shows the long name with the rate rounded to one decimal; otherwise
 					' the short name and mark only.
-					If Globals.Trophies.bkh(33) = True Then
+					If Globals.Trophies.IsPerkActive(33) = True Then
 						result = .UnitName & "(" & mark & Math.Round(rate, 1) & ")"
 					Else
 						result = .UnitGroup & "(" & mark & ")"
@@ -479,21 +479,21 @@ Partial Public Class CreatureRoster
 
 					' When _10 is positive and member stage 0 is 0, "不明" replaces everything built
 					' above.
-					If GetPlayerCategoryValue(id, CharacterStats2.StatusField._10) > 0 Then
+					If GetPlayerCategoryValue(id, CharacterStats2.StatusField.CurrentHp) > 0 Then
 						If GetMemberStage(id, 0) = 0 Then
 							result = "不明"
 						End If
 					End If
 				End With
 			Case 5
-				If GetSlotStatus(id) <> CharacterStats.Phase2._5 Then
-					result = GetFoodName(GetPlayerCategoryValue(id, CharacterStats2.StatusField._12))
+				If GetSlotStatus(id) <> CharacterStats.Phase2.Stage5 Then
+					result = GetFoodName(GetPlayerCategoryValue(id, CharacterStats2.StatusField.Luck))
 				Else
 					result = "離乳食"
 				End If
 			Case 3
 				Dim level As Integer
-				level = GetPlayerCategoryValue(id, CharacterStats2.StatusField._15)
+				level = GetPlayerCategoryValue(id, CharacterStats2.StatusField.Hunger)
 				Select Case level
 					' The upper bounds are inclusive: 20 gives "×", 21 gives "△".
 					Case Is <= 20
@@ -509,7 +509,7 @@ Partial Public Class CreatureRoster
 				End Select
 			Case 4
 				Dim level As Integer
-				level = GetPlayerCategoryValue(id, CharacterStats2.StatusField._14)
+				level = GetPlayerCategoryValue(id, CharacterStats2.StatusField.Fatigue)
 				Select Case level
 					' Upper bounds here are inclusive as well, on a wider scale: 100, 250, 500 and
 					' 800.
@@ -528,15 +528,15 @@ Partial Public Class CreatureRoster
 
 				' The trait is named when _10 is 0, or when member stage 4 equals 1; any other
 				' case shows "不明".
-				If GetPlayerCategoryValue(id, CharacterStats2.StatusField._10) = 0 Then
-					result = GetTraitName(CType(GetPlayerCategoryValue(id, CharacterStats2.StatusField._13), CharacterStats2.SkillSlot))
+				If GetPlayerCategoryValue(id, CharacterStats2.StatusField.CurrentHp) = 0 Then
+					result = GetTraitName(CType(GetPlayerCategoryValue(id, CharacterStats2.StatusField.Karma), CharacterStats2.SkillSlot))
 				ElseIf GetMemberStage(id, 4) = 1 Then
-					result = GetTraitName(CType(GetPlayerCategoryValue(id, CharacterStats2.StatusField._13), CharacterStats2.SkillSlot))
+					result = GetTraitName(CType(GetPlayerCategoryValue(id, CharacterStats2.StatusField.Karma), CharacterStats2.SkillSlot))
 				Else
 					result = "不明"
 				End If
 			Case 7
-				result = CStr(GetPlayerCategoryValue(id, CharacterStats2.StatusField._18)) & "戦" & GetPlayerCategoryValue(id, CharacterStats2.StatusField._19) & "勝"
+				result = CStr(GetPlayerCategoryValue(id, CharacterStats2.StatusField.ActionCount)) & "戦" & GetPlayerCategoryValue(id, CharacterStats2.StatusField.UnfinishedActions) & "勝"
 		End Select
 		Return result
 	End Function
@@ -544,86 +544,86 @@ Partial Public Class CreatureRoster
 		Dim result As Boolean
 		Dim speciesId As Integer
 		' This uses field _7, while the growth methods read the species from _6.
-		speciesId = GetPlayerCategoryValue(id, CharacterStats2.StatusField._7)
+		speciesId = GetPlayerCategoryValue(id, CharacterStats2.StatusField.Rarity)
 		result = CheckCompatibility(speciesId, kind)
 		Return result
 	End Function
 	Public Sub GetTraitLevels(ByVal trait As CharacterStats2.SkillSlot, ByRef first As Integer, ByRef second As Integer)
 		'-性格idを2つのIDに変換
 		Select Case trait
-			Case CharacterStats2.SkillSlot._1
+			Case CharacterStats2.SkillSlot.Slot1
 				first = 1
 				second = 1
-			Case CharacterStats2.SkillSlot._2
+			Case CharacterStats2.SkillSlot.Slot2
 				first = 1
 				second = 2
-			Case CharacterStats2.SkillSlot._3
+			Case CharacterStats2.SkillSlot.Slot3
 				first = 1
 				second = 3
-			Case CharacterStats2.SkillSlot._4
+			Case CharacterStats2.SkillSlot.Slot4
 				first = 1
 				second = 4
-			Case CharacterStats2.SkillSlot._5
+			Case CharacterStats2.SkillSlot.Slot5
 				first = 1
 				second = 5
-			Case CharacterStats2.SkillSlot._6
+			Case CharacterStats2.SkillSlot.Slot6
 				first = 2
 				second = 1
-			Case CharacterStats2.SkillSlot._7
+			Case CharacterStats2.SkillSlot.Slot7
 				first = 2
 				second = 2
-			Case CharacterStats2.SkillSlot._8
+			Case CharacterStats2.SkillSlot.Slot8
 				first = 2
 				second = 3
-			Case CharacterStats2.SkillSlot._9
+			Case CharacterStats2.SkillSlot.Slot9
 				first = 2
 				second = 4
-			Case CharacterStats2.SkillSlot._10
+			Case CharacterStats2.SkillSlot.Slot10
 				first = 2
 				second = 5
-			Case CharacterStats2.SkillSlot._11
+			Case CharacterStats2.SkillSlot.Slot11
 				first = 3
 				second = 1
-			Case CharacterStats2.SkillSlot._12
+			Case CharacterStats2.SkillSlot.Slot12
 				first = 3
 				second = 2
-			Case CharacterStats2.SkillSlot._13
+			Case CharacterStats2.SkillSlot.Slot13
 				first = 3
 				second = 3
-			Case CharacterStats2.SkillSlot._14
+			Case CharacterStats2.SkillSlot.Slot14
 				first = 3
 				second = 4
-			Case CharacterStats2.SkillSlot._15
+			Case CharacterStats2.SkillSlot.Slot15
 				first = 3
 				second = 5
-			Case CharacterStats2.SkillSlot._16
+			Case CharacterStats2.SkillSlot.Slot16
 				first = 4
 				second = 1
-			Case CharacterStats2.SkillSlot._17
+			Case CharacterStats2.SkillSlot.Slot17
 				first = 4
 				second = 2
-			Case CharacterStats2.SkillSlot._18
+			Case CharacterStats2.SkillSlot.Slot18
 				first = 4
 				second = 3
-			Case CharacterStats2.SkillSlot._19
+			Case CharacterStats2.SkillSlot.Slot19
 				first = 4
 				second = 4
-			Case CharacterStats2.SkillSlot._20
+			Case CharacterStats2.SkillSlot.Slot20
 				first = 4
 				second = 5
-			Case CharacterStats2.SkillSlot._21
+			Case CharacterStats2.SkillSlot.Slot21
 				first = 5
 				second = 1
-			Case CharacterStats2.SkillSlot._22
+			Case CharacterStats2.SkillSlot.Slot22
 				first = 5
 				second = 2
-			Case CharacterStats2.SkillSlot._23
+			Case CharacterStats2.SkillSlot.Slot23
 				first = 5
 				second = 3
-			Case CharacterStats2.SkillSlot._24
+			Case CharacterStats2.SkillSlot.Slot24
 				first = 5
 				second = 4
-			Case CharacterStats2.SkillSlot._25
+			Case CharacterStats2.SkillSlot.Slot25
 				first = 5
 				second = 5
 		End Select
@@ -631,55 +631,55 @@ Partial Public Class CreatureRoster
 	Public Function GetTraitName(ByVal trait As CharacterStats2.SkillSlot) As String
 		Dim result As String = ""
 		Select Case trait
-			Case CharacterStats2.SkillSlot._1
+			Case CharacterStats2.SkillSlot.Slot1
 				result = "臆病"
-			Case CharacterStats2.SkillSlot._2
+			Case CharacterStats2.SkillSlot.Slot2
 				result = "うっかりや"
-			Case CharacterStats2.SkillSlot._3
+			Case CharacterStats2.SkillSlot.Slot3
 				result = "寂しがり"
-			Case CharacterStats2.SkillSlot._4
+			Case CharacterStats2.SkillSlot.Slot4
 				result = "おとなしい"
-			Case CharacterStats2.SkillSlot._5
+			Case CharacterStats2.SkillSlot.Slot5
 				result = "おっとり"
-			Case CharacterStats2.SkillSlot._6
+			Case CharacterStats2.SkillSlot.Slot6
 				result = "気紛れ"
-			Case CharacterStats2.SkillSlot._7
+			Case CharacterStats2.SkillSlot.Slot7
 				result = "控えめ"
-			Case CharacterStats2.SkillSlot._8
+			Case CharacterStats2.SkillSlot.Slot8
 				result = "テレや"
-			Case CharacterStats2.SkillSlot._9
+			Case CharacterStats2.SkillSlot.Slot9
 				result = "慎重"
-			Case CharacterStats2.SkillSlot._10
+			Case CharacterStats2.SkillSlot.Slot10
 				result = "穏やか"
-			Case CharacterStats2.SkillSlot._11
+			Case CharacterStats2.SkillSlot.Slot11
 				result = "せっかち"
-			Case CharacterStats2.SkillSlot._12
+			Case CharacterStats2.SkillSlot.Slot12
 				result = "能天気"
-			Case CharacterStats2.SkillSlot._13
+			Case CharacterStats2.SkillSlot.Slot13
 				result = "素直"
-			Case CharacterStats2.SkillSlot._14
+			Case CharacterStats2.SkillSlot.Slot14
 				result = "のんき"
-			Case CharacterStats2.SkillSlot._15
+			Case CharacterStats2.SkillSlot.Slot15
 				result = "冷静"
-			Case CharacterStats2.SkillSlot._16
+			Case CharacterStats2.SkillSlot.Slot16
 				result = "やんちゃ"
-			Case CharacterStats2.SkillSlot._17
+			Case CharacterStats2.SkillSlot.Slot17
 				result = "無邪気"
-			Case CharacterStats2.SkillSlot._18
+			Case CharacterStats2.SkillSlot.Slot18
 				result = "生意気"
-			Case CharacterStats2.SkillSlot._19
+			Case CharacterStats2.SkillSlot.Slot19
 				result = "図太い"
-			Case CharacterStats2.SkillSlot._20
+			Case CharacterStats2.SkillSlot.Slot20
 				result = "陽気"
-			Case CharacterStats2.SkillSlot._21
+			Case CharacterStats2.SkillSlot.Slot21
 				result = "腕白"
-			Case CharacterStats2.SkillSlot._22
+			Case CharacterStats2.SkillSlot.Slot22
 				result = "意地っ張り"
-			Case CharacterStats2.SkillSlot._23
+			Case CharacterStats2.SkillSlot.Slot23
 				result = "がんばりや"
-			Case CharacterStats2.SkillSlot._24
+			Case CharacterStats2.SkillSlot.Slot24
 				result = "真面目"
-			Case CharacterStats2.SkillSlot._25
+			Case CharacterStats2.SkillSlot.Slot25
 				result = "勇敢"
 		End Select
 
@@ -782,7 +782,7 @@ Partial Public Class CreatureRoster
 			With pet
 				' Phase _5 pets cost a flat 10, matching the "離乳食" label in GetPetInfo. Other pets
 				' pay the price of the food code stored in Luck, and an unknown code costs 0.
-				If GetSlotStatus(.Generation) <> CharacterStats.Phase2._5 Then
+				If GetSlotStatus(.Generation) <> CharacterStats.Phase2.Stage5 Then
 					total += GetFoodPrice(.Luck)
 				Else
 					total += 10
@@ -796,7 +796,7 @@ Partial Public Class CreatureRoster
 		For Each pet As CharacterStats2 In Attributes
 			With pet
 				If .Generation = id Then
-					If GetSlotStatus(.Generation) <> CharacterStats.Phase2._5 Then
+					If GetSlotStatus(.Generation) <> CharacterStats.Phase2.Stage5 Then
 						'えさをやる
 						Select Case .Luck
 							Case 1
@@ -840,36 +840,36 @@ Partial Public Class CreatureRoster
 							Case Is >= 70
 								.ReduceFatigue(3)
 								.ReduceHunger(1)
-								If (Globals.Trophies.epy + GetSlotValue(id, CharacterStats.StatKind._6)) Mod 2 = 0 Then
+								If (Globals.Trophies.Seed + GetSlotValue(id, CharacterStats.StatKind.Wins)) Mod 2 = 0 Then
 									.ReduceTotalExp(1)
 								End If
 							Case Is >= 60
-								If (Globals.Trophies.epy + GetSlotValue(id, CharacterStats.StatKind._6)) Mod 3 = 0 Then
+								If (Globals.Trophies.Seed + GetSlotValue(id, CharacterStats.StatKind.Wins)) Mod 3 = 0 Then
 									.ReduceTotalExp(1)
 								End If
-								If (Globals.Trophies.epy + GetSlotValue(id, CharacterStats.StatKind._6)) Mod 2 = 0 Then
+								If (Globals.Trophies.Seed + GetSlotValue(id, CharacterStats.StatKind.Wins)) Mod 2 = 0 Then
 									.ReduceHunger(1)
 									.ReduceFatigue(1)
 								End If
 							Case Is >= 50
-								If (Globals.Trophies.epy + GetSlotValue(id, CharacterStats.StatKind._6)) Mod 2 = 0 Then
+								If (Globals.Trophies.Seed + GetSlotValue(id, CharacterStats.StatKind.Wins)) Mod 2 = 0 Then
 									.ReduceHunger(1)
 								End If
 							Case Is >= 40
-								If (Globals.Trophies.epy + GetSlotValue(id, CharacterStats.StatKind._6)) Mod 3 = 0 Then
+								If (Globals.Trophies.Seed + GetSlotValue(id, CharacterStats.StatKind.Wins)) Mod 3 = 0 Then
 									.ReduceHunger(1)
 								End If
 							Case Is >= 30
-								If (Globals.Trophies.epy + GetSlotValue(id, CharacterStats.StatKind._6)) Mod 4 = 0 Then
+								If (Globals.Trophies.Seed + GetSlotValue(id, CharacterStats.StatKind.Wins)) Mod 4 = 0 Then
 									.ReduceHunger(1)
 								End If
 							Case Is >= 20
-								If (Globals.Trophies.epy + GetSlotValue(id, CharacterStats.StatKind._6)) Mod 3 = 0 Then
+								If (Globals.Trophies.Seed + GetSlotValue(id, CharacterStats.StatKind.Wins)) Mod 3 = 0 Then
 									.AddHunger(1)
 									.AddFatigue(1)
 								End If
 							Case Is >= 10
-								If (Globals.Trophies.epy + GetSlotValue(id, CharacterStats.StatKind._6)) Mod 2 = 0 Then
+								If (Globals.Trophies.Seed + GetSlotValue(id, CharacterStats.StatKind.Wins)) Mod 2 = 0 Then
 									.AddHunger(1)
 								End If
 								.AddFatigue(1)
@@ -883,11 +883,11 @@ Partial Public Class CreatureRoster
 						' Grade bonuses are added only when positive. A zero or negative fatigue
 						' bonus ends the call early, with the same result as reaching Exit Sub
 						' below.
-						hungerBonus = Globals.Trophies.bkj(ItemRecord.Grade._5)
+						hungerBonus = Globals.Trophies.SumPerkValues(ItemRecord.Grade.Grade5)
 						If hungerBonus > 0 Then
 							.AddHunger(hungerBonus)
 						End If
-						fatigueBonus = Globals.Trophies.bkj(ItemRecord.Grade._7)
+						fatigueBonus = Globals.Trophies.SumPerkValues(ItemRecord.Grade.Grade7)
 						If fatigueBonus <= 0 Then Exit Sub
 						.AddFatigue(fatigueBonus)
 
@@ -997,7 +997,7 @@ Partial Public Class CreatureRoster
 				If .Generation = id Then
 					' True whenever the elapsed ticks are a whole multiple of 48, including 0. VB
 					' Mod keeps the dividend's sign, so -48 also gives 0.
-					If (Globals.Trophies.epx - .GetMana) Mod 48 = 0 Then
+					If (Globals.Trophies.TurnIndex - .GetMana) Mod 48 = 0 Then
 						result = True
 					End If
 					Exit For

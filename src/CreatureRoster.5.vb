@@ -278,7 +278,7 @@ Partial Public Class CreatureRoster
         Dim result As Integer = 0
         For Each item As CharacterStats2 In Me.Attributes
             If Not item.Generation <> id Then
-                result = item.CountMatchingActions(kind, Globals.Trophies.CurrentWeek)
+                result = item.CountMatchingActions(kind, Globals.Trophies.TurnIndex)
                 Exit For
             End If
         Next
@@ -350,7 +350,7 @@ Partial Public Class CreatureRoster
             With item
                 If Not .Generation <> id Then
                     Select Case kind
-                        Case CharacterStats2.StatKind.Life
+                        Case CharacterStats2.StatKind.Hp
                             Dim value As Integer
                             value = .GetBaseStat(kind)
                             If value <= 200 Then
@@ -418,21 +418,21 @@ Partial Public Class CreatureRoster
         Dim kind As CharacterStats2.StatKind
         Select Case index
             Case 1
-                kind = CharacterStats2.StatKind.Life
+                kind = CharacterStats2.StatKind.Hp
             Case 2
-                kind = CharacterStats2.StatKind.Strength
+                kind = CharacterStats2.StatKind.Attack
             Case 3
-                kind = CharacterStats2.StatKind.Agility
+                kind = CharacterStats2.StatKind.Defense
             Case 4
-                kind = CharacterStats2.StatKind.Endurance
+                kind = CharacterStats2.StatKind.Accuracy
             Case 5
-                kind = CharacterStats2.StatKind.Wisdom
+                kind = CharacterStats2.StatKind.Evasion
             Case 6
-                kind = CharacterStats2.StatKind.Magic
+                kind = CharacterStats2.StatKind.MagicAttack
             Case 7
-                kind = CharacterStats2.StatKind.Spirit
+                kind = CharacterStats2.StatKind.MagicDefense
             Case 8
-                kind = CharacterStats2.StatKind.Fame
+                kind = CharacterStats2.StatKind.Agility
             Case Else
                 Return result
         End Select
@@ -440,8 +440,8 @@ Partial Public Class CreatureRoster
             With item
                 If Not .Generation <> id Then
                     If .GetHp = 0 Then
-                        If Not kind = CharacterStats2.StatKind.Fame Then
-                            If Globals.Trophies.IsOptionEnabled(32) AndAlso Me.GetPetAge(id) > 0 Then
+                        If Not kind = CharacterStats2.StatKind.Agility Then
+                            If Globals.Trophies.IsPerkActive(32) AndAlso Me.GetPetAge(id) > 0 Then
                                 result = .GetCurrentStat(kind) & "(" & .GetBaseStat(kind) & "/" & GetStatGradeText(id, kind) & ")"
                             Else
                                 result = .GetCurrentStat(kind) & "(" & GetStatGradeSymbol(id, kind) & "/" & GetStatGradeText(id, kind) & ")"
@@ -452,31 +452,31 @@ Partial Public Class CreatureRoster
                         Exit For
                     End If
                     Select Case kind
-                        Case CharacterStats2.StatKind.Life
+                        Case CharacterStats2.StatKind.Hp
                             If Not Me.GetMemberStage(id, 0) = 1 Then
                                 result = "不明"
                             Else
                                 result = .GetCurrentStat(kind) & "(" & GetStatGradeSymbol(id, kind) & "/" & GetStatGradeText(id, kind) & ")"
                             End If
-                        Case CharacterStats2.StatKind.Strength, CharacterStats2.StatKind.Agility
+                        Case CharacterStats2.StatKind.Attack, CharacterStats2.StatKind.Defense
                             If Not Me.GetMemberStage(id, 1) = 1 Then
                                 result = "不明"
                             Else
                                 result = .GetCurrentStat(kind) & "(" & GetStatGradeSymbol(id, kind) & "/" & GetStatGradeText(id, kind) & ")"
                             End If
-                        Case CharacterStats2.StatKind.Endurance, CharacterStats2.StatKind.Wisdom
+                        Case CharacterStats2.StatKind.Accuracy, CharacterStats2.StatKind.Evasion
                             If Not Me.GetMemberStage(id, 2) = 1 Then
                                 result = "不明"
                             Else
                                 result = .GetCurrentStat(kind) & "(" & GetStatGradeSymbol(id, kind) & "/" & GetStatGradeText(id, kind) & ")"
                             End If
-                        Case CharacterStats2.StatKind.Magic, CharacterStats2.StatKind.Spirit
+                        Case CharacterStats2.StatKind.MagicAttack, CharacterStats2.StatKind.MagicDefense
                             If Not Me.GetMemberStage(id, 3) = 1 Then
                                 result = "不明"
                             Else
                                 result = .GetCurrentStat(kind) & "(" & GetStatGradeSymbol(id, kind) & "/" & GetStatGradeText(id, kind) & ")"
                             End If
-                        Case CharacterStats2.StatKind.Fame
+                        Case CharacterStats2.StatKind.Agility
                             result = .GetCurrentStat(kind)
                     End Select
                     Exit For
@@ -536,9 +536,9 @@ Partial Public Class CreatureRoster
                         With record
                             Dim row As SortableRow
                             row = New SortableRow(3)
-                            row.SetText(0, Globals.Trophies.GetDateText(.Value3))
+                            row.SetText(0, Globals.Trophies.FormatDate(.Value3))
                             row.SetText(1, Globals.Trophies.GetTournamentName(.Value2))
-                            row.SetText(2, Globals.Trophies.GetTournamentValue(.Value2, ProgressRecord.ProgressSlot.BestRound) - 1)
+                            row.SetText(2, Globals.Trophies.GetTournamentValue(.Value2, ProgressRecord.ProgressSlot.Value1) - 1)
                             If .Value4 = 0 Then
                                 row.SetText(3, "")
                             Else
@@ -571,7 +571,7 @@ Partial Public Class CreatureRoster
         Do
             used = False
             For Each item As CharacterStats2 In Me.Attributes
-                If Not item.GetField(CharacterStats2.StatusField.SlotIndex) <> candidate Then
+                If Not item.GetField(CharacterStats2.StatusField.Potential) <> candidate Then
                     used = True
                     Exit For
                 End If
@@ -600,7 +600,7 @@ Partial Public Class CreatureRoster
     End Function
 
     Public Function GetSlotStatus(ByVal ownerId As Integer) As CharacterStats.Phase2
-        Dim result As CharacterStats.Phase2 = CharacterStats.Phase2.Free
+        Dim result As CharacterStats.Phase2 = CharacterStats.Phase2.Stage0
         For i As Integer = 0 To 3
             If Not Me._slots(i).OwnerId <> ownerId Then
                 result = Me._slots(i).Phase
@@ -642,15 +642,15 @@ Partial Public Class CreatureRoster
     Public Function DescribeSlot(ByVal index As Integer) As String
         With Me._slots(index)
             Select Case .Phase
-                Case CharacterStats.Phase2.Free
+                Case CharacterStats.Phase2.Stage0
                     Return "自由"
-                Case CharacterStats.Phase2.Hunting
-                    Return Globals.Monsters.GetAreaName(.Attack) & "(" & .Defense & ")"
-                Case CharacterStats.Phase2.Contest
-                    Return Globals.Trophies.GetEventName(.Attack) & "(" & .Defense & ")"
-                Case CharacterStats.Phase2.Tournament
+                Case CharacterStats.Phase2.Stage2
+                    Return Globals.Monsters.GetResearchName(.Attack) & "(" & .Defense & ")"
+                Case CharacterStats.Phase2.Stage1
+                    Return Globals.Trophies.GetItemName(.Attack) & "(" & .Defense & ")"
+                Case CharacterStats.Phase2.Stage3
                     Return Globals.Trophies.GetTournamentName(.Attack)
-                Case CharacterStats.Phase2.Training
+                Case CharacterStats.Phase2.Stage4
                     Dim text As String
                     text = "訓練中"
                     If Not .Defense <> 99 Then
@@ -658,15 +658,15 @@ Partial Public Class CreatureRoster
                         text = text & "(" & .Defense & ")"
                     End If
                     Return text
-                Case CharacterStats.Phase2.Childcare
+                Case CharacterStats.Phase2.Stage5
                     Return "育児期間"
-                Case CharacterStats.Phase2.SpecialTraining
+                Case CharacterStats.Phase2.Stage6
                     Return "特訓中(" & .Defense & ")"
-                Case CharacterStats.Phase2.Dojo
+                Case CharacterStats.Phase2.Stage7
                     Return "道場(" & .Defense & ")"
-                Case CharacterStats.Phase2.Lost
+                Case CharacterStats.Phase2.Stage8
                     Return "遭難"
-                Case CharacterStats.Phase2.Injured
+                Case CharacterStats.Phase2.Stage9
                     Return "怪我(" & .Defense & "週)"
                 Case Else
                     Return ""
@@ -710,7 +710,7 @@ Partial Public Class CreatureRoster
     Public Sub ResetSlotToId(ByVal index As Integer, ByVal ownerId As Integer)
         With Me._slots(index)
             .OwnerId = ownerId
-            .Phase = CharacterStats.Phase2.Free
+            .Phase = CharacterStats.Phase2.Stage0
             .Attack = 0
             .Defense = 0
         End With
@@ -731,7 +731,7 @@ Partial Public Class CreatureRoster
         For i As Integer = 0 To 3
             With Me._slots(i)
                 If Not .OwnerId <> ownerId Then
-                    .Phase = CharacterStats.Phase2.Free
+                    .Phase = CharacterStats.Phase2.Stage0
                     .Attack = 0
                     .Defense = 0
                     .Speed = 0
@@ -747,12 +747,12 @@ Partial Public Class CreatureRoster
             With item
                 If Not .Generation <> id Then
                     result(0) = 0
-                    result(1) = .GetCurrentStat(CharacterStats2.StatKind.Life)
-                    result(2) = .GetCurrentStat(CharacterStats2.StatKind.Strength)
-                    result(3) = .GetCurrentStat(CharacterStats2.StatKind.Endurance)
-                    result(4) = .GetCurrentStat(CharacterStats2.StatKind.Agility)
-                    result(5) = .GetCurrentStat(CharacterStats2.StatKind.Wisdom)
-                    result(6) = .GetCurrentStat(CharacterStats2.StatKind.Magic) + .GetCurrentStat(CharacterStats2.StatKind.Spirit)
+                    result(1) = .GetCurrentStat(CharacterStats2.StatKind.Hp)
+                    result(2) = .GetCurrentStat(CharacterStats2.StatKind.Attack)
+                    result(3) = .GetCurrentStat(CharacterStats2.StatKind.Accuracy)
+                    result(4) = .GetCurrentStat(CharacterStats2.StatKind.Defense)
+                    result(5) = .GetCurrentStat(CharacterStats2.StatKind.Evasion)
+                    result(6) = .GetCurrentStat(CharacterStats2.StatKind.MagicAttack) + .GetCurrentStat(CharacterStats2.StatKind.MagicDefense)
                     Exit For
                 End If
             End With

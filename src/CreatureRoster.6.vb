@@ -30,20 +30,20 @@ Partial Public Class CreatureRoster
         'TRUE＝ＯＫ、FALSE＝ダメ
         Dim result As Boolean = False
 
-        Dim flagSet As FlagRecord = DirectCast(Unlocks.Item("ID" + GetCreatureStat(id, CharacterStats3.StatKind.FlagSet).ToString), FlagRecord)
+        Dim flagSet As FlagRecord = DirectCast(Unlocks.Item("ID" + GetCreatureStat(id, CharacterStats3.StatKind.Spirit).ToString), FlagRecord)
 
         Select Case kind
-            Case CharacterStats2.AptitudeKind.Any
+            Case CharacterStats2.AptitudeKind.Aptitude1
                 result = True
-            Case CharacterStats2.AptitudeKind.Assault
+            Case CharacterStats2.AptitudeKind.Aptitude5
                 result = flagSet.Flag4
-            Case CharacterStats2.AptitudeKind.Rest
+            Case CharacterStats2.AptitudeKind.Aptitude6
                 result = flagSet.Flag1
-            Case CharacterStats2.AptitudeKind.Guard
+            Case CharacterStats2.AptitudeKind.Aptitude2
                 result = flagSet.Flag2
-            Case CharacterStats2.AptitudeKind.None
+            Case CharacterStats2.AptitudeKind.Aptitude4
                 result = True
-            Case CharacterStats2.AptitudeKind.Technical
+            Case CharacterStats2.AptitudeKind.Aptitude3
                 result = flagSet.Flag3
         End Select
 
@@ -88,7 +88,7 @@ Partial Public Class CreatureRoster
         'レスト用技一覧の出力
         Dim str As String = "覚えられる対象技" + vbCr + vbLf + vbCr + vbLf + "魔法"
         Try
-            Dim flagSet As FlagRecord = DirectCast(Unlocks.Item("ID" + GetCreatureStat(id, CharacterStats3.StatKind.FlagSet).ToString), FlagRecord)
+            Dim flagSet As FlagRecord = DirectCast(Unlocks.Item("ID" + GetCreatureStat(id, CharacterStats3.StatKind.Spirit).ToString), FlagRecord)
             Dim current As FlagRecord = flagSet
             If (current.Flag1) Then
                 str = Helpers.AppendLine(str, "")
@@ -215,7 +215,7 @@ Partial Public Class CreatureRoster
         '指定パーティーの次のモンスターが覚えるS技の内、最も初期に取得するもの＝ID
         'id=パーティー、skillValue=パーティーの技値
         Dim family As Integer
-        family = GetCreatureStat(id, CharacterStats3.StatKind.Family)
+        family = GetCreatureStat(id, CharacterStats3.StatKind.Strength)
         Dim found As Boolean = False
         Dim moveId As Integer = 0
         Dim rank As Integer = 1
@@ -307,6 +307,11 @@ Partial Public Class CreatureRoster
         Return shuffled(0)
     End Function
 
+    Private Function CreateNonce(ByVal id As Integer) As Guid
+        '並べ替え用の使い捨てキーを返す（呼ぶたびに別の値なのでOrderByがシャッフルになる）
+        Return Guid.NewGuid()
+    End Function
+
 
     Public Function FindFreeCompanionId() As Integer
         '新規レストパーティー番号を作る（現在存在する番号＋１）
@@ -343,7 +348,7 @@ Partial Public Class CreatureRoster
 
         Dim roll As Integer = Helpers.NextRandom(1, 100)
 
-        Select Case core(CoreData.StatSlot.Species)
+        Select Case core(CoreData.StatSlot.Slot8)
             Case Is < 4
                 Select Case roll
                     Case Is <= 50
@@ -415,7 +420,7 @@ Partial Public Class CreatureRoster
         End Select
 
 
-        If 75 - core(CoreData.StatSlot.Talent) * 2 > Helpers.NextRandom(1, 120) Then
+        If 75 - core(CoreData.StatSlot.Slot12) * 2 > Helpers.NextRandom(1, 120) Then
             Select Case roll Mod 4
                 Case 0
                     kind = 14
@@ -433,7 +438,7 @@ Partial Public Class CreatureRoster
 
         hp = unit.MaxHp
 
-        rate = CDbl((40 - core(CoreData.StatSlot.Talent))) / 2 / 100
+        rate = CDbl((40 - core(CoreData.StatSlot.Slot12))) / 2 / 100
 
 
         If (roll Mod 2) = 0 Then
@@ -526,10 +531,10 @@ Partial Public Class CreatureRoster
             Case CharacterStats2.StatKind.Defense
                 'DF
                 result = (book.Evasion2 + baseValue + bonus) \ 2
-            Case CharacterStats2.StatKind.Hit
+            Case CharacterStats2.StatKind.Accuracy
                 'RE
                 result = (book.Guard2 + baseValue + bonus) \ 2
-            Case CharacterStats2.StatKind.Avoid
+            Case CharacterStats2.StatKind.Evasion
                 'AV
                 result = (book.Wisdom2 + baseValue + bonus) \ 2
             Case CharacterStats2.StatKind.MagicAttack
@@ -743,7 +748,7 @@ Partial Public Class CreatureRoster
         End If
 
         Select Case stat
-            Case CharacterStats2.StatKind.Speed
+            Case CharacterStats2.StatKind.Agility
                 result = book.Fortune2
             Case CharacterStats2.StatKind.Hp
                 'HP
@@ -761,7 +766,7 @@ Partial Public Class CreatureRoster
         '成功したら新規レストペットIDを返す
 
         Dim companion As CharacterStats2
-        Dim core As CoreData = Globals.Monsters.GetData(monsterId)
+        Dim core As CoreData = Globals.Monsters.GetFacility(monsterId)
 
         companion = New CharacterStats2(name, bookId, FindFreeCompanionId())
 
@@ -782,26 +787,26 @@ Partial Public Class CreatureRoster
             RollBaseStats(core, kind, totalExp)
             .SetTotalExp(totalExp)
             .Focus = kind
-            .Karma = RollGrowthIndex(core(CoreData.StatSlot.Diet), core(CoreData.StatSlot.Appetite))
-            .SetMana(Globals.Trophies.DefaultMana)
+            .Karma = RollGrowthIndex(core(CoreData.StatSlot.Slot10), core(CoreData.StatSlot.Slot11))
+            .SetMana(Globals.Trophies.TurnIndex)
 
             '\値
             For growthIndex As Integer = 1 To 7
-                .SetGrowthRate(growthIndex, RollIndividualValue(growthIndex, core(CoreData.StatSlot.Talent), bookId, core(growthIndex)))
+                .SetGrowthRate(growthIndex, RollIndividualValue(growthIndex, core(CoreData.StatSlot.Slot12), bookId, core(growthIndex)))
             Next
 
             '基本値
             For baseIndex As Integer = 1 To 7
-                .SetBaseStat(baseIndex, RollEffortValue(baseIndex, bookId, core(CoreData.StatSlot.Talent), .GetGrowthRate(baseIndex)))
+                .SetBaseStat(baseIndex, RollEffortValue(baseIndex, bookId, core(CoreData.StatSlot.Slot12), .GetGrowthRate(baseIndex)))
             Next
 
             '素値
             For currentIndex As Integer = 1 To 7
                 .SetCurrentStat(currentIndex, ApplyStatModifier(kind, currentIndex, .GetGrowthRate(currentIndex) + book.GetStat(currentIndex)))
             Next
-            .SetCurrentStat(CharacterStats2.StatKind.Speed, GetCreatureStat(bookId, CharacterStats3.StatKind.Speed))
+            .SetCurrentStat(CharacterStats2.StatKind.Agility, GetCreatureStat(bookId, CharacterStats3.StatKind.Speed))
 
-            .Charm = core.GetStatValue(CoreData.CoreAttribute.Charm)
+            .Charm = core.GetStatValue(CoreData.CoreAttribute.Bonus)
 
             '成長
             Dim c As Integer = 0
@@ -811,7 +816,7 @@ Partial Public Class CreatureRoster
                 If core.TryGetRange(rangeIndex, skillId, skillLevel) Then
                     If (IsSkillUnlockedFor(bookId, skillId)) Then
                         '資質判定、跳ね上がる資質を持つ確率UP
-                        If (core(CoreData.StatSlot.Talent) * 3 + .Charm * 5 >= Helpers.NextRandom(1, 100)) Then
+                        If (core(CoreData.StatSlot.Slot12) * 3 + .Charm * 5 >= Helpers.NextRandom(1, 100)) Then
                             .AddBuff(skillId, skillLevel, c)
                             c += 1
 
@@ -878,16 +883,16 @@ Partial Public Class CreatureRoster
 
         If (isRest = False) Then
 
-            Globals.Trophies.Notify(Globals.Trophies.GetNewSlot(companion.Generation), companion.Generation, True)
+            Globals.Trophies.SetFacilityUses(Globals.Trophies.FindFacilityForUse(companion.Generation), companion.Generation, True)
 
         Else
             'レストペットやから倉庫出庫の扱いや
 
-            Globals.Trophies.Notify(Globals.Trophies.GetStoredSlot(companion.Generation), companion.Generation, False)
+            Globals.Trophies.SetFacilityUses(Globals.Trophies.FindBestFacility(companion.Generation), companion.Generation, False)
 
             companion.SetHp(GetBaseExperience(companion.Focus))
 
-            SetSlotAssignment(companion.Generation, CharacterStats.Phase2.StorageOut, Globals.Trophies.GetAssignedSlot(companion.Generation), 99, 0, 0)
+            SetSlotAssignment(companion.Generation, CharacterStats.Phase2.Stage5, Globals.Trophies.GetFacilityIdByUse(companion.Generation), 99, 0, 0)
 
         End If
         Return result

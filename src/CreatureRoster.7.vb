@@ -379,9 +379,9 @@ Partial Public Class CreatureRoster
         For Each counter As CounterRecord In ActionEntries
             With counter
                 '言語設定を判定
-                Dim flagSet As FlagRecord = Unlocks("ID" + GetCreatureStat(.Value1, CharacterStats3.StatKind.FlagSetId).ToString)
+                Dim flagSet As FlagRecord = Unlocks("ID" + GetCreatureStat(.Value1, CharacterStats3.StatKind.Spirit).ToString)
                 Dim visible As Boolean = False
-                Select Case GetSkillValue(.Value4, EnergyRecord.EnergySlot.Condition)
+                Select Case GetSkillValue(.Value4, EnergyRecord.EnergySlot.Value5)
                     Case 0 '常時
                         visible = True
                     Case 1 'フラグ1起動
@@ -407,8 +407,8 @@ Partial Public Class CreatureRoster
     ''' </summary>
     Public Function BuildEntryList(ByVal id As Integer) As Collection
         Dim list As New Collection
-        Dim groupId As Integer = GetCreatureStat(id, CharacterStats3.StatKind.GroupId)
-        Dim flagSet As FlagRecord = Unlocks("ID" + GetCreatureStat(id, CharacterStats3.StatKind.FlagSetId).ToString)
+        Dim groupId As Integer = GetCreatureStat(id, CharacterStats3.StatKind.Stamina)
+        Dim flagSet As FlagRecord = Unlocks("ID" + GetCreatureStat(id, CharacterStats3.StatKind.Spirit).ToString)
         Dim row As SortableRow
         'なし
         row = New SortableRow(2)
@@ -484,7 +484,7 @@ Partial Public Class CreatureRoster
         For Each record As UnitRecord2 In SkillRecords
             With record
                 'アニメライブラリを取得
-                Dim flagSet As FlagRecord = Unlocks("ID" + GetCreatureStat(.Value7, CharacterStats3.StatKind.FlagSetId).ToString)
+                Dim flagSet As FlagRecord = Unlocks("ID" + GetCreatureStat(.Value7, CharacterStats3.StatKind.Spirit).ToString)
                 'アニメライブラリから始まるページの条件を調べる
                 Dim found As Boolean = False
                 For Each effect As ScoreRecord In SkillEffects
@@ -493,12 +493,12 @@ Partial Public Class CreatureRoster
                             'アニメIDが合致するかつページIDと一致した時
                             Case .Value1 = record.Value1
                                 '開始言語が自動でない場合
-                                Dim category As Integer = GetSkillValue(.Value3, EnergyRecord.EnergySlot.GroupId)
-                                If category > 0 AndAlso GetCreatureStat(record.Value7, CharacterStats3.StatKind.GroupId) <> category Then
+                                Dim category As Integer = GetSkillValue(.Value3, EnergyRecord.EnergySlot.Value1)
+                                If category > 0 AndAlso GetCreatureStat(record.Value7, CharacterStats3.StatKind.Stamina) <> category Then
                                     '条件に一致しない場合
                                 End If
                                 '言語判定
-                                Select Case GetSkillValue(.Value3, EnergyRecord.EnergySlot.Condition)
+                                Select Case GetSkillValue(.Value3, EnergyRecord.EnergySlot.Value5)
                                     Case 0     '常時
                                         found = True
                                     Case 1     'フラグ1起動
@@ -526,11 +526,11 @@ Partial Public Class CreatureRoster
                     With command
                         Select Case True
                             Case .MinLevel = record.Value1
-                                Dim category As Integer = Globals.Monsters.GetStat(.MaxLevel, ItemDefinition.DefinitionStat.GroupId)
-                                If category > 0 AndAlso GetCreatureStat(record.Value7, CharacterStats3.StatKind.GroupId) <> category Then
+                                Dim category As Integer = Globals.Monsters.GetManuscriptValue(.MaxLevel, ItemDefinition.DefinitionStat.Cost)
+                                If category > 0 AndAlso GetCreatureStat(record.Value7, CharacterStats3.StatKind.Stamina) <> category Then
                                 End If
                                 '言語判定
-                                Select Case Globals.Monsters.GetStat(.MaxLevel, ItemDefinition.DefinitionStat.Condition)
+                                Select Case Globals.Monsters.GetManuscriptValue(.MaxLevel, ItemDefinition.DefinitionStat.Weight)
                                     Case 1
                                         found = True
                                     Case 2    'フラグ2起動

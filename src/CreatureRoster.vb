@@ -25,13 +25,13 @@ Partial Public Class CreatureRoster
         Dim slot As Integer
         Dim stat As Integer
         Dim aptitude As Integer
-        Dim monster As New Formation(e, GetPlayerName(e), GetPlayerCategoryValue(e, CharacterStats2.StatusField.Species), False)
+        Dim monster As New Formation(e, GetPlayerName(e), GetPlayerCategoryValue(e, CharacterStats2.StatusField.Rarity), False)
         With monster
-            .SetExtraHits(GetPlayerCategoryValue(e, CharacterStats2.StatusField.Dexterity))
-            .SetMorale(GetPlayerCategoryValue(e, CharacterStats2.StatusField.Morale))
+            .SetExtraHits(GetPlayerCategoryValue(e, CharacterStats2.StatusField.Charm))
+            .SetMorale(GetPlayerCategoryValue(e, CharacterStats2.StatusField.Hunger))
             .SetRank(GetPlayerCategoryValue(e, CharacterStats2.StatusField.Rank))
-            .SetShape(GetPlayerCategoryValue(e, CharacterStats2.StatusField.Shape))
-            .SetPower(GetPlayerCategoryValue(e, CharacterStats2.StatusField.Power))
+            .SetShape(GetPlayerCategoryValue(e, CharacterStats2.StatusField.Karma))
+            .SetPower(GetPlayerCategoryValue(e, CharacterStats2.StatusField.Stamina))
             For slot = 0 To 5
                 If TryGetPlayerStat(e, slot, unitValue, unitLevel) Then
                     .SetUnit(slot, unitValue, unitLevel)
@@ -53,7 +53,7 @@ Partial Public Class CreatureRoster
         Dim record As UnitRecord2 = SkillRecords.Item("ID" & e)
         Dim enemy As New Formation(e, record.Name, record.Value7, True)
         With enemy
-            .SetGauge(CharacterStats2.StatKind.Health, record.Value8 * 4)
+            .SetGauge(CharacterStats2.StatKind.Hp, record.Value8 * 4)
             .SetGauge(CharacterStats2.StatKind.Attack, record.Value9)
             .SetGauge(CharacterStats2.StatKind.Defense, record.Value11)
             .SetGauge(CharacterStats2.StatKind.MagicDefense, record.Value12)
@@ -77,14 +77,14 @@ Partial Public Class CreatureRoster
 
     '条件に合うIDをランダムな順で返す
     Public Function GetSkillIds(ByVal e As Integer) As Integer()
-        Dim count As Integer = CInt(Globals.Trophies.bjo(e, ProgressRecord.ProgressSlot.Count))
+        Dim count As Integer = CInt(Globals.Trophies.GetTournamentValue(e, ProgressRecord.ProgressSlot.Value2))
         Dim result() As Integer
         Dim matchCount As Integer
-        Dim groupId As Integer = CInt(Globals.Trophies.bjo(e, ProgressRecord.ProgressSlot.Group))
+        Dim groupId As Integer = CInt(Globals.Trophies.GetTournamentValue(e, ProgressRecord.ProgressSlot.Value6))
         Dim matches() As Integer
-        Dim maxLevel As Integer = CInt(Globals.Trophies.bjo(e, ProgressRecord.ProgressSlot.MaxLevel))
-        Dim minLevel As Integer = CInt(Globals.Trophies.bjo(e, ProgressRecord.ProgressSlot.MinLevel))
-        Dim category As Integer = CInt(Globals.Trophies.bjo(e, ProgressRecord.ProgressSlot.Category))
+        Dim maxLevel As Integer = CInt(Globals.Trophies.GetTournamentValue(e, ProgressRecord.ProgressSlot.Value7))
+        Dim minLevel As Integer = CInt(Globals.Trophies.GetTournamentValue(e, ProgressRecord.ProgressSlot.Value8))
+        Dim category As Integer = CInt(Globals.Trophies.GetTournamentValue(e, ProgressRecord.ProgressSlot.Value9))
         Dim index As Integer
         Dim shuffled() As Integer
         ReDim result(0 To count - 1)
@@ -166,122 +166,122 @@ Partial Public Class CreatureRoster
                     End If
             End Select
             If definition.Value3 = 0 AndAlso definition.Value2 > 0 Then
-                result = Helpers.ra(result, "物理ダメージ")
+                result = Helpers.AppendLine(result, "物理ダメージ")
             End If
             If definition.Value4 > 1 Then
-                result = Helpers.ra(result, definition.Value4 & "回攻撃")
+                result = Helpers.AppendLine(result, definition.Value4 & "回攻撃")
             End If
             If effectCount > 0 Then
                 For index = 1 To effectCount
                     If TryGetEffect(e, index, chance, side, kind, amount) Then
                         If side = 0 Then
                             Select Case kind
-                                Case Formation.ConditionKind.ResistInflicted
-                                    otherText = Helpers.ra(otherText, "与えた状態異常に耐性")
-                                Case Formation.ConditionKind.StatusImmunity
+                                Case Formation.ConditionKind.Condition2
+                                    otherText = Helpers.AppendLine(otherText, "与えた状態異常に耐性")
+                                Case Formation.ConditionKind.Condition3
                                     If chance = 0 Then
-                                        otherText = Helpers.ra(otherText, "状態異常を受けない")
+                                        otherText = Helpers.AppendLine(otherText, "状態異常を受けない")
                                     Else
-                                        otherText = Helpers.ra(otherText, "たまに状態異常を受けない")
+                                        otherText = Helpers.AppendLine(otherText, "たまに状態異常を受けない")
                                     End If
-                                Case Formation.ConditionKind.DamageUp1
+                                Case Formation.ConditionKind.Condition4
                                     If chance = 0 Then
-                                        otherText = Helpers.ra(otherText, "与ダメージ1.1倍")
+                                        otherText = Helpers.AppendLine(otherText, "与ダメージ1.1倍")
                                     Else
-                                        otherText = Helpers.ra(otherText, "与ダメージ1.1倍（高確率）")
+                                        otherText = Helpers.AppendLine(otherText, "与ダメージ1.1倍（高確率）")
                                     End If
-                                Case Formation.ConditionKind.DamageUp2
+                                Case Formation.ConditionKind.Condition5
                                     If chance = 0 Then
-                                        otherText = Helpers.ra(otherText, "与ダメージ1.1倍")
+                                        otherText = Helpers.AppendLine(otherText, "与ダメージ1.1倍")
                                     Else
-                                        otherText = Helpers.ra(otherText, "与ダメージ1.1倍（高確率）")
+                                        otherText = Helpers.AppendLine(otherText, "与ダメージ1.1倍（高確率）")
                                     End If
-                                Case Formation.ConditionKind.DamageUpLarge1
+                                Case Formation.ConditionKind.Condition6
                                     If chance = 0 Then
-                                        otherText = Helpers.ra(otherText, "与ダメージ1.5倍（高確率）")
+                                        otherText = Helpers.AppendLine(otherText, "与ダメージ1.5倍（高確率）")
                                     Else
-                                        otherText = Helpers.ra(otherText, "与ダメージ2倍（高確率）")
+                                        otherText = Helpers.AppendLine(otherText, "与ダメージ2倍（高確率）")
                                     End If
-                                Case Formation.ConditionKind.DamageUp3
+                                Case Formation.ConditionKind.Condition7
                                     If chance = 0 Then
-                                        otherText = Helpers.ra(otherText, "与ダメージ1.1倍")
+                                        otherText = Helpers.AppendLine(otherText, "与ダメージ1.1倍")
                                     Else
-                                        otherText = Helpers.ra(otherText, "与ダメージ1.1倍（高確率）")
+                                        otherText = Helpers.AppendLine(otherText, "与ダメージ1.1倍（高確率）")
                                     End If
-                                Case Formation.ConditionKind.DamageUp4
+                                Case Formation.ConditionKind.Condition8
                                     If chance = 0 Then
-                                        otherText = Helpers.ra(otherText, "与ダメージ1.1倍")
+                                        otherText = Helpers.AppendLine(otherText, "与ダメージ1.1倍")
                                     Else
-                                        otherText = Helpers.ra(otherText, "与ダメージ1.1倍（高確率）")
+                                        otherText = Helpers.AppendLine(otherText, "与ダメージ1.1倍（高確率）")
                                     End If
-                                Case Formation.ConditionKind.DamageUpLarge2
+                                Case Formation.ConditionKind.Condition9
                                     If chance = 0 Then
-                                        otherText = Helpers.ra(otherText, "与ダメージ1.5倍（高確率）")
+                                        otherText = Helpers.AppendLine(otherText, "与ダメージ1.5倍（高確率）")
                                     Else
-                                        otherText = Helpers.ra(otherText, "与ダメージ2倍（高確率）")
+                                        otherText = Helpers.AppendLine(otherText, "与ダメージ2倍（高確率）")
                                     End If
-                                Case Formation.ConditionKind.LearnFromAttack
-                                    otherText = Helpers.ra(otherText, "相手の攻撃に力と速さ習得")
-                                Case Formation.ConditionKind.LearnFromAttack2
-                                    otherText = Helpers.ra(otherText, "相手の攻撃に力と速さ習得")
-                                Case Formation.ConditionKind.Weaken
-                                    otherText = Helpers.ra(otherText, "相手の攻撃を弱体化")
-                                Case Formation.ConditionKind.Weaken2
-                                    otherText = Helpers.ra(otherText, "相手の攻撃を弱体化")
-                                Case Formation.ConditionKind.Nullify
-                                    otherText = Helpers.ra(otherText, "相手の攻撃を無効化")
-                                Case Formation.ConditionKind.Special
+                                Case Formation.ConditionKind.Condition19
+                                    otherText = Helpers.AppendLine(otherText, "相手の攻撃に力と速さ習得")
+                                Case Formation.ConditionKind.Condition20
+                                    otherText = Helpers.AppendLine(otherText, "相手の攻撃に力と速さ習得")
+                                Case Formation.ConditionKind.Condition21
+                                    otherText = Helpers.AppendLine(otherText, "相手の攻撃を弱体化")
+                                Case Formation.ConditionKind.Condition22
+                                    otherText = Helpers.AppendLine(otherText, "相手の攻撃を弱体化")
+                                Case Formation.ConditionKind.Condition1
+                                    otherText = Helpers.AppendLine(otherText, "相手の攻撃を無効化")
+                                Case Formation.ConditionKind.Condition18
                                     Select Case e
                                         Case 30
-                                            otherText = Helpers.ra(otherText, "魔法を受け付けない")
+                                            otherText = Helpers.AppendLine(otherText, "魔法を受け付けない")
                                         Case 35
-                                            otherText = Helpers.ra(otherText, "魔法を受け付けない")
+                                            otherText = Helpers.AppendLine(otherText, "魔法を受け付けない")
                                         Case 66
-                                            otherText = Helpers.ra(otherText, "相手の魔法を無効化")
+                                            otherText = Helpers.AppendLine(otherText, "相手の魔法を無効化")
                                         Case 67
-                                            otherText = Helpers.ra(otherText, "相手の魔法を弱体化")
+                                            otherText = Helpers.AppendLine(otherText, "相手の魔法を弱体化")
                                         Case 68
-                                            otherText = Helpers.ra(otherText, "相手の魔法を跳ね返す")
+                                            otherText = Helpers.AppendLine(otherText, "相手の魔法を跳ね返す")
                                         Case 69
-                                            otherText = Helpers.ra(otherText, "相手の魔法を跳ね返す")
+                                            otherText = Helpers.AppendLine(otherText, "相手の魔法を跳ね返す")
                                     End Select
-                                Case Formation.ConditionKind.Attack To Formation.ConditionKind.Agility
+                                Case Formation.ConditionKind.Condition10 To Formation.ConditionKind.Condition16
                                     If chance = 0 Then
-                                        otherText = Helpers.ra(otherText, "相手の" & DescribeStatChange(kind, amount))
+                                        otherText = Helpers.AppendLine(otherText, "相手の" & DescribeStatChange(kind, amount))
                                     Else
-                                        otherText = Helpers.ra(otherText, "たまに相手の" & DescribeStatChange(kind, amount))
+                                        otherText = Helpers.AppendLine(otherText, "たまに相手の" & DescribeStatChange(kind, amount))
                                     End If
                             End Select
                         Else
                             Select Case kind
-                                Case Formation.ConditionKind.Barrier
-                                    selfText = Helpers.ra(selfText, "障壁を張る")
-                                Case Formation.ConditionKind.Attack To Formation.ConditionKind.Agility
-                                    selfText = Helpers.ra(selfText, "自分の" & DescribeStatChange(kind, amount))
-                                Case Formation.ConditionKind.Nullify
-                                    selfText = Helpers.ra(selfText, "自分の先制率が上がる")
-                                Case Formation.ConditionKind.Special
+                                Case Formation.ConditionKind.Condition23
+                                    selfText = Helpers.AppendLine(selfText, "障壁を張る")
+                                Case Formation.ConditionKind.Condition10 To Formation.ConditionKind.Condition16
+                                    selfText = Helpers.AppendLine(selfText, "自分の" & DescribeStatChange(kind, amount))
+                                Case Formation.ConditionKind.Condition1
+                                    selfText = Helpers.AppendLine(selfText, "自分の先制率が上がる")
+                                Case Formation.ConditionKind.Condition18
                                     Select Case e
                                         Case 42
-                                            selfText = Helpers.ra(selfText, "会心率が上がる")
+                                            selfText = Helpers.AppendLine(selfText, "会心率が上がる")
                                         Case 47
-                                            selfText = Helpers.ra(selfText, "物理ダメージを受けると反撃（高確率）")
+                                            selfText = Helpers.AppendLine(selfText, "物理ダメージを受けると反撃（高確率）")
                                         Case 63
-                                            selfText = Helpers.ra(selfText, "自分がダメージを受けると力上昇（高確率）")
+                                            selfText = Helpers.AppendLine(selfText, "自分がダメージを受けると力上昇（高確率）")
                                         Case 151
-                                            selfText = Helpers.ra(selfText, "与ダメージ1.2倍")
+                                            selfText = Helpers.AppendLine(selfText, "与ダメージ1.2倍")
                                         Case 152
-                                            selfText = Helpers.ra(selfText, "与ダメージ1.5倍（特定の条件で）")
+                                            selfText = Helpers.AppendLine(selfText, "与ダメージ1.5倍（特定の条件で）")
                                     End Select
                             End Select
                         End If
                     End If
                 Next index
                 If selfText <> "" Then
-                    result = Helpers.ra(result, selfText)
+                    result = Helpers.AppendLine(result, selfText)
                 End If
                 If otherText <> "" Then
-                    result = Helpers.ra(result, otherText)
+                    result = Helpers.AppendLine(result, otherText)
                 End If
             Else
                 If result = "" Then
@@ -297,19 +297,19 @@ Partial Public Class CreatureRoster
     Private Function DescribeStatChange(ByVal e As Formation.ConditionKind, ByVal amount As Integer) As String
         Dim text As String
         Select Case e
-            Case Formation.ConditionKind.Attack
+            Case Formation.ConditionKind.Condition10
                 text = "攻撃"
-            Case Formation.ConditionKind.Defense
+            Case Formation.ConditionKind.Condition12
                 text = "防御"
-            Case Formation.ConditionKind.Evasion
+            Case Formation.ConditionKind.Condition15
                 text = "回避"
-            Case Formation.ConditionKind.MagicAttack
+            Case Formation.ConditionKind.Condition11
                 text = "魔攻"
-            Case Formation.ConditionKind.MagicDefense
+            Case Formation.ConditionKind.Condition13
                 text = "魔防"
-            Case Formation.ConditionKind.Accuracy
+            Case Formation.ConditionKind.Condition14
                 text = "命中"
-            Case Formation.ConditionKind.Agility
+            Case Formation.ConditionKind.Condition16
                 text = "敏捷"
             Case Else
                 text = ""
@@ -415,9 +415,9 @@ Partial Public Class CreatureRoster
     Public Function TakeActionMessage(ByVal e As Integer, ByRef isFull As Boolean) As String
         TakeActionMessage = ""
         isFull = False
-        Dim species As Integer = GetPlayerCategoryValue(e, CharacterStats2.StatusField.Species)
+        Dim species As Integer = GetPlayerCategoryValue(e, CharacterStats2.StatusField.Rarity)
         Dim rank As Integer = GetPlayerCategoryValue(e, CharacterStats2.StatusField.Rank)
-        Dim actionIndex As Integer = GetPlayerCategoryValue(e, CharacterStats2.StatusField.ActionIndex)
+        Dim actionIndex As Integer = GetPlayerCategoryValue(e, CharacterStats2.StatusField.FreeUnlock)
         Dim matched As Integer
         Dim unitValue As Integer
         Dim unitLevel As Integer
@@ -441,7 +441,7 @@ Partial Public Class CreatureRoster
                         If TakeActionMessage <> "" Then
                             MarkSkillUsed(.Value4)
                             If GetPlayerCikValue(e) < 6 Then
-                                SetPetRate(e, .Value4, GetSkillValue(.Value4, EnergyRecord.EnergySlot.Rate))
+                                SetPetRate(e, .Value4, GetSkillValue(.Value4, EnergyRecord.EnergySlot.Value7))
                             Else
                                 isFull = True
                             End If
@@ -567,7 +567,7 @@ Partial Public Class CreatureRoster
 
     Public Sub ResetSkillLevel(ByVal e As Integer)
         Dim progress As TrainingProgress = SkillLevels.Item("ID" & e)
-        progress.cqq()
+        progress.ResetGauge()
     End Sub
 
     Public Function GetEquipmentValue(ByVal e As Integer, ByVal kind As DojoRecord.DojoStat) As Integer
@@ -629,8 +629,8 @@ Partial Public Class CreatureRoster
         Dim secondLevel As Integer
         Dim traitLevel As Integer
         If power > 0 Then
-            Globals.Items.GetTraitLevels(GetPlayerCategoryValue(e, CharacterStats2.StatusField.Shape), traitLevel, secondLevel)
-            ComputeHitRate = CInt(Fix(power * 7 / (record.Technique / 100)) + GetPlayerCategoryValue(e, CharacterStats2.StatusField.Dexterity) + Globals.Trophies.bkj(ItemRecord.Grade.Master) * 2 + traitLevel * 3)
+            Globals.Items.GetTraitLevels(GetPlayerCategoryValue(e, CharacterStats2.StatusField.Karma), traitLevel, secondLevel)
+            ComputeHitRate = CInt(Fix(power * 7 / (record.Technique / 100)) + GetPlayerCategoryValue(e, CharacterStats2.StatusField.Charm) + Globals.Trophies.SumPerkValues(ItemRecord.Grade.Grade4) * 2 + traitLevel * 3)
             If ComputeHitRate > 100 Then ComputeHitRate = 100
         Else
             ComputeHitRate = 0
@@ -661,15 +661,15 @@ Partial Public Class CreatureRoster
         If gauge > 10 Then gauge = 10
         Dim secondLevel As Integer
         Dim traitLevel As Integer
-        Globals.Items.GetTraitLevels(GetPlayerCategoryValue(e, CharacterStats2.StatusField.Shape), traitLevel, secondLevel)
-        accuracy = CInt((firstScore + secondScore) * (progress.Level / 100) + gauge + Globals.Trophies.bkj(ItemRecord.Grade.Expert) * 2 + GetPlayerCategoryValue(e, CharacterStats2.StatusField.Dexterity) + traitLevel * 3)
+        Globals.Items.GetTraitLevels(GetPlayerCategoryValue(e, CharacterStats2.StatusField.Karma), traitLevel, secondLevel)
+        accuracy = CInt((firstScore + secondScore) * (progress.Level / 100) + gauge + Globals.Trophies.SumPerkValues(ItemRecord.Grade.Grade3) * 2 + GetPlayerCategoryValue(e, CharacterStats2.StatusField.Charm) + traitLevel * 3)
         If accuracy > 100 Then accuracy = 100
     End Sub
 
     '技術が使用可能か
     Public Function IsSlotUnlocked(ByVal e As Integer, ByVal slot As Integer) As Boolean
-        Dim species As Integer = GetPlayerCategoryValue(e, CharacterStats2.StatusField.Species)
-        Dim parts As FlagRecord = Unlocks.Item("ID" & GetCreatureStat(species, CharacterStats3.StatKind.BodyType))
+        Dim species As Integer = GetPlayerCategoryValue(e, CharacterStats2.StatusField.Rarity)
+        Dim parts As FlagRecord = Unlocks.Item("ID" & GetCreatureStat(species, CharacterStats3.StatKind.Spirit))
         Select Case slot
             Case 0
                 Return True
@@ -694,8 +694,8 @@ Partial Public Class CreatureRoster
 
     '技術が発動可能か
     Public Function IsSkillUnlockedFor(ByVal e As Integer, ByVal skillId As Integer) As Boolean
-        Dim parts As FlagRecord = Unlocks.Item("ID" & GetCreatureStat(e, CharacterStats3.StatKind.BodyType))
-        Select Case GetSkillValue(skillId, EnergyRecord.EnergySlot.BodyPart)
+        Dim parts As FlagRecord = Unlocks.Item("ID" & GetCreatureStat(e, CharacterStats3.StatKind.Spirit))
+        Select Case GetSkillValue(skillId, EnergyRecord.EnergySlot.Value5)
             Case 0
                 Return True
             Case 1

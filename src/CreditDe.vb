@@ -29,26 +29,26 @@ Public Class PurchaseDialog
             ' Rows must be checkable, because 素材ID設定 reads the checked state.
             .[ReadOnly] = False
             .VisibleRows = 21
-            .SetScrollImage(Globals.Images.oo("スクロール"))
-            .LoadData(Globals.Table.vd("装備購入"), Globals.Monsters.GetManuscriptRows())
+            .SetScrollImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.GetHeadersNamed("装備購入"), Globals.Monsters.GetManuscriptRows())
             .Enabled = True
             .Visible = True
         End With
         DisplayPicture.Controls.Add(cList)
 #End Region
 #Region "併用システムを使いますか？"
-        cCheck1 = New GraphicalButton(New Point(650, 240), New Size(80, 25), GraphicalButton.ButtonMode.チェック, 0)
+        cCheck1 = New GraphicalButton(New Point(650, 240), New Size(80, 25), GraphicalButton.ButtonMode.Toggle, 0)
         With cCheck1
             .FontSize = 14
-            .SetCaption(Me.DisplayPicture.Image, Globals.Images.oo("check"), "同属性で購入", False, True)
+            .SetCaption(Me.DisplayPicture.Image, Globals.Images.GetImage("check"), "同属性で購入", False, True)
             .Visible = True
             .Enabled = True
         End With
         DisplayPicture.Controls.Add(cCheck1)
-        cCheck2 = New GraphicalButton(New Point(650, 275), New Size(80, 25), GraphicalButton.ButtonMode.チェック, 0)
+        cCheck2 = New GraphicalButton(New Point(650, 275), New Size(80, 25), GraphicalButton.ButtonMode.Toggle, 0)
         With cCheck2
             .FontSize = 14
-            .SetCaption(Me.DisplayPicture.Image, Globals.Images.oo("check"), "無属性で購入", False, True)
+            .SetCaption(Me.DisplayPicture.Image, Globals.Images.GetImage("check"), "無属性で購入", False, True)
             .Visible = True
             .Enabled = True
         End With
@@ -62,7 +62,7 @@ Public Class PurchaseDialog
         ' to 4. For example, i = 2 takes source y 30 and draws it at y 135, next to the amount
         ' drawn at y 130.
         For i As Integer = 0 To 4
-            Me.DrawOverlay(Globals.Images.oo("素材"), 750, 75 + i * 30, 0, 15 * i, 15, 15, False)
+            Me.DrawOverlay(Globals.Images.GetImage("素材"), 750, 75 + i * 30, 0, 15 * i, 15, 15, False)
         Next
 #End Region
         Me.DrawCaption("装備アイテムを同属性の素材か、無属性の素材と交換で購入できます" & vbCrLf & "無属性の場合、二倍必要です", 50, 500, 600, 40, Color.White, StringAlignment.Near, StringAlignment.Center, True)
@@ -147,7 +147,7 @@ Public Class PurchaseDialog
         cCheck1.ShowPressedImage = False
         cCheck2.ShowPressedImage = False
         ' Reloaded after AddEquipment so the rows show the state after the purchase.
-        cList.LoadData(Globals.Table.vd("装備購入"), Globals.Monsters.GetManuscriptRows())
+        cList.LoadData(Globals.Table.GetHeadersNamed("装備購入"), Globals.Monsters.GetManuscriptRows())
         ' Restores the background under the amount column, so the new numbers are not drawn
         ' over the old ones.
         CopyBackground(650, 70, 100, 125)
@@ -287,6 +287,37 @@ Public Class ItemDefinition
             Return 素材10Int
         End Get
     End Property
+    ''' <summary>
+    ''' 種類を指定して値を獲得
+    ''' </summary>
+    ''' <param name="種類"></param>
+    Public Function bea(ByVal 種類 As DefinitionStat) As Integer
+        ' A kind with no case (2, the name) returns 0.
+        Dim 値 As Integer = 0
+        Select Case 種類
+            Case DefinitionStat.Id
+                値 = 素材1Int
+            Case DefinitionStat.Cost
+                値 = 素材2Int
+            Case DefinitionStat.Weight
+                値 = 素材3Int
+            Case DefinitionStat.Attack
+                値 = 素材4Int
+            Case DefinitionStat.Defense
+                値 = 素材5Int
+            Case DefinitionStat.Magic
+                値 = 素材6Int
+            Case DefinitionStat.Rarity
+                値 = 素材7Int
+            Case DefinitionStat.Price
+                値 = 素材8Int
+            Case DefinitionStat.Count
+                値 = 素材9Int
+            Case DefinitionStat.Health
+                値 = 素材10Int
+        End Select
+        Return 値
+    End Function
 #End Region
     ''' <summary>
     ''' Uses the same numbers as ItemState.StatKind: each is the Parse field index plus one.

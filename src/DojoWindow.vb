@@ -16,8 +16,8 @@ Partial Public Class DojoWindow
         With cList
             .[ReadOnly] = False
             .VisibleRows = 21
-            .SetScrollImage(Globals.Images.oo("スクロール"))
-            .LoadData(Globals.Table.vd("道場"), _items)
+            .SetScrollImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.GetHeadersNamed("道場"), _items)
             .Enabled = True
             .Visible = True
         End With
@@ -25,7 +25,7 @@ Partial Public Class DojoWindow
 
         '項目リスト
         DrawCaption("大会スケジュール", 400, 300, 400, 20, Color.White, StringAlignment.Near, StringAlignment.Near, True)
-        DrawCaption(Globals.Trophies.bjm(_facility_ID, False), 400, 320, 400, 150, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+        DrawCaption(Globals.Trophies.BuildTournamentSchedule(_facility_ID, False), 400, 320, 400, 150, Color.White, StringAlignment.Near, StringAlignment.Near, True)
 
         ' MouseLeft is wired with AddHandler rather than Handles, so ClearDescription needs a
         ' signature compatible with that event.
@@ -37,9 +37,17 @@ Partial Public Class DojoWindow
         ' An ID of 0 or less draws nothing, so the previous description stays on screen.
         If skillId > 0 Then
             DrawCaption("技の効果", 50, 300, 250, 20, Color.White, StringAlignment.Near, StringAlignment.Near, True)
-            DrawCaption(Globals.Items.brn(skillId), 50, 320, 250, 150, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+            DrawCaption(Globals.Items.GetSkillDescription(skillId), 50, 320, 250, 150, Color.White, StringAlignment.Near, StringAlignment.Near, True)
             DisplayPicture.Refresh()
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Erases the description area that ShowDescription draws.
+    ''' </summary>
+    Private Sub ClearDescription()
+        CopyBackground(50, 300, 250, 170)
+        DisplayPicture.Refresh()
     End Sub
 
     Private Sub SelectSkill(ByVal row As Integer, ByVal column As Integer) Handles cList.SelectRow
@@ -55,6 +63,6 @@ Partial Public Class DojoWindow
     Private Sub RegisterSchedule() Handles MyBase.Confirmed
         ' The fourth argument is bsg of the selected skill with DojoStat.Endurance. The last
         ' argument is always 0.
-        Globals.Items.bvr(facilityId, CharacterStats.Phase2.Dojo, selectedId, Globals.Items.bsg(selectedId, DojoRecord.DojoStat.Endurance), ownerId, 0)
+        Globals.Items.SetSlotAssignment(facilityId, CharacterStats.Phase2.Stage7, selectedId, Globals.Items.GetEquipmentValue(selectedId, DojoRecord.DojoStat.Endurance), ownerId, 0)
     End Sub
 End Class

@@ -123,6 +123,12 @@ Public Class EnergyRecord
     Public Sub Finish()
         _counter.WriteValue(1)
     End Sub
+    ''' <summary>
+    ''' Clears the completion counter back to 0, so IsFull reads False again (a new world).
+    ''' </summary>
+    Public Sub Reset()
+        _counter.WriteValue(0)
+    End Sub
 #End Region
 
 #Region "プロパティ"

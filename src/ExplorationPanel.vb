@@ -17,14 +17,14 @@ Public Class ExplorationPanel
         charID = D
 
         '選択した地域に含まれる採集可能マテリアルを検索する
-        mT = Globals.Items.bwf(Globals.Items.bvk(D, CharacterStats2.StatusField.Area), CharacterStats3.StatKind.Attribute)
+        mT = Globals.Items.GetCreatureStat(Globals.Items.GetPlayerCategoryValue(D, CharacterStats2.StatusField.Rarity), CharacterStats3.StatKind.Strength)
 
         cList = New GridControl(New Point(50, 50), DisplayPicture.Image, False)
         With cList
             .[ReadOnly] = False
             .VisibleRows = 21
-            .SetScrollImage(Globals.Images.oo("スクロール"))
-            .LoadData(Globals.Table.vd("探索"), Globals.Monsters.axi(D))
+            .SetScrollImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.GetHeadersNamed("探索"), Globals.Monsters.GetResearchList(D))
             .Enabled = True
             .Visible = True
         End With
@@ -37,10 +37,10 @@ Public Class ExplorationPanel
         p1 = 0
 
         For i As Integer = 0 To 3
-            chk(i) = New GraphicalButton(New Point(580, 80 + i * 30), New Size(120, 25), GraphicalButton.ButtonMode.Radio, i)
+            chk(i) = New GraphicalButton(New Point(580, 80 + i * 30), New Size(120, 25), GraphicalButton.ButtonMode.Toggle, i)
             With chk(i)
                 .FontSize = 14
-                .SetCaption(DisplayPicture.Image, Globals.Images.oo("check"), str(i), False, True)
+                .SetCaption(DisplayPicture.Image, Globals.Images.GetImage("check"), str(i), False, True)
                 .Visible = True
                 .Enabled = True
                 If i = 0 Then .ShowPressedImage = True Else .ShowPressedImage = False
@@ -50,7 +50,7 @@ Public Class ExplorationPanel
         Next
 
         DrawCaption("探索命令", 560, 50, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
-        DrawCaption(Globals.Trophies.bjm(D, True), 560, 240, 260, 300, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+        DrawCaption(Globals.Trophies.BuildTournamentSchedule(D, True), 560, 240, 260, 300, Color.White, StringAlignment.Near, StringAlignment.Near, True)
     End Sub
 
     ''' <summary>
@@ -70,13 +70,13 @@ Public Class ExplorationPanel
             Case 3
                 '目的物を選択
                 If done > 0 Then
-                    Dim Lst As ArrayList = Globals.Monsters.axq(done, mT)
+                    Dim Lst As ArrayList = Globals.Monsters.GetCompanionList(done, mT)
                     If Lst.Count > 0 Then
                         Dim z As New MaterialSelectForm(Location, Size, Lst, "選択", "研究")
                         If z.ShowDialog = Windows.Forms.DialogResult.OK Then
                             done2 = z.GetSelectedId
                             SelectOption(CInt(tagText))
-                            DrawCaption(Globals.Monsters.azf(done2), 600, 200, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+                            DrawCaption(Globals.Monsters.GetCompanionName(done2), 600, 200, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
                             p1 = CInt(tagText)
                         Else
                             ' On cancel the previous option is restored; the name caption is
@@ -91,12 +91,12 @@ Public Class ExplorationPanel
                         End If
                         z.Dispose()
                     Else
-                        ConfirmDialog.bhk(DisplayPicture, "この探索エリアではマテリアルを見つけていません", "", "", 50)
+                        ConfirmDialog.ShowMessage(DisplayPicture, "この探索エリアではマテリアルを見つけていません", "", "", 50)
                         SelectOption(p1)
                         CopyBackground(600, 200, 200, 25)
                     End If
                 Else
-                    ConfirmDialog.bhk(DisplayPicture, "探索エリアを指定してください", "", "", 50)
+                    ConfirmDialog.ShowMessage(DisplayPicture, "探索エリアを指定してください", "", "", 50)
                     SelectOption(p1)
                     CopyBackground(600, 200, 200, 25)
                 End If
@@ -117,7 +117,7 @@ Public Class ExplorationPanel
         If done = 0 Then
             CopyBackground(710, 170, 120, 25)
         Else
-            DrawCaption("(" & Globals.Monsters.axp(done, mT) & "個)", 710, 170, 120, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+            DrawCaption("(" & Globals.Monsters.CountCompanionsOwned(done, mT) & "個)", 710, 170, 120, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         End If
         DisplayPicture.Refresh()
     End Sub
@@ -125,14 +125,14 @@ Public Class ExplorationPanel
     Private Sub AreaList_MouseRowChanged(ByVal px As Integer, ByVal py As Integer) Handles cList.MouseRowChanged
         ' Hovering previews the material count of the row under the pointer in the same caption
         ' box.
-        DrawCaption("(" & Globals.Monsters.axp(CInt(cList.GetCellText(px, "ID")), mT) & "個)", 710, 170, 120, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+        DrawCaption("(" & Globals.Monsters.CountCompanionsOwned(CInt(cList.GetCellText(px, "ID")), mT) & "個)", 710, 170, 120, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         DisplayPicture.Refresh()
     End Sub
 
     Private Sub AreaList_SelectRow(ByVal px As Integer, ByVal py As Integer) Handles cList.SelectRow
         If cList.IsRowChecked(px) Then
             done = CInt(cList.GetCellText(px, "ID"))
-            DrawCaption("(" & Globals.Monsters.axp(done, mT) & "個)", 710, 170, 120, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+            DrawCaption("(" & Globals.Monsters.CountCompanionsOwned(done, mT) & "個)", 710, 170, 120, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
             OkButtonEnabled = True
         Else
             ' Unchecking the area also drops the chosen material, since it belonged to that area.
@@ -157,7 +157,7 @@ Public Class ExplorationPanel
             End If
         End If
 
-        Globals.Items.bvr(charID, CharacterStats.Phase2.探索, done, Globals.Monsters.axk(done, ItemDefinition2.ItemField.無属性), done2, 0)
+        Globals.Items.SetSlotAssignment(charID, CharacterStats.Phase2.Stage2, done, Globals.Monsters.GetResearchValue(done, ItemDefinition2.ItemField.Stock), done2, 0)
     End Sub
 
 End Class

@@ -16,24 +16,24 @@ Partial Public Class FacilityWindow
         With cList
             .[ReadOnly] = False
             .VisibleRows = 21
-            .SetScrollImage(Globals.Images.oo("スクロール"))
+            .SetScrollImage(Globals.Images.GetImage("スクロール"))
             ' The rows come from blo(blj(facility, Physical)), and PlaceFacility passes that
             ' same blj value to bll.
-            .LoadData(Globals.Table.vd("施設設置"), Globals.Trophies.blo(Globals.Trophies.blj(facility, SessionData.ActionType.Physical)))
+            .LoadData(Globals.Table.GetHeadersNamed("施設設置"), Globals.Trophies.GetFacilityRows(Globals.Trophies.GetFacilityStat(facility, SessionData.ActionType.Physical)))
             .Enabled = True
             .Visible = True
         End With
         DisplayPicture.Controls.Add(cList)
 
         'テキスト表示
-        DrawCaption(CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.Neutral)), 650, 70, 100, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
+        DrawCaption(CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.None)), 650, 70, 100, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
         DrawCaption(CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.Earth)), 650, 100, 100, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
         DrawCaption(CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.Fire)), 650, 130, 100, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
         DrawCaption(CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.Water)), 650, 160, 100, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
         DrawCaption(CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.Wind)), 650, 190, 100, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
         '素材数
         For i As Integer = 0 To 4
-            DrawOverlay(Globals.Images.oo("素材"), 750, 75 + (i * 30), 0, 15 * i, 15, 15, False)
+            DrawOverlay(Globals.Images.GetImage("素材"), 750, 75 + (i * 30), 0, 15 * i, 15, 15, False)
         Next
         '文字列
         DrawCaption("施設の設置には、同属性の素材が必要です" & vbCrLf, 50, 500, 600, 40, Color.White, StringAlignment.Near, StringAlignment.Center, True)
@@ -42,15 +42,23 @@ Partial Public Class FacilityWindow
 
     Private Sub ShowPreview(ByVal row As Integer, ByVal column As Integer) Handles cList.MouseRowChanged
         Dim facilityId As Integer = cList.GetCellText(row, "ID")
-        Dim imageName As String = Globals.Trophies.ble(facilityId)
+        Dim imageName As String = Globals.Trophies.GetMaterialName(facilityId)
 
         ' The image from Thumbnails is used when Thumbnails.ol(imageName) is True. Otherwise
         ' the image comes from Images under the same name.
-        If Globals.Thumbnails.ol(imageName) Then
-            DrawOverlay(Globals.Thumbnails.oo(imageName), 700, 250, 0, 0, 70, 70, True)
+        If Globals.Thumbnails.ContainsKey(imageName) Then
+            DrawOverlay(Globals.Thumbnails.GetImage(imageName), 700, 250, 0, 0, 70, 70, True)
         Else
-            DrawOverlay(Globals.Images.oo(imageName), 700, 250, 0, 0, 70, 70, True)
+            DrawOverlay(Globals.Images.GetImage(imageName), 700, 250, 0, 0, 70, 70, True)
         End If
+        DisplayPicture.Refresh()
+    End Sub
+
+    ''' <summary>
+    ''' Erases the 70x70 image that ShowPreview draws.
+    ''' </summary>
+    Private Sub ClearPreview()
+        CopyBackground(700, 250, 70, 70)
         DisplayPicture.Refresh()
     End Sub
 
@@ -60,7 +68,7 @@ Partial Public Class FacilityWindow
 
             ' OK is enabled only when the gauge value is at least the second blf value, so an
             ' equal amount is enough. The check runs again on every row selection.
-            If Globals.Monsters.GetGaugeValue(Globals.Trophies.blf(selectedId, MaterialInfo.Element.Fire)) >= Globals.Trophies.blf(selectedId, MaterialInfo.Element.Dark) Then
+            If Globals.Monsters.GetGaugeValue(Globals.Trophies.GetMaterialStat(selectedId, MaterialInfo.Element.Fire)) >= Globals.Trophies.GetMaterialStat(selectedId, MaterialInfo.Element.Dark) Then
                 OkButtonEnabled = True
             Else
                 OkButtonEnabled = False
@@ -74,8 +82,8 @@ Partial Public Class FacilityWindow
 
     Private Sub PlaceFacility() Handles MyBase.Confirmed
         '素材減少
-        Globals.Monsters.SetGaugeMax(Globals.Trophies.blf(selectedId, MaterialInfo.Element.Fire), Globals.Trophies.blf(selectedId, MaterialInfo.Element.Dark))
+        Globals.Monsters.SetGaugeMax(Globals.Trophies.GetMaterialStat(selectedId, MaterialInfo.Element.Fire), Globals.Trophies.GetMaterialStat(selectedId, MaterialInfo.Element.Dark))
         '施設追加
-        Globals.Trophies.bll(Globals.Trophies.blj(facility, SessionData.ActionType.Physical), Globals.Trophies.blj(facility, SessionData.ActionType.Mental), selectedId)
+        Globals.Trophies.SetFacilityKind(Globals.Trophies.GetFacilityStat(facility, SessionData.ActionType.Physical), Globals.Trophies.GetFacilityStat(facility, SessionData.ActionType.Mental), selectedId)
     End Sub
 End Class

@@ -129,6 +129,21 @@ Public Class FileHelper
   End Function
 
   ''' <summary>
+  ''' バイト型配列の内容をバイナリファイルに書き込む
+  ''' </summary>
+  ''' <param name="filePath">ファイルのフルパス</param>
+  ''' <param name="data">書き込むデータ</param>
+  ''' <remarks>作成するファイルのフォルダが存在しない場合はエラーになります</remarks>
+  Public Sub WriteAllBytes(ByVal filePath As String, ByVal data() As Byte)
+
+    Dim stream As New System.IO.FileStream(filePath, _
+                                   System.IO.FileMode.Create, _
+                                   System.IO.FileAccess.Write)
+    stream.Write(data, 0, data.Length)
+    stream.Close()
+  End Sub
+
+  ''' <summary>
   ''' ファイルの作成日時を取得する
   ''' </summary>
   ''' <param name="filePath">ファイルのフルパス</param>

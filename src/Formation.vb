@@ -159,16 +159,16 @@ Public Class Formation
         ' Only bonusRate is used in this method.
         Dim bonusRate, baseRate As Integer
         'ME腕属性魔石を取得
-        Globals.Items.GetStoneRates(CType(Me.stoneId.ReadValue(), CharacterStats2.SkillSlot), baseRate, bonusRate)
+        Globals.Items.GetTraitLevels(CType(Me.stoneId.ReadValue(), CharacterStats2.SkillSlot), baseRate, bonusRate)
         ' Each filled slot gets 11 - 2 × mastery energy tries, halved for element 3, capped at
         ' half the slot Maximum, then raised to at least 1. Energy 2, element 3 and Maximum 8
         ' give 7, then 3, under the cap of 4, so 3 tries.
         For slot As Integer = 0 To 5
             If Me.stones(slot).ReadValue() > 0 Then
                 '属性マスター率によってチャンスを増やす
-                Dim tries As Integer = 11 - Globals.Items.GetEnergyValue(Me.stones(slot).ReadValue(), EnergyRecord.EnergySlot.Mastery) * 2
+                Dim tries As Integer = 11 - Globals.Items.GetSkillValue(CInt(Me.stones(slot).ReadValue()), EnergyRecord.EnergySlot.Value7) * 2
                 'ME腕属性魔石を取得
-                Dim element As Integer = Globals.Items.GetEnergyValue(Me.stones(slot).ReadValue(), EnergyRecord.EnergySlot.Element)
+                Dim element As Integer = Globals.Items.GetSkillValue(CInt(Me.stones(slot).ReadValue()), EnergyRecord.EnergySlot.Value1)
                 If element = 3 Then
                     '闇ならば回数半減
                     tries = tries \ 2
@@ -321,13 +321,13 @@ Public Class Formation
                 If Me.masteryBonuses(1) > 0 AndAlso Not Me.isOwner Then
                     If kind = Formation.ConditionKind.Condition5 Then
                         '雷属性魔法威力UP
-                        result = Globals.Monsters.HasItemFlag(Me.masteryBonuses(1), SaveData.ItemFlag.ThunderPowerUp)
+                        result = Globals.Monsters.GetEquipmentFlag(Me.masteryBonuses(1), SaveData.ItemFlag.Equipped)
                     ElseIf kind = Formation.ConditionKind.Condition3 Then
                         'サンダー
-                        result = Globals.Monsters.HasItemFlag(Me.masteryBonuses(1), SaveData.ItemFlag.Thunder)
+                        result = Globals.Monsters.GetEquipmentFlag(Me.masteryBonuses(1), SaveData.ItemFlag.Locked)
                     ElseIf kind = Formation.ConditionKind.Condition4 Then
                         '火属性魔法威力UP
-                        result = Globals.Monsters.HasItemFlag(Me.masteryBonuses(1), SaveData.ItemFlag.FirePowerUp)
+                        result = Globals.Monsters.GetEquipmentFlag(Me.masteryBonuses(1), SaveData.ItemFlag.Cursed)
                     End If
                 End If
 
@@ -337,16 +337,16 @@ Public Class Formation
                 If Me.masteryBonuses(4) > 0 AndAlso Not Me.isOwner Then
                     If kind = Formation.ConditionKind.Condition6 Then
                         '献身
-                        result = Globals.Monsters.HasItemFlag(Me.masteryBonuses(4), SaveData.ItemFlag.Devotion)
+                        result = Globals.Monsters.GetEquipmentFlag(Me.masteryBonuses(4), SaveData.ItemFlag.Favorite)
                     ElseIf kind = Formation.ConditionKind.Condition8 Then
                         'バリアブーストアップ
-                        result = Globals.Monsters.HasItemFlag(Me.masteryBonuses(4), SaveData.ItemFlag.BarrierBoost)
+                        result = Globals.Monsters.GetEquipmentFlag(Me.masteryBonuses(4), SaveData.ItemFlag.Hidden)
                     ElseIf kind = Formation.ConditionKind.Condition9 Then
                         '魔神鉄壁
-                        result = Globals.Monsters.HasItemFlag(Me.masteryBonuses(4), SaveData.ItemFlag.IronWall)
+                        result = Globals.Monsters.GetEquipmentFlag(Me.masteryBonuses(4), SaveData.ItemFlag.Broken)
                     ElseIf kind = Formation.ConditionKind.Condition7 Then
                         '自己入れ替え
-                        result = Globals.Monsters.HasItemFlag(Me.masteryBonuses(4), SaveData.ItemFlag.SelfSwap)
+                        result = Globals.Monsters.GetEquipmentFlag(Me.masteryBonuses(4), SaveData.ItemFlag.Stackable)
                     End If
                 End If
         End Select
@@ -414,7 +414,7 @@ Public Class Formation
             If Me.stones(slot).ReadValue() > 0 AndAlso Me.stoneLevels(slot).ReadValue() > 0 Then
                 '力の魔石が填められている
                 '腕属性が一致する
-                If Globals.Items.GetEnergyValue(Me.stones(slot).ReadValue(), EnergyRecord.EnergySlot.Affinity) = armType Then
+                If Globals.Items.GetSkillValue(CInt(Me.stones(slot).ReadValue()), EnergyRecord.EnergySlot.Value5) = armType Then
                     count = count + 1
                 End If
             End If
@@ -427,7 +427,7 @@ Public Class Formation
                 If Me.stones(slot).ReadValue() > 0 AndAlso Me.stoneLevels(slot).ReadValue() > 0 Then
                     '力の魔石が填められている
                     '腕属性が一致する
-                    If Globals.Items.GetEnergyValue(Me.stones(slot).ReadValue(), EnergyRecord.EnergySlot.Affinity) = armType Then
+                    If Globals.Items.GetSkillValue(CInt(Me.stones(slot).ReadValue()), EnergyRecord.EnergySlot.Value5) = armType Then
                         candidates(position) = Me.stones(slot).ReadValue()
                         position = position + 1
                     End If
@@ -507,7 +507,7 @@ Public Class Formation
         ' gauges is indexed by StatKind. Health also writes the same value to gauges(0), the
         ' maximum that the percent and recovery methods divide by.
         Me.gauges(kind).WriteValue(value)
-        If kind = CharacterStats2.StatKind.Health Then
+        If kind = CharacterStats2.StatKind.Hp Then
             '立ちだった場合は体力UP量が斬術UP量になる
             Me.gauges(0).WriteValue(value)
         End If
@@ -543,7 +543,7 @@ Public Class Formation
     ''' <param name="isSharp">尖っているか</param>
     Public Function ComputeAccuracy(ByVal stoneKey As Integer, ByVal isSharp As Boolean) As Integer
         'まず敏捷を補正値を足す
-        Dim result As Integer = Globals.Items.GetEnergyValue(stoneKey, EnergyRecord.EnergySlot.Agility)
+        Dim result As Integer = Globals.Items.GetSkillValue(stoneKey, EnergyRecord.EnergySlot.Value6)
         ' modifiers(0) is the slot that Condition17 raises.
         result = CInt(result + Me.modifiers(0).ReadValue())
 
@@ -564,9 +564,9 @@ Public Class Formation
         '力の魔石の速ステータスアップが有効か
         Dim bonusSlot As Integer
         ' The mastery agility bonus applies only to non-owners with a mapped affinity.
-        If Me.TryGetBonusSlot(Globals.Items.GetEnergyValue(stoneKey, EnergyRecord.EnergySlot.Affinity), bonusSlot) Then
+        If Me.TryGetBonusSlot(Globals.Items.GetSkillValue(stoneKey, EnergyRecord.EnergySlot.Value5), bonusSlot) Then
             If Me.masteryBonuses(bonusSlot) > 0 AndAlso Not Me.isOwner Then
-                result = result + Globals.Monsters.GetItemStat(Me.masteryBonuses(bonusSlot), SaveData.ItemStat.Agility)
+                result = result + Globals.Monsters.GetEquipmentStat(Me.masteryBonuses(bonusSlot), SaveData.ItemStat.Weight)
             End If
         End If
 
@@ -585,7 +585,7 @@ Public Class Formation
         ' adjustments also colour the stat. Health stays white.
         Dim result As Color = Color.White
         Select Case kind
-            Case CharacterStats2.StatKind.Health
+            Case CharacterStats2.StatKind.Hp
                 '立ちは下降なし
             Case Else
 
@@ -615,12 +615,12 @@ Public Class Formation
 
         Select Case kind
             ' Stance adds its modifier directly instead of scaling by it, and is floored at 1.
-            Case CharacterStats2.StatKind.Stance
+            Case CharacterStats2.StatKind.Agility
 
                 '立ち判定の場合は補正値を足して返す
                 result = CInt(result + Me.modifiers(CInt(kind)).ReadValue())
                 If result < 1 Then result = 1
-            Case CharacterStats2.StatKind.Health
+            Case CharacterStats2.StatKind.Hp
                 '変動なし
             Case Else
                 '各種ステータス
@@ -628,17 +628,17 @@ Public Class Formation
                 '補正値を取得
                 modifier = Me.modifiers(CInt(kind)).ReadValue()
                 '腕力低下
-                If kind = CharacterStats2.StatKind.Strength AndAlso Me.HasCondition(Formation.ConditionKind.Condition7) Then modifier = CInt(modifier - 3)
+                If kind = CharacterStats2.StatKind.Attack AndAlso Me.HasCondition(Formation.ConditionKind.Condition7) Then modifier = CInt(modifier - 3)
                 '魔力低下
-                If kind = CharacterStats2.StatKind.Magic AndAlso Me.HasCondition(Formation.ConditionKind.Condition7) Then modifier = CInt(modifier - 2)
+                If kind = CharacterStats2.StatKind.Defense AndAlso Me.HasCondition(Formation.ConditionKind.Condition7) Then modifier = CInt(modifier - 2)
                 '丈夫低下
-                If kind = CharacterStats2.StatKind.Toughness AndAlso Me.HasCondition(Formation.ConditionKind.Condition9) Then modifier = CInt(modifier - 2)
+                If kind = CharacterStats2.StatKind.Evasion AndAlso Me.HasCondition(Formation.ConditionKind.Condition9) Then modifier = CInt(modifier - 2)
                 '魔力低下
-                If kind = CharacterStats2.StatKind.Magic AndAlso Me.HasCondition(Formation.ConditionKind.Condition9) Then modifier = CInt(modifier - 2)
+                If kind = CharacterStats2.StatKind.Defense AndAlso Me.HasCondition(Formation.ConditionKind.Condition9) Then modifier = CInt(modifier - 2)
                 '丈夫低下
-                If kind = CharacterStats2.StatKind.Toughness AndAlso Me.HasCondition(Formation.ConditionKind.Condition5) Then modifier = CInt(modifier - 3)
+                If kind = CharacterStats2.StatKind.Evasion AndAlso Me.HasCondition(Formation.ConditionKind.Condition5) Then modifier = CInt(modifier - 3)
                 '根性低下
-                If kind = CharacterStats2.StatKind.Guts AndAlso Me.HasCondition(Formation.ConditionKind.Condition3) Then modifier = CInt(modifier - 2)
+                If kind = CharacterStats2.StatKind.Accuracy AndAlso Me.HasCondition(Formation.ConditionKind.Condition3) Then modifier = CInt(modifier - 2)
 
                 '下限は-6
                 If modifier < -6 Then modifier = -6
@@ -698,9 +698,9 @@ Public Class Formation
                 If Not Me.isOwner Then
                     '洗礼ステータスなど
                     '前衛時
-                    frontKind = Globals.Items.GetCategoryValue(Me.stoneId.ReadValue(), ItemData.ItemCategory.FrontBonus)
+                    frontKind = Globals.Items.GetSkillValue(CInt(Me.stoneId.ReadValue()), ItemData.ItemCategory.Category3)
                     '後衛時
-                    backKind = Globals.Items.GetCategoryValue(Me.stoneId.ReadValue(), ItemData.ItemCategory.BackPenalty)
+                    backKind = Globals.Items.GetSkillValue(CInt(Me.stoneId.ReadValue()), ItemData.ItemCategory.Category4)
                     ' Stone id 6 replaces the table values with the two targets drawn in
                     ' SetShape or the constructor.
                     If Me.stoneId.ReadValue() = 6 Then
@@ -720,25 +720,25 @@ Public Class Formation
 
         ' These flat additions come after all scaling and also apply to owners, who read the
         ' definition table instead of the item table.
-        If kind = CharacterStats2.StatKind.Magic Then
+        If kind = CharacterStats2.StatKind.Defense Then
             '魔力の場合は+補正
             '力の魔石の魔力ステータスアップが有効か
             If Me.masteryBonuses(4) > 0 Then
                 If Not Me.isOwner Then
-                    result = CInt(result + Globals.Monsters.GetItemStat(Me.masteryBonuses(4), SaveData.ItemStat.Magic))
+                    result = CInt(result + Globals.Monsters.GetEquipmentStat(Me.masteryBonuses(4), SaveData.ItemStat.Magic))
                 Else
-                    result = CInt(result + Globals.Monsters.GetDefinitionStat(Me.masteryBonuses(4), ItemDefinition.DefinitionStat.Magic))
+                    result = CInt(result + Globals.Monsters.GetManuscriptValue(Me.masteryBonuses(4), ItemDefinition.DefinitionStat.Magic))
                 End If
             End If
 
-        ElseIf kind = CharacterStats2.StatKind.Spirit Then
+        ElseIf kind = CharacterStats2.StatKind.MagicDefense Then
             '精神の場合は+補正
             '力の魔石の精神ステータスアップが有効か
             If Me.masteryBonuses(1) > 0 Then
                 If Not Me.isOwner Then
-                    result = CInt(result + Globals.Monsters.GetItemStat(Me.masteryBonuses(1), SaveData.ItemStat.Spirit))
+                    result = CInt(result + Globals.Monsters.GetEquipmentStat(Me.masteryBonuses(1), SaveData.ItemStat.Luck))
                 Else
-                    result = CInt(result + Globals.Monsters.GetDefinitionStat(Me.masteryBonuses(1), ItemDefinition.DefinitionStat.Spirit))
+                    result = CInt(result + Globals.Monsters.GetManuscriptValue(Me.masteryBonuses(1), ItemDefinition.DefinitionStat.Rarity))
                 End If
             End If
 
@@ -768,7 +768,7 @@ Public Class Formation
             Else
                 'それ以外の場合
                 Dim baseRate, bonusRate As Integer
-                Globals.Items.GetStoneRates(CType(Me.stoneId.ReadValue(), CharacterStats2.SkillSlot), baseRate, bonusRate)
+                Globals.Items.GetTraitLevels(CType(Me.stoneId.ReadValue(), CharacterStats2.SkillSlot), baseRate, bonusRate)
                 ' Example: autoRecovery 20, bonusRate 4 and baseRate 5 give 20 - 6 + 15 = 29,
                 ' so a draw at or below 29 forces the pick. Holding Condition4 skips the roll.
                 If Not Me.HasCondition(Formation.ConditionKind.Condition4) AndAlso Me.autoRecovery.ReadValue() - (6 - bonusRate) * 3 + baseRate * 3 >= Helpers.NextRandom(1, 100) Then
@@ -784,7 +784,7 @@ Public Class Formation
                     ' For the owner, the first slot with a filled, levelled piercing stone is
                     ' forced while HP is under 50 percent, and index is overwritten with that
                     ' slot.
-                    If Me.stones(slot).ReadValue() > 0 AndAlso Me.stoneLevels(slot).ReadValue() > 0 AndAlso Globals.Items.IsPiercingStone(Me.stones(slot).ReadValue()) AndAlso Me.GetPercent(False) < 50 Then
+                    If Me.stones(slot).ReadValue() > 0 AndAlso Me.stoneLevels(slot).ReadValue() > 0 AndAlso Globals.Items.HasEffectKindTwo(Me.stones(slot).ReadValue()) AndAlso Me.GetPercent(False) < 50 Then
                         '貫通状態なら回避しない
                         '瀕死状態なら回避しない
                         canEvade = False
@@ -892,15 +892,15 @@ Public Class Formation
         If Me.stones(slot).ReadValue() > 0 Then
             '魔石属性が戦闘用なら
             'レベル
-            result = Globals.Items.GetEnergyValue(Me.stones(slot).ReadValue(), EnergyRecord.EnergySlot.Level)
+            result = Globals.Items.GetSkillValue(CInt(Me.stones(slot).ReadValue()), EnergyRecord.EnergySlot.Value2)
             '力の魔石の速ステータスアップが有効か
             Dim bonusSlot As Integer
-            If Me.TryGetBonusSlot(Globals.Items.GetEnergyValue(Me.stones(slot).ReadValue(), EnergyRecord.EnergySlot.Affinity), bonusSlot) Then
+            If Me.TryGetBonusSlot(Globals.Items.GetSkillValue(CInt(Me.stones(slot).ReadValue()), EnergyRecord.EnergySlot.Value5), bonusSlot) Then
                 If Me.masteryBonuses(bonusSlot) > 0 Then
                     If Not Me.isOwner Then
-                        result = result + Globals.Monsters.GetItemStat(Me.masteryBonuses(bonusSlot), SaveData.ItemStat.Attack)
+                        result = result + Globals.Monsters.GetEquipmentStat(Me.masteryBonuses(bonusSlot), SaveData.ItemStat.Attack)
                     Else
-                        result = result + Globals.Monsters.GetDefinitionStat(Me.masteryBonuses(bonusSlot), ItemDefinition.DefinitionStat.Attack)
+                        result = result + Globals.Monsters.GetManuscriptValue(Me.masteryBonuses(bonusSlot), ItemDefinition.DefinitionStat.Attack)
                     End If
                 End If
             End If
@@ -940,7 +940,7 @@ Public Class Formation
         '力の魔石の有無で分岐する
         If Me.stones(slot).ReadValue() > 0 Then
             '会心値
-            critical = Globals.Items.GetEnergyValue(Me.stones(slot).ReadValue(), EnergyRecord.EnergySlot.Critical)
+            critical = Globals.Items.GetSkillValue(CInt(Me.stones(slot).ReadValue()), EnergyRecord.EnergySlot.Value3)
             ' A critical of 0 marks the stone as certain. The result then becomes 100 with
             ' limitCheck and 0 without, whatever the scaling gives.
             If critical = 0 Then
@@ -949,14 +949,14 @@ Public Class Formation
 
             ' The mastery bonus is added only when the critical is above 0 and the affinity is
             ' mapped. Owners read the definition table and others the item table.
-            If critical > 0 AndAlso Me.TryGetBonusSlot(Globals.Items.GetEnergyValue(Me.stones(slot).ReadValue(), EnergyRecord.EnergySlot.Affinity), bonusSlot) Then
+            If critical > 0 AndAlso Me.TryGetBonusSlot(Globals.Items.GetSkillValue(CInt(Me.stones(slot).ReadValue()), EnergyRecord.EnergySlot.Value5), bonusSlot) Then
                 'それ以外の会心率アップ
                 If Me.masteryBonuses(bonusSlot) > 0 Then
                     If Not Me.isOwner Then
-                        result = critical + Globals.Monsters.GetItemStat(Me.masteryBonuses(bonusSlot), SaveData.ItemStat.Critical)
+                        result = critical + Globals.Monsters.GetEquipmentStat(Me.masteryBonuses(bonusSlot), SaveData.ItemStat.Defense)
                     Else
                         '％UP
-                        result = critical + Globals.Monsters.GetDefinitionStat(Me.masteryBonuses(bonusSlot), ItemDefinition.DefinitionStat.Critical)
+                        result = critical + Globals.Monsters.GetManuscriptValue(Me.masteryBonuses(bonusSlot), ItemDefinition.DefinitionStat.Defense)
                     End If
                 Else
                     result = critical
@@ -974,7 +974,7 @@ Public Class Formation
         Dim ratio As Double
         ' The ratio compares effective Guts with gutsBase. A gutsBase of 0 does not throw:
         ' Double division gives Infinity or NaN, and both fall through to level 6.
-        ratio = Me.ComputeStat(CharacterStats2.StatKind.Guts) / gutsBase
+        ratio = Me.ComputeStat(CharacterStats2.StatKind.Accuracy) / gutsBase
 
         Dim compareValue As Double = ratio
         '補正倍率

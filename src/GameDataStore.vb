@@ -111,7 +111,7 @@ Partial Public Class GameDataStore
                     Dim companionId As Integer = CInt(decipherRow.GetText(i))
 
                     ApplyCompanionGain(companionId, 1)
-                    message = Helpers.ra(message, "<color=#00ffff>" & GetCompanionName(companionId) & "</color>を発見しました")
+                    message = Helpers.AppendLine(message, "<color=#00ffff>" & GetCompanionName(companionId) & "</color>を発見しました")
                 End If
             Next
             decipherRow = Nothing
@@ -149,10 +149,10 @@ Partial Public Class GameDataStore
 
 #Region "研究"
     Public Function GetResearchList(ByVal characterId As Integer) As ArrayList
-        Dim rank As Integer = Globals.Items.bwf(Globals.Items.bvk(characterId, CType(7, CharacterStats2.StatusField)), CType(4, CharacterStats3.StatKind))
+        Dim rank As Integer = Globals.Items.GetCreatureStat(Globals.Items.GetPlayerCategoryValue(characterId, CType(7, CharacterStats2.StatusField)), CType(4, CharacterStats3.StatKind))
         Dim row As SortableRow
         Dim list As ArrayList
-        Dim level As Integer = Globals.Items.bvk(characterId, CType(8, CharacterStats2.StatusField))
+        Dim level As Integer = Globals.Items.GetPlayerCategoryValue(characterId, CType(8, CharacterStats2.StatusField))
         list = New ArrayList
 
         For Each research As ItemDefinition2 In researchData
@@ -423,26 +423,26 @@ Partial Public Class GameDataStore
             Select Case GetManuscriptValue(equip.Version, CType(4, ItemDefinition.DefinitionStat))
                 Case 1
                     If .HasFlag(CType(2, SaveData.ItemFlag)) Then
-                        text = Helpers.ra(text, "")
+                        text = Helpers.AppendLine(text, "")
                     End If
                     If .HasFlag(CType(3, SaveData.ItemFlag)) Then
-                        text = Helpers.ra(text, "")
+                        text = Helpers.AppendLine(text, "")
                     End If
                     If .HasFlag(CType(3, SaveData.ItemFlag)) Then
-                        text = Helpers.ra(text, "")
+                        text = Helpers.AppendLine(text, "")
                     End If
                 Case 4
                     If .HasFlag(CType(4, SaveData.ItemFlag)) Then
-                        text = Helpers.ra(text, "")
+                        text = Helpers.AppendLine(text, "")
                     End If
                     If .HasFlag(CType(5, SaveData.ItemFlag)) Then
-                        text = Helpers.ra(text, "")
+                        text = Helpers.AppendLine(text, "")
                     End If
                     If .HasFlag(CType(6, SaveData.ItemFlag)) Then
-                        text = Helpers.ra(text, "")
+                        text = Helpers.AppendLine(text, "")
                     End If
                     If .HasFlag(CType(7, SaveData.ItemFlag)) Then
-                        text = Helpers.ra(text, "")
+                        text = Helpers.AppendLine(text, "")
                     End If
             End Select
         End With
@@ -476,8 +476,8 @@ Partial Public Class GameDataStore
                 row.SetText(8, CStr(.Water))
                 row.SetText(9, CStr(.Herbs))
                 row.SetText(10, CStr(Fix(definition.Price * (.Food / 100))))
-                If Not Globals.Items.bub(.Revision) Then
-                    row.SetText(11, Globals.Items.buo(.Revision))
+                If Not Globals.Items.IsFreeOfValue(.Revision) Then
+                    row.SetText(11, Globals.Items.GetPetNameByCode(.Revision))
                 Else
                     row.SetText(11, "")
                 End If
@@ -496,7 +496,7 @@ Partial Public Class GameDataStore
 
         For Each equip As SaveData In equipment
             With equip
-                If .Herbs > 0 AndAlso Globals.Items.bub(.Revision) Then
+                If .Herbs > 0 AndAlso Globals.Items.IsFreeOfValue(.Revision) Then
                     definition = CType(manuscripts("ID" & .Version), ItemDefinition)
                     row = New SortableRow(12)
                     row.SetText(0, CStr(0))
@@ -527,7 +527,7 @@ Partial Public Class GameDataStore
 
         For Each equip As SaveData In equipment
             With equip
-                If Globals.Items.bub(.Revision) Then
+                If Globals.Items.IsFreeOfValue(.Revision) Then
                     definition = CType(manuscripts("ID" & .Version), ItemDefinition)
                     row = New SortableRow(12)
                     row.SetText(0, CStr(0))
@@ -579,17 +579,17 @@ Partial Public Class GameDataStore
     End Function
 
     Public Function GetEquipmentRowsByFilter(ByVal characterId As Integer, ByVal aptitude As CharacterStats2.AptitudeKind) As ArrayList
-        Dim rank As Integer = Globals.Items.bwf(Globals.Items.bvk(characterId, CType(7, CharacterStats2.StatusField)), CType(4, CharacterStats3.StatKind))
+        Dim rank As Integer = Globals.Items.GetCreatureStat(Globals.Items.GetPlayerCategoryValue(characterId, CType(7, CharacterStats2.StatusField)), CType(4, CharacterStats3.StatKind))
         Dim row As SortableRow
         Dim definition As ItemDefinition
         Dim list As ArrayList
-        Dim level As Integer = Globals.Items.bvk(characterId, CType(1, CharacterStats2.StatusField))
+        Dim level As Integer = Globals.Items.GetPlayerCategoryValue(characterId, CType(1, CharacterStats2.StatusField))
         list = New ArrayList
 
         For Each equip As SaveData In equipment
             With equip
                 definition = CType(manuscripts("ID" & .Version), ItemDefinition)
-                If .Water <= level AndAlso Globals.Items.bub(.Revision) AndAlso definition.Cost = rank AndAlso definition.Weight = CInt(aptitude) Then
+                If .Water <= level AndAlso Globals.Items.IsFreeOfValue(.Revision) AndAlso definition.Cost = rank AndAlso definition.Weight = CInt(aptitude) Then
                     row = New SortableRow(12)
                     row.SetText(0, CStr(0))
                     row.SetText(1, definition.Name)
@@ -765,7 +765,7 @@ Partial Public Class GameDataStore
 
             If found Then
                 If completedId > 0 Then
-                    message = Helpers.ra(message, "<color=#ff69b4>" & GetCompanionName(completedId) & "</color>が完成しました")
+                    message = Helpers.AppendLine(message, "<color=#ff69b4>" & GetCompanionName(completedId) & "</color>が完成しました")
                     ApplyCompanionGain(completedId, 1)
                     RemoveProduction(row, 0)
                     completedId = 0
@@ -1431,6 +1431,16 @@ Partial Public Class GameDataStore
         Return result
     End Function
 
+    ''' <summary>
+    ''' 空いている施設番号で新しい施設(コア)を追加する
+    ''' </summary>
+    Public Sub bac(ByVal grade As Integer)
+        Dim facility As CoreData
+        Dim id As Integer = GetFreeFacilityId()
+        facility = New CoreData(id, grade, "ID" & id)
+        facilities.Add(facility, "ID" & facility.Id)
+    End Sub
+
     Public Function IsFacilityEnabled(ByVal facilityId As Integer) As Boolean
         Dim result As Boolean
         Try
@@ -1448,12 +1458,12 @@ Partial Public Class GameDataStore
             Dim facility As CoreData = CType(facilities("ID" & facilityId), CoreData)
             If page = 0 Then
                 For i As Integer = 1 To 7
-                    text = Helpers.ra(text, GetStatLabel(CType(i, CoreData.StatSlot)) & " " & CStr(facility(CType(i, CoreData.StatSlot))))
+                    text = Helpers.AppendLine(text, GetStatLabel(CType(i, CoreData.StatSlot)) & " " & CStr(facility(CType(i, CoreData.StatSlot))))
                 Next
             ElseIf page = 1 Then
                 For i As Integer = 8 To 12
                     If i <> 9 Then
-                        text = Helpers.ra(text, GetStatLabel(CType(i, CoreData.StatSlot)) & " " & CStr(facility(CType(i, CoreData.StatSlot))))
+                        text = Helpers.AppendLine(text, GetStatLabel(CType(i, CoreData.StatSlot)) & " " & CStr(facility(CType(i, CoreData.StatSlot))))
                     End If
                 Next
             End If
@@ -1498,7 +1508,7 @@ Partial Public Class GameDataStore
 
         For Each facility As CoreData In facilities
             With facility
-                If Not Globals.Items.bul(.Id) Then
+                If Not Globals.Items.IsPetRegistered(.Id) Then
                     row = New SortableRow(4)
                     row.SetText(0, CStr(0))
                     row(1) = .Grade
@@ -1526,10 +1536,10 @@ Partial Public Class GameDataStore
                 row.SetText(1, CStr(.Rank))
                 row.SetText(2, CStr(.ProgressPercent))
                 row(2) = .ProgressPercent
-                If Not Globals.Items.bul(.Id) Then
+                If Not Globals.Items.IsPetRegistered(.Id) Then
                     row.SetText(3, "")
                 Else
-                    row.SetText(3, Globals.Items.bup(.Id))
+                    row.SetText(3, Globals.Items.GetPetNameByKey(.Id))
                 End If
                 row.SetText(4, CStr(.Id))
                 list.Add(row)
@@ -1566,7 +1576,7 @@ Partial Public Class GameDataStore
 
         For Each facility As CoreData In facilities
             With facility
-                If Not Globals.Items.bul(.Id) Then
+                If Not Globals.Items.IsPetRegistered(.Id) Then
                     row = New SortableRow(5)
                     row.SetText(0, CStr(0))
                     row(1) = .Grade
@@ -1598,7 +1608,7 @@ Partial Public Class GameDataStore
 
         For Each facility As CoreData In facilities
             With facility
-                If Not Globals.Items.bul(.Id) AndAlso Not .IsEmbedded Then
+                If Not Globals.Items.IsPetRegistered(.Id) AndAlso Not .IsEmbedded Then
                     row = New SortableRow(5)
                     row.SetText(0, CStr(0))
                     row(1) = .Grade

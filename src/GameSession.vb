@@ -119,7 +119,7 @@ Public Class GameSession
     End Function
 
     Public Function GetTournamentEntries(ByVal monsterId As Integer) As System.Collections.ArrayList
-        Dim element As Integer = Globals.Items.bwf(Globals.Items.bvk(monsterId, CharacterStats2.StatusField.ava), CharacterStats3.StatKind.axa)
+        Dim element As Integer = Globals.Items.GetCreatureStat(Globals.Items.GetPlayerCategoryValue(monsterId, CharacterStats2.StatusField.Rarity), CharacterStats3.StatKind.Strength)
         Dim row As SortableRow
         Dim isInSeason As Boolean = False
         Dim memo As SlotRecord
@@ -264,8 +264,8 @@ Public Class GameSession
                     If result = "" Then
                         result = "今週開催される大会です"
                     End If
-                    result = Helpers.ra(result, "<color=#" & rankColors(.Value1) & ">" & GetRankLabel(.Value1) & "級</color>大会 " & .Label & "(" & .CellValue & "勝)")
-                    result = Helpers.ra(result, "　　条件 " & FormatEntryCondition(.Value9, .Value8, .Value7))
+                    result = Helpers.AppendLine(result, "<color=#" & rankColors(.Value1) & ">" & GetRankLabel(.Value1) & "級</color>大会 " & .Label & "(" & .CellValue & "勝)")
+                    result = Helpers.AppendLine(result, "　　条件 " & FormatEntryCondition(.Value9, .Value8, .Value7))
                 End If
             End With
         Next
@@ -279,11 +279,11 @@ Public Class GameSession
 
     Public Function BuildTournamentSchedule(ByVal monsterId As Integer, Optional ByVal multiLine As Boolean = True) As String
         Dim result As String = ""
-        Dim element As Integer = Globals.Items.bwf(Globals.Items.bvk(monsterId, CharacterStats2.StatusField.ava), CharacterStats3.StatKind.axa)
-        Dim rank As Integer = Globals.Items.bvk(monsterId, CharacterStats2.StatusField.awa)
+        Dim element As Integer = Globals.Items.GetCreatureStat(Globals.Items.GetPlayerCategoryValue(monsterId, CharacterStats2.StatusField.Rarity), CharacterStats3.StatKind.Strength)
+        Dim rank As Integer = Globals.Items.GetPlayerCategoryValue(monsterId, CharacterStats2.StatusField.Rank)
         Dim isEligible As Boolean = False
         Dim entries As System.Collections.ArrayList = New System.Collections.ArrayList
-        Dim birthTurn As Integer = Globals.Items.bvk(monsterId, CharacterStats2.StatusField.awb)
+        Dim birthTurn As Integer = Globals.Items.GetPlayerCategoryValue(monsterId, CharacterStats2.StatusField.Mana)
 
         For offset As Integer = 0 To 12
             Dim turn As Integer = Me.TurnIndex + offset
@@ -337,9 +337,9 @@ Public Class GameSession
         For Each row In entries
             With row
                 If multiLine Then
-                    result = Helpers.ra(result, .GetText(1) & "月" & .GetText(2) & "週 (" & CInt(.GetText(0)) & ")" & vbCrLf & .GetText(3) & "(" & .GetText(4) & "勝)")
+                    result = Helpers.AppendLine(result, .GetText(1) & "月" & .GetText(2) & "週 (" & CInt(.GetText(0)) & ")" & vbCrLf & .GetText(3) & "(" & .GetText(4) & "勝)")
                 Else
-                    result = Helpers.ra(result, .GetText(1) & "月" & .GetText(2) & "週 (" & CInt(.GetText(0)) & ") " & .GetText(3) & "(" & .GetText(4) & "勝)")
+                    result = Helpers.AppendLine(result, .GetText(1) & "月" & .GetText(2) & "週 (" & CInt(.GetText(0)) & ") " & .GetText(3) & "(" & .GetText(4) & "勝)")
                 End If
 
             End With
@@ -353,9 +353,9 @@ Public Class GameSession
         Dim age As Integer
         Dim element As Integer
         Dim isEligible As Boolean = False
-        element = Globals.Items.bwf(Globals.Items.bvk(monsterId, CharacterStats2.StatusField.ava), CharacterStats3.StatKind.axa)
-        age = (Me.TurnIndex - Globals.Items.bvk(monsterId, CharacterStats2.StatusField.awb)) \ 48
-        Dim rank As Integer = Globals.Items.bvk(monsterId, CharacterStats2.StatusField.awa)
+        element = Globals.Items.GetCreatureStat(Globals.Items.GetPlayerCategoryValue(monsterId, CharacterStats2.StatusField.Rarity), CharacterStats3.StatKind.Strength)
+        age = (Me.TurnIndex - Globals.Items.GetPlayerCategoryValue(monsterId, CharacterStats2.StatusField.Mana)) \ 48
+        Dim rank As Integer = Globals.Items.GetPlayerCategoryValue(monsterId, CharacterStats2.StatusField.Rank)
         Dim tournament As ProgressRecord
         For Each tournament In contestDefinitions
             With tournament
@@ -466,7 +466,7 @@ Public Class GameSession
                         Case TrophyType.PointsReached
                             If pointsCounter.ReadValue >= .Experience Then isAchieved = True
                         Case TrophyType.MonstersCreated
-                            If Globals.Items.bwc >= .Experience Then isAchieved = True
+                            If Globals.Items.SumEssence >= .Experience Then isAchieved = True
                         Case TrophyType.FourCrown
                             isAchieved = True
                     End Select
@@ -634,7 +634,7 @@ Public Class GameSession
                     End Select
 
                     If isAchieved = True Then
-                        result = Helpers.ra(result, FormatTrophyMessage(.RecordId))
+                        result = Helpers.AppendLine(result, FormatTrophyMessage(.RecordId))
                         .Start(Me.TurnIndex)
                     End If
                 End If
@@ -853,7 +853,7 @@ Public Class GameSession
         Dim result As String
         With perk
             Select Case perk.Rank
-                Case ItemRecord.Grade.bui
+                Case ItemRecord.Grade.Grade1
                     If .Cost = 1 Then
                         result = "相手モンスターの所有技が一つわかる"
                     ElseIf .Cost = 2 Then
@@ -861,7 +861,7 @@ Public Class GameSession
                     Else
                         result = "相手モンスターの所有技が全てわかる"
                     End If
-                Case ItemRecord.Grade.buj
+                Case ItemRecord.Grade.Grade2
                     If .Id = 4 Then
                         result = "相手モンスターのステータスが二つわかる"
                     ElseIf .Id = 5 Then
@@ -869,27 +869,27 @@ Public Class GameSession
                     Else
                         result = "相手モンスターのステータスが全てわかる"
                     End If
-                Case ItemRecord.Grade.buk
+                Case ItemRecord.Grade.Grade3
                     result = "特訓部屋での成功率アップ +" & .Cost
-                Case ItemRecord.Grade.bul
+                Case ItemRecord.Grade.Grade4
                     result = "道場での成功率アップ +" & .Cost
-                Case ItemRecord.Grade.bum
+                Case ItemRecord.Grade.Grade5
                     result = "モンスターの信頼アップ +" & .Cost
-                Case ItemRecord.Grade.bun
+                Case ItemRecord.Grade.Grade6
                     result = "フロア建設、施設維持費" & .Cost & "%削減"
-                Case ItemRecord.Grade.buo
+                Case ItemRecord.Grade.Grade7
                     result = "モンスター愛情アップ +" & .Cost
-                Case ItemRecord.Grade.bup
+                Case ItemRecord.Grade.Grade8
                     result = "マテリアル研究効果アップ +" & .Cost
-                Case ItemRecord.Grade.buq
+                Case ItemRecord.Grade.Grade9
                     result = "モンスター成長速度アップ +" & .Cost
-                Case ItemRecord.Grade.bur
+                Case ItemRecord.Grade.Grade10
                     result = "訓練部屋での経験値アップ +" & .Cost
-                Case ItemRecord.Grade.bus
+                Case ItemRecord.Grade.Grade11
                     result = "モンスターの寿命がわかる"
-                Case ItemRecord.Grade.but
+                Case ItemRecord.Grade.Grade12
                     result = "モンスターの最大能力がわかる"
-                Case ItemRecord.Grade.buu
+                Case ItemRecord.Grade.Grade13
                     result = "モンスターの成長率がわかる"
                 Case Else
                     result = ""
@@ -989,7 +989,7 @@ Public Class GameSession
                     row = New SortableRow(3)
                     row.SetText(0, Me.FormatDate(.Value3))
                     row.SetText(1, Me.GetTournamentName(.Value2))
-                    row(2) = Me.GetTournamentValue(.Value2, ProgressRecord.ProgressSlot._Memory_) - 1
+                    row(2) = Me.GetTournamentValue(.Value2, ProgressRecord.ProgressSlot.Value1) - 1
 
                     If .Value4 = 0 Then
                         row.SetText(3, "")
@@ -1010,11 +1010,11 @@ Public Class GameSession
         For Each monster In monsterMemos
             With monster
                 If .Id = monsterId Then
-                    result(0) = Globals.Items.bwe(.Value12)
+                    result(0) = Globals.Items.GetCreatureName(.Value12)
                     result(1) = "誕生 : " & Me.FormatDate(.Value9)
                     result(2) = "死亡 : " & Me.FormatDate(.Value10)
-                    result(3) = "性格 : " & Globals.Items.bud(.Value15)
-                    result(4) = "成長 : " & Globals.Items.btu(.Value18)
+                    result(3) = "性格 : " & Globals.Items.GetTraitName(.Value15)
+                    result(4) = "成長 : " & Globals.Items.GetSpeciesLongName(.Value18)
                     result(5) = "信頼 : " & .Value17
                     result(6) = "愛情 : " & .Value16
                     Exit For
@@ -1026,7 +1026,7 @@ Public Class GameSession
         For Each race In raceMemos
             With race
                 If .Left = monsterId Then
-                    result(raceCount + 7) = Globals.Items.bsb(.Top) & "/" & .Width
+                    result(raceCount + 7) = Globals.Items.GetSkillNote(.Top) & "/" & .Width
                     raceCount += 1
                 End If
             End With
@@ -1129,7 +1129,7 @@ Public Class GameSession
             With facility
                 If .Energy > 0 Then
                     isRunning = False
-                    Select Case Me.GetMaterialStat(.Energy, MaterialInfo.Element.ets)
+                    Select Case Me.GetMaterialStat(.Energy, MaterialInfo.Element.Water)
                         Case 1, 2, 3, 4, 5
 
                             If .Hunger > 0 Then
@@ -1147,13 +1147,13 @@ Public Class GameSession
                             isRunning = True
                     End Select
                     If isRunning = True Then
-                        cost += Me.GetMaterialStat(.Energy, MaterialInfo.Element.etq)
+                        cost += Me.GetMaterialStat(.Energy, MaterialInfo.Element.Thunder)
                     End If
                 End If
             End With
         Next
 
-        reduction = Me.SumPerkValues(ItemRecord.Grade.bun)
+        reduction = Me.SumPerkValues(ItemRecord.Grade.Grade6)
         If reduction > 0 Then
             cost = Fix(cost * ((100 - reduction) / 100))
         End If
@@ -1176,7 +1176,7 @@ Public Class GameSession
             With facility
                 Select Case .Energy
                     Case 31, 32, 33, 34, 35
-                        element = Me.GetMaterialStat(.Energy, MaterialInfo.Element.eua)
+                        element = Me.GetMaterialStat(.Energy, MaterialInfo.Element.Fire)
                         level = Me.CountFacilitySlots(.Fatigue, element)
                         Select Case level
                             Case 1
@@ -1187,7 +1187,7 @@ Public Class GameSession
                                 amount = 26 + Helpers.NextRandom(2, 6)
                         End Select
 
-                        details = Helpers.ra(details, Globals.Monsters.AdvanceProduction(.Morale, amount, isProduced))
+                        details = Helpers.AppendLine(details, Globals.Monsters.AdvanceProduction(.Morale, amount, isProduced))
                 End Select
             End With
         Next
@@ -1195,7 +1195,7 @@ Public Class GameSession
         If isProduced = False Then
             result = ""
         Else
-            result = Helpers.ra(result, details)
+            result = Helpers.AppendLine(result, details)
         End If
         Return result
     End Function
@@ -1228,7 +1228,7 @@ Public Class GameSession
 
         For i = 0 To 4
             If totals(i) > 0 Then
-                result = Helpers.ra(result, Globals.Monsters.GetElementName(i) & "素材を" & totals(i) & "個、塔で作成しました")
+                result = Helpers.AppendLine(result, Globals.Monsters.GetElementName(i) & "素材を" & totals(i) & "個、塔で作成しました")
                 Globals.Monsters.AddGauge(i, totals(i))
             End If
         Next
@@ -1312,7 +1312,7 @@ Public Class GameSession
         Return facilityId
     End Function
     Public Function FindBestFacility(ByVal monsterId As Integer) As Integer
-        Dim element As Integer = Globals.Items.bwf(Globals.Items.bvk(monsterId, CharacterStats2.StatusField.ava), CharacterStats3.StatKind.axa)
+        Dim element As Integer = Globals.Items.GetCreatureStat(Globals.Items.GetPlayerCategoryValue(monsterId, CharacterStats2.StatusField.Rarity), CharacterStats3.StatKind.Strength)
         Dim facilityId As Integer
         Dim material As MaterialInfo
         Dim level As Integer
@@ -1376,7 +1376,7 @@ Public Class GameSession
     End Function
 
     Public Function FindFacilityForUse(ByVal monsterId As Integer) As Integer
-        Dim element As Integer = Globals.Items.bwf(Globals.Items.bvk(monsterId, CharacterStats2.StatusField.ava), CharacterStats3.StatKind.axa)
+        Dim element As Integer = Globals.Items.GetCreatureStat(Globals.Items.GetPlayerCategoryValue(monsterId, CharacterStats2.StatusField.Rarity), CharacterStats3.StatKind.Strength)
 
         Dim facility As SessionData
         Dim level As Integer
@@ -1472,7 +1472,7 @@ Public Class GameSession
         Dim facilityId As Integer = Me.FindFacilityId(floor, slot)
         If facilityId > 0 Then
             Dim material As MaterialInfo
-            material = DirectCast(bookDefinitions("ID" & Me.GetFacilityStat(facilityId, SessionData.ActionType.eue)), MaterialInfo)
+            material = DirectCast(bookDefinitions("ID" & Me.GetFacilityStat(facilityId, SessionData.ActionType.Combat)), MaterialInfo)
             result = material.cpm(field)
         Else
             result = 0
@@ -1501,7 +1501,7 @@ Public Class GameSession
         Return result
     End Function
     Public Function GetBuildCost() As Integer
-        Dim reduction As Integer = Me.SumPerkValues(ItemRecord.Grade.bun)
+        Dim reduction As Integer = Me.SumPerkValues(ItemRecord.Grade.Grade6)
         Dim result As Integer = (Me.towerCounter.ReadValue - 1) * 2000
         If reduction > 0 Then
             result = result * (100 - reduction) / 100
@@ -1578,43 +1578,43 @@ Public Class GameSession
                 If element > 0 Then
                     result = Globals.Monsters.GetElementName(element) & "モンスター専用個室"
                 End If
-            Case SessionData.ActionType.euf
+            Case 2
                 result = "モンスターが早く活動できる部屋"
                 If element > 0 Then
                     result = Globals.Monsters.GetElementName(element) & "モンスター専用育成部屋"
                 End If
-            Case SessionData.ActionType.eug
+            Case 3
                 If element = 0 Then
                     result = "モンスターの訓練部屋"
                 Else
                     result = Globals.Monsters.GetElementName(element) & "モンスター専用訓練部屋"
                 End If
 
-            Case SessionData.ActionType.euh
+            Case 4
                 result = Globals.Monsters.GetElementName(element) & "の技を覚える"
-            Case SessionData.ActionType.eui
+            Case 5
                 result = Globals.Monsters.GetElementName(element) & "の技回数を増やす"
-            Case SessionData.ActionType.euj
+            Case 6
                 result = Globals.Monsters.GetElementName(element) & "の素材を集める"
-            Case SessionData.ActionType.euk
+            Case 7
                 result = ""
-            Case SessionData.ActionType.eul
+            Case 8
                 result = "研究済み" & Globals.Monsters.GetElementName(element) & "のマテリアルを作成する"
-            Case SessionData.ActionType.eum
+            Case 9
                 result = "そのフロアの" & Globals.Monsters.GetElementName(element) & "の部屋のLv+1"
-            Case SessionData.ActionType.eun
+            Case 10
                 result = ""
-            Case SessionData.ActionType.euo
+            Case 11
                 result = ""
-            Case SessionData.ActionType.eup
+            Case 12
                 result = ""
-            Case SessionData.ActionType.euq
+            Case 13
                 result = ""
-            Case SessionData.ActionType.eur
+            Case 14
                 result = "装備アイテムの保管数+" & BaseLimitSmall
-            Case SessionData.ActionType.eus
+            Case 15
                 result = "マテリアルを保管数+" & BaseLimitLarge
-            Case SessionData.ActionType.eut
+            Case 16
                 result = "居住スペース"
             Case Else
                 result = ""
@@ -1836,7 +1836,7 @@ Public Class GameSession
             With costume
                 row = New SortableRow(3)
                 row.SetText(0, 0)
-                If .ValueA = StatDefinition.StatField._Entry_ Then
+                If .ValueA = 2 Then
                     row.SetText(1, .StatName.Replace("value", .ValueE))
                 Else
                     row.SetText(1, .StatName)
@@ -1850,11 +1850,11 @@ Public Class GameSession
                 row.SetText(3, .StatId)
 
                 Select Case .ValueA
-                    Case StatDefinition.StatField._FirstClear_, StatDefinition.StatField._SecondClear_
-                        isVisible = Globals.Items.brx(.ValueD)
-                    Case StatDefinition.StatField._FirstPopular_
-                        isVisible = Globals.Items.bwn(.ValueD)
-                    Case StatDefinition.StatField._HighSiriproPopularMonster_
+                    Case 5, 6
+                        isVisible = Globals.Items.HasAvailableSkill(.ValueD)
+                    Case 3
+                        isVisible = Globals.Items.HasSlotOccupant(.ValueD)
+                    Case 4
                         If Globals.Monsters.GetFacilityCount < Globals.Monsters.GetFacilityCapacity Then isVisible = True
                     Case Else
                         isVisible = True
@@ -1902,6 +1902,10 @@ Public Class GameSession
 
     Public Sub SetAbility(ByVal amount As Integer)
         abilityCounter.Retreat(amount)
+    End Sub
+    '大会優勝で得るアビリティポイント
+    Public Sub AddFame(ByVal amount As Integer)
+        abilityCounter.Advance(amount)
     End Sub
     Public Function GetAbility() As Integer
         Dim result As Integer = Me.abilityCounter.ReadValue
@@ -2169,7 +2173,7 @@ Public Class GameSession
             fields(1) = Me.Year & "年" & monthValue & "月" & Me.Week & "週"
         End If
         fields(2) = Me.moneyCounter.ReadValue
-        fields(3) = Globals.Items.bvm
+        fields(3) = Globals.Items.GetPlayerCount
         fields(4) = towerCounter.ReadValue & "階"
         fields(5) = Now.ToString("yyyy/MM/dd HH:mm:ss")
 
@@ -2216,7 +2220,7 @@ Public Class GameSession
 
         Dim monster As ConfigRecord
         For Each monster In monsterMemos
-            fields(15) &= monster.dlb & ":"
+            fields(15) &= monster.Serialize & ":"
         Next
         fields(15) = Helpers.RemoveLastChar(fields(15))
 
@@ -2228,7 +2232,7 @@ Public Class GameSession
 
         Dim judge As GridRecord
         For Each judge In judgeMemos
-            fields(17) &= judge.djy & ":"
+            fields(17) &= judge.ToSaveString & ":"
         Next
         fields(17) = Helpers.RemoveLastChar(fields(17))
         Dim tournament As ProgressRecord

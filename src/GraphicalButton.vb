@@ -532,6 +532,25 @@ Public Class GraphicalButton
         '마우스가 벗어남
         RaiseEvent Released()
     End Sub
+    ''' <summary>
+    ''' Animated raises Pressed. PixelMask raises Notified with the SetImages message only while the
+    ''' pointer is on the opaque mask. Toggle flips the pressed image first (StayDown keeps it
+    ''' down), then raises Changed with the inner picture box as sender, and Pressed.
+    ''' </summary>
+    Private Sub Display_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+        If Not ste.Interactive Then Exit Sub
+        If ste.Mode = ButtonMode.Animated Then
+            RaiseEvent Pressed()
+        ElseIf ste.Mode = ButtonMode.PixelMask Then
+            If ste.Buffers.Pressed Then
+                RaiseEvent Notified(ste.Buffers.SoundName)
+            End If
+        ElseIf ste.Mode = ButtonMode.Toggle Then
+            ShowPressedImage = (Not ShowPressedImage) OrElse ste.CaptionState.StayDown
+            RaiseEvent Changed(sender, e)
+            RaiseEvent Pressed()
+        End If
+    End Sub
     Private Sub Display_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles Display.MouseEnter
         If Not ste.Interactive Then Exit Sub
         If ste.Mode = ButtonMode.Toggle Then

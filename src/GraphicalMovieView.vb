@@ -130,6 +130,12 @@ Public Class GraphicalMovieView
         AddHandler Display.Click, AddressOf Display_Click
     End Sub
     ''' <summary>
+    ''' クリックで字幕のスクロールを飛ばします(再生中でなければ何もしません)
+    ''' </summary>
+    Private Sub Display_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+        ExecutePlay_flg = False
+    End Sub
+    ''' <summary>
     ''' 背景を再構成します
     ''' </summary>
     ''' <remarks></remarks>

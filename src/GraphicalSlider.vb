@@ -674,7 +674,7 @@ Public Class GraphicalSlider
             End If
             ' A press on bare track, outside the thumb, applies the value under the pointer.
             If state.Layout.CurrentZone = HitZone.Thumb Then
-                ApplyValue(PositionToValue(e.X))
+                Value = PositionToValue(e.X)
             End If
         End If
 
@@ -761,7 +761,7 @@ Public Class GraphicalSlider
         ' the pointer instead of stepping.
         If state.Layout.CurrentZone = HitZone.Thumb Then
             Dim pos As Point = Display.PointToClient(Cursor.Position)
-            ApplyValue(PositionToValue(pos.X))
+            Value = PositionToValue(pos.X)
         ElseIf state.Layout.CurrentZone = HitZone.DecreaseArea Then
             ' Stepping past either limit is clamped by Redraw, which also raises ValueChanging.
             state.Range.Value -= state.Range.SmallChange

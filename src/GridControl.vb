@@ -446,7 +446,7 @@ Public Class GridControl
 
             ' A Terminator header ends the columns. Nothing after it is drawn, and LastColumn
             ' stops before it.
-            If pHeader.Kind = ColumnHeader.HeaderKind.Terminator Then
+            If pHeader.Kind = ColumnHeader.HeaderKind.Marker Then
                 Exit For
             End If
 
@@ -454,7 +454,7 @@ Public Class GridControl
             vGrid.TotalWidth += pHeader.Width
             vGrid.ColumnLefts(Index) = vGrid.TotalWidth
 
-            If pHeader.Kind = ColumnHeader.HeaderKind.Check Then
+            If pHeader.Kind = ColumnHeader.HeaderKind.Caption Then
                 vGrid.HasCheckColumn = True
                 vGrid.CheckColumn = vGrid.LastColumn
             End If
@@ -650,7 +650,7 @@ Public Class GridControl
                     DestRect = GridCellRectangle(DataLeft + DisplayCols - vGrid.HeaderRows, hdCol)
 
                     Select Case cFrame.Kind
-                        Case ColumnHeader.HeaderKind.Check 'チェックモード
+                        Case ColumnHeader.HeaderKind.Caption 'チェックモード
                             If rDebug Then
                                 Globals.Files.AppendText(pDebugLogFile, "GridCheck")
                             End If
@@ -660,7 +660,7 @@ Public Class GridControl
                                 DrawGridPic(G, cFrame.GetImage(), DestRect)
                             End If
 
-                        Case ColumnHeader.HeaderKind.Image 'イメージモード
+                        Case ColumnHeader.HeaderKind.Picture 'イメージモード
                             If rDebug Then
                                 Globals.Files.AppendText(pDebugLogFile, "GridImage")
                             End If
@@ -692,7 +692,7 @@ Public Class GridControl
                             End If
                             G.DrawImage(cFrame.GetImage(), LeftMargin, DestRect.Top + TopMar, SrcRect, GraphicsUnit.Pixel)
 
-                        Case ColumnHeader.HeaderKind.Graph 'グラフモード
+                        Case ColumnHeader.HeaderKind.Numeric 'グラフモード
                             If rDebug Then
                                 Globals.Files.AppendText(pDebugLogFile, "GridGraph")
                             End If
@@ -722,7 +722,7 @@ Public Class GridControl
                     ' Graph cells get their text drawn over the bar. Image cells get text beside
                     ' or over the image, depending on Alignment.
                     Select Case cFrame.Kind
-                        Case ColumnHeader.HeaderKind.Text, ColumnHeader.HeaderKind.Graph
+                        Case ColumnHeader.HeaderKind.Text, ColumnHeader.HeaderKind.Numeric
                             If rDebug Then
                                 Globals.Files.AppendText(pDebugLogFile, ("GridText=" & Record.GetText(hdCol)))
                             End If
@@ -743,7 +743,7 @@ Public Class GridControl
                                 pColor = ColorTranslator.FromHtml("#" & Record.GetAlternate(hdCol))
                             End If
                             DrawGridRectangle(G, TextRect, Record.GetText(hdCol), pColor, cFrame.CaptionAlignment)
-                        Case ColumnHeader.HeaderKind.Image
+                        Case ColumnHeader.HeaderKind.Picture
                             If Record.GetText(hdCol) <> "" Then
 
                                 ' Near puts the text right of the image, Far puts it left of the
@@ -1028,6 +1028,19 @@ Public Class GridControl
         G.Dispose()
         DispBox.Refresh()
 
+    End Sub
+
+    ''' <summary>
+    ''' Stores only the check text of a row, "1" for checked and "0" otherwise. The caller draws the
+    ''' cell and keeps SelectedIndex.
+    ''' </summary>
+    Private Sub LibStatus(ByVal vPly As Integer, ByVal value As Boolean)
+        Dim rArray As SortableRow = CType(pValues(vPly), SortableRow)
+        If value = True Then
+            rArray.SetText(vGrid.CheckColumn, "1")
+        Else
+            rArray.SetText(vGrid.CheckColumn, "0")
+        End If
     End Sub
 
     ''' <summary>

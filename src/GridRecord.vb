@@ -66,4 +66,11 @@ Public Class GridRecord
     End Property
 #End Region
 
+    ''' <summary>
+    ''' Writes the four values joined by a backslash, the form New(text) reads back.
+    ''' </summary>
+    Public Function ToSaveString() As String
+        Return _value1 & "\" & _value2 & "\" & _value3 & "\" & _value4
+    End Function
+
 End Class

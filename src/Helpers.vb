@@ -734,4 +734,13 @@ Module Helpers
         Next
         JoinValues = result
     End Function
+    ''' <summary>テキストの末尾に改行して一行を追記する</summary>
+    ''' <param name="text">元のテキスト</param>
+    ''' <param name="line">追記する行(空なら追記しない)</param>
+    ''' <returns>追記したテキスト</returns>
+    Public Function AppendLine(ByVal text As String, ByVal line As String) As String
+        If line = "" Then Return text
+        If text = "" Then Return line
+        Return text & vbCrLf & line
+    End Function
 End Module

@@ -72,6 +72,14 @@ Public Class ItemState
         プレクラス.Retreat(値)
     End Sub
     ''' <summary>
+    ''' 鑑定クラス（研究度）を進める
+    ''' </summary>
+    ''' <param name="値"></param>
+    Public Sub bbj(ByVal 値 As Integer)
+        ' Research points raise Health, which the counter keeps at its Maximum of 100.
+        鑑定クラス.Advance(値)
+    End Sub
+    ''' <summary>
     ''' その他データ設定用
     ''' </summary>
     Public Sub ResetValues()

@@ -18,8 +18,8 @@ Public Class ItemUsePanel : Inherits MessageDialog
             With cList
                 .[ReadOnly] = False
                 .VisibleRows = 21
-                .SetScrollImage(Globals.Images.getImg("スクロール"))
-                .LoadData(Globals.Table.getList("研究"), Globals.Monsters.getEntropriseList(inStage))
+                .SetScrollImage(Globals.Images.GetImage("スクロール"))
+                .LoadData(Globals.Table.GetHeadersNamed("研究"), Globals.Monsters.GetCompanionRowsByElement(inStage))
                 .Enabled = True
                 .Visible = True
             End With
@@ -29,10 +29,10 @@ Public Class ItemUsePanel : Inherits MessageDialog
 
             .DrawCaption("使用個数", 580, 50, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
             For mI = 0 To 9
-                btGroupCk1(mI) = New GraphicalButton(New Point(580, 80 + mI * 30), New Size(80, 25), GraphicalButton.ButtonMode.ビットスラッシュ, mI)
+                btGroupCk1(mI) = New GraphicalButton(New Point(580, 80 + mI * 30), New Size(80, 25), GraphicalButton.ButtonMode.Toggle, mI)
                 With btGroupCk1(mI)
                     .FontSize = 14
-                    .SetCaption(Me.DisplayPicture.Image, Globals.Images.getImg("check"), (mI + 1) & "個", False, True)
+                    .SetCaption(Me.DisplayPicture.Image, Globals.Images.GetImage("check"), (mI + 1) & "個", False, True)
                     .Visible = True
                     ' Count buttons start disabled. A checked row enables only as many as are
                     ' available.
@@ -45,10 +45,10 @@ Public Class ItemUsePanel : Inherits MessageDialog
             .DrawCaption("投入方法", 580, 410, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
             Dim mcsLabel() As String = {"ゆっくり", "リズミカル", "ランダム", "投げ入れる"}
             For mI = 0 To 3
-                btClassCk1(mI) = New GraphicalButton(New Point(580, 440 + mI * 30), New Size(150, 25), GraphicalButton.ButtonMode.ビットスラッシュ, mI)
+                btClassCk1(mI) = New GraphicalButton(New Point(580, 440 + mI * 30), New Size(150, 25), GraphicalButton.ButtonMode.Toggle, mI)
                 With btClassCk1(mI)
                     .FontSize = 14
-                    .SetCaption(Me.DisplayPicture.Image, Globals.Images.getImg("check"), mcsLabel(mI), False, True)
+                    .SetCaption(Me.DisplayPicture.Image, Globals.Images.GetImage("check"), mcsLabel(mI), False, True)
                     .Visible = True
                     .Enabled = True
                     AddHandler btClassCk1(mI).Changed, AddressOf btStoneClassClick
@@ -131,7 +131,7 @@ Public Class ItemUsePanel : Inherits MessageDialog
     Private Sub cList_MouseParentClick(ByVal Number As Integer, ByVal LineNumber As Integer) Handles cList.SelectRow
         If cList.IsRowChecked(Number) Then
             mnSelectID = cList.GetCellText(Number, "ID")
-            setEnableGroupCheckButton(Globals.Monsters.getGroupTitleCount(mnSelectID, ItemState.StatKind.投入数))
+            setEnableGroupCheckButton(Globals.Monsters.GetCompanionValue(mnSelectID, ItemState.StatKind.Count))
         Else
             For mI = 0 To 9
                 btGroupCk1(mI).ShowPressedImage = False
@@ -142,7 +142,7 @@ Public Class ItemUsePanel : Inherits MessageDialog
     End Sub
 
     Private Sub materialSet() Handles MyBase.Confirmed
-        Globals.Monsters.setEntropriseBottomID(mnSelectID, btGroupCkClear())
+        Globals.Monsters.AddCompanionExp(mnSelectID, btGroupCkClear())
         ' Stored as "ID:count:method", for example "12:3:0". GetResult returns "" until Confirmed
         ' has fired.
         Me.mcsEnterStone = mnSelectID & ":" & btGroupCkClear() & ":" & btStoneClassClear()

@@ -141,4 +141,30 @@ Partial Public Class RowComparer
         Return result
     End Function
 
+    ''' <summary>
+    ''' Compares the two rows on the sort column of the given rank: as numbers when both texts are
+    ''' numeric, otherwise as text, and by the cell values when the texts are equal (image cells
+    ''' keep their value there). A tie moves on to the next rank.
+    ''' </summary>
+    Private Sub CompareRows(ByVal rowA As SortableRow, ByVal rowB As SortableRow, ByRef result As Integer, ByVal rank As Integer)
+        Dim column As Integer = sortState.GetSortedColumn(rank)
+        If column = -1 Then Exit Sub
+
+        Dim textA As String = rowA.GetText(column)
+        Dim textB As String = rowB.GetText(column)
+        If IsNumeric(textA) AndAlso IsNumeric(textB) Then
+            result = CDbl(textA).CompareTo(CDbl(textB))
+        Else
+            result = String.Compare(textA, textB)
+        End If
+        If result = 0 Then
+            result = rowA(column).CompareTo(rowB(column))
+        End If
+        result = Math.Sign(result)
+
+        If result = 0 Then
+            CompareRows(rowA, rowB, result, rank + 1)
+        End If
+    End Sub
+
 End Class

@@ -183,6 +183,10 @@ Public Class MainForm
         m_cMain.ShowMainScreen("init")
     End Sub
 
+    Private Sub gameMain()
+        m_cOpening.RunScene(0)
+    End Sub
+
     Private Sub titleFromGameInit() Handles m_cGameInit.TitleRequested
         m_cTitle.ShowMenu()
     End Sub

@@ -22,7 +22,7 @@ Public Class ManuscriptDropForm
         Dim y As Integer
         Dim x As Integer
         zvalue = New SortableRow(20)
-        Dim fsize As Long = Globals.Files.oe(path)
+        Dim fsize As Long = Globals.Files.GetFileLength(path)
 
         ' Size tiers are up to 1,000,000, up to 100,000,000, and larger; bigger files get a larger
         ' count x.

@@ -43,7 +43,7 @@ Public Class MaterialResearchDialog
         mProduceID = ProduceID
 
         ' mMaterialID is used both as a material ID and, cast, as a GameDataStore.Element.
-        mMaterialID = Globals.Trophies.Material(Globals.Trophies.ProduceMaterial(mProduceID, SessionData.ActionType.Produce), MaterialInfo.Element.Plus)
+        mMaterialID = Globals.Trophies.GetMaterialStat(Globals.Trophies.GetFacilityStat(mProduceID, SessionData.ActionType.Combat), MaterialInfo.Element.Fire)
 
         For Index = 0 To MAX_MonsterInfo
             DrawCaption("予約" & CType(Index + 1, String), 50, 50 + Index * 40, 65, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
@@ -117,7 +117,7 @@ Public Class MaterialResearchDialog
                 clsSelect.Dispose()
 
             ElseIf col.Count = 0 Then
-                ConfirmDialog.OK(DisplayPicture, "作れるマテリアルがありません", "", "", 50)
+                ConfirmDialog.ShowMessage(DisplayPicture, "作れるマテリアルがありません", "", "", 50)
             End If
 
         ElseIf e.Button = System.Windows.Forms.MouseButtons.Right Then
@@ -135,7 +135,7 @@ Public Class MaterialResearchDialog
             ' from the dialog's own pixels, darkened and given a gold border.
             If MessageNo < 1 OrElse MessageNo > 5 Then
                 'フォーム背景
-                Dim bmpBack As Bitmap = ImageHelper.GetDisplayBitmap(DisplayPicture)
+                Dim bmpBack As Bitmap = Helpers.CaptureControl(DisplayPicture)
                 ' The 160,137 offset matches where the message form is placed below, so the copied
                 ' background lines up with it.
                 Helpers.OverlayColorMatrix(bmpBack, bmp, New Point(160, 137), New Size(480, 320), Color.Black, 50)
@@ -143,7 +143,7 @@ Public Class MaterialResearchDialog
                 bmpBack.Dispose()
             Else
                 '画像。
-                g.DrawImage(Globals.Images.BitmapStock("メッセージ画面" & CType(MessageNo, String)), 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
+                g.DrawImage(Globals.Images.GetImage("メッセージ画面" & CType(MessageNo, String)), 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
             End If
             g.Dispose()
 

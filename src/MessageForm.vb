@@ -178,10 +178,10 @@ Public Class MessageForm
         '入力スクロールリストを追加
         cList = New GridControl(New Point(50, 70), picBack.Image, False)
         With cList
-            .SetScrollImage(Globals.Images.oo("スクロール"))
+            .SetScrollImage(Globals.Images.GetImage("スクロール"))
             .[ReadOnly] = shideID
             .VisibleRows = 10
-            .LoadData(Globals.Table.vd(sItemKey), sref)
+            .LoadData(Globals.Table.GetHeadersNamed(sItemKey), sref)
             .Visible = True
             .Enabled = True
         End With

@@ -24,7 +24,7 @@ Public Class NewGameForm
         Dim bglayer As New Bitmap(1056, 594)
         bglayer.SetResolution(96.012, 96.012)
         Dim g1 As Graphics = Graphics.FromImage(bglayer)
-        g1.DrawImage(Globals.Images.oo("メイン"), 0, 0, New Rectangle(0, 0, 1056, 594), GraphicsUnit.Pixel)
+        g1.DrawImage(Globals.Images.GetImage("メイン"), 0, 0, New Rectangle(0, 0, 1056, 594), GraphicsUnit.Pixel)
         g1.Dispose()
         Disp = New PictureBox
         With Disp
@@ -86,37 +86,37 @@ Public Class NewGameForm
         'モンスタースロットの初期化
         '================
 
-        cMonster1 = New GraphicalButton(New Point(50, 200), New Size(145, 25), GraphicalButton.ButtonMode.単数, 0)
+        cMonster1 = New GraphicalButton(New Point(50, 200), New Size(145, 25), GraphicalButton.ButtonMode.Toggle, 0)
         With cMonster1
             .FontSize = 14
-            .SetCaption(Disp.Image, Globals.Images.oo("check"), "火属性", False, True)
+            .SetCaption(Disp.Image, Globals.Images.GetImage("check"), "火属性", False, True)
             .Visible = True
             .Enabled = True
         End With
         Disp.Controls.Add(cMonster1)
 
-        cMonster2 = New GraphicalButton(New Point(50, 240), New Size(145, 25), GraphicalButton.ButtonMode.単数, 0)
+        cMonster2 = New GraphicalButton(New Point(50, 240), New Size(145, 25), GraphicalButton.ButtonMode.Toggle, 0)
         With cMonster2
             .FontSize = 14
-            .SetCaption(Disp.Image, Globals.Images.oo("check"), "水属性", False, True)
+            .SetCaption(Disp.Image, Globals.Images.GetImage("check"), "水属性", False, True)
             .Visible = True
             .Enabled = True
         End With
         Disp.Controls.Add(cMonster2)
 
-        cMonster3 = New GraphicalButton(New Point(50, 280), New Size(145, 25), GraphicalButton.ButtonMode.単数, 0)
+        cMonster3 = New GraphicalButton(New Point(50, 280), New Size(145, 25), GraphicalButton.ButtonMode.Toggle, 0)
         With cMonster3
             .FontSize = 14
-            .SetCaption(Disp.Image, Globals.Images.oo("check"), "風属性", False, True)
+            .SetCaption(Disp.Image, Globals.Images.GetImage("check"), "風属性", False, True)
             .Visible = True
             .Enabled = True
         End With
         Disp.Controls.Add(cMonster3)
 
-        cMonster4 = New GraphicalButton(New Point(50, 320), New Size(145, 25), GraphicalButton.ButtonMode.単数, 0)
+        cMonster4 = New GraphicalButton(New Point(50, 320), New Size(145, 25), GraphicalButton.ButtonMode.Toggle, 0)
         With cMonster4
             .FontSize = 14
-            .SetCaption(Disp.Image, Globals.Images.oo("check"), "土属性", False, True)
+            .SetCaption(Disp.Image, Globals.Images.GetImage("check"), "土属性", False, True)
             .Visible = True
             .Enabled = True
         End With
@@ -129,10 +129,10 @@ Public Class NewGameForm
         Dim menu_str() As String = {"金+1000", "塔+1フロア", "イエローチケット2枚", "マテリアル10個", "素材詰め合わせ"}
         Dim ix As Integer
         For ix = 0 To 4
-            starteq(ix) = New GraphicalButton(New Point(800, 200 + ix * 35), New Size(200, 25), GraphicalButton.ButtonMode.単数, ix)
+            starteq(ix) = New GraphicalButton(New Point(800, 200 + ix * 35), New Size(200, 25), GraphicalButton.ButtonMode.Toggle, ix)
             With starteq(ix)
                 .FontSize = 14
-                .SetCaption(Disp.Image, Globals.Images.oo("check"), menu_str(ix), False, True)
+                .SetCaption(Disp.Image, Globals.Images.GetImage("check"), menu_str(ix), False, True)
                 .Visible = True
                 .Enabled = True
                 AddHandler starteq(ix).Changed, AddressOf cStarteq_MD
@@ -215,60 +215,60 @@ Public Class NewGameForm
         Dim fname As New Font("MS UI Gothic", 16)
         Dim r As New RectangleF
         Using g As Graphics = Graphics.FromImage(Disp.Image)
-            g.DrawImage(Globals.Images.oo("メイン"), posx, posy - 100, New Rectangle(posx, posy - 100, 100, 100), GraphicsUnit.Pixel)
+            g.DrawImage(Globals.Images.GetImage("メイン"), posx, posy - 100, New Rectangle(posx, posy - 100, 100, 100), GraphicsUnit.Pixel)
             Select Case index
                 Case 1
-                    posy = posy - Globals.Images.oq("鬼火").Height
-                    g.DrawImage(Globals.Images.oo("鬼火"), posx, posy, b_r, GraphicsUnit.Pixel)
+                    posy = posy - Globals.Images.GetImageSize("鬼火").Height
+                    g.DrawImage(Globals.Images.GetImage("鬼火"), posx, posy, b_r, GraphicsUnit.Pixel)
                     monid = 1
                     draw_startdice = 1
                 Case 2
-                    posy = posy - Globals.Images.oq("スライム").Height
-                    g.DrawImage(Globals.Images.oo("スライム"), posx, posy, b_r, GraphicsUnit.Pixel)
+                    posy = posy - Globals.Images.GetImageSize("スライム").Height
+                    g.DrawImage(Globals.Images.GetImage("スライム"), posx, posy, b_r, GraphicsUnit.Pixel)
                     monid = 21
                     draw_startdice = 2
                 Case 3
-                    posy = posy - Globals.Images.oq("インプ").Height
-                    g.DrawImage(Globals.Images.oo("インプ"), posx, posy, b_r, GraphicsUnit.Pixel)
+                    posy = posy - Globals.Images.GetImageSize("インプ").Height
+                    g.DrawImage(Globals.Images.GetImage("インプ"), posx, posy, b_r, GraphicsUnit.Pixel)
                     monid = 41
                     draw_startdice = 3
                 Case 4
-                    posy = posy - Globals.Images.oq("ゾンビ").Height
-                    g.DrawImage(Globals.Images.oo("ゾンビ"), posx, posy, b_r, GraphicsUnit.Pixel)
+                    posy = posy - Globals.Images.GetImageSize("ゾンビ").Height
+                    g.DrawImage(Globals.Images.GetImage("ゾンビ"), posx, posy, b_r, GraphicsUnit.Pixel)
                     monid = 61
                     draw_startdice = 4
             End Select
-            g.DrawImage(Globals.Images.oo("メイン"), dbposx, dbposy, New Rectangle(dbposx, dbposy, 320, 50), GraphicsUnit.Pixel)
+            g.DrawImage(Globals.Images.GetImage("メイン"), dbposx, dbposy, New Rectangle(dbposx, dbposy, 320, 50), GraphicsUnit.Pixel)
             If monid > 0 Then
                 r.Location = New PointF(dbposx, dbposy)
                 r.Size = New Size(60, 20)
                 Helpers.DrawAlignedText(g, "体力", fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
                 r.Location = New PointF(dbposx + 55, dbposy)
-                Helpers.DrawAlignedText(g, CStr(Globals.Items.bwf(monid, CharacterStats3.StatKind.体力)), fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
+                Helpers.DrawAlignedText(g, CStr(Globals.Items.GetCreatureStat(monid, CharacterStats3.StatKind.Technique)), fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
                 r.Location = New PointF(dbposx + 80, dbposy)
                 Helpers.DrawAlignedText(g, "攻撃", fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
                 r.Location = New PointF(dbposx + 135, dbposy)
-                Helpers.DrawAlignedText(g, CStr(Globals.Items.bwf(monid, CharacterStats3.StatKind.攻撃)), fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
+                Helpers.DrawAlignedText(g, CStr(Globals.Items.GetCreatureStat(monid, CharacterStats3.StatKind.Power)), fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
                 r.Location = New PointF(dbposx + 160, dbposy)
                 Helpers.DrawAlignedText(g, "防御", fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
                 r.Location = New PointF(dbposx + 215, dbposy)
-                Helpers.DrawAlignedText(g, CStr(Globals.Items.bwf(monid, CharacterStats3.StatKind.防御)), fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
+                Helpers.DrawAlignedText(g, CStr(Globals.Items.GetCreatureStat(monid, CharacterStats3.StatKind.Evasion)), fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
                 r.Location = New PointF(dbposx + 240, dbposy)
                 Helpers.DrawAlignedText(g, "命中", fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
                 r.Location = New PointF(dbposx + 295, dbposy)
-                Helpers.DrawAlignedText(g, CStr(Globals.Items.bwf(monid, CharacterStats3.StatKind.命中)), fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
+                Helpers.DrawAlignedText(g, CStr(Globals.Items.GetCreatureStat(monid, CharacterStats3.StatKind.Guard)), fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
                 r.Location = New PointF(dbposx, dbposy + 25)
                 Helpers.DrawAlignedText(g, "回避", fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
                 r.Location = New PointF(dbposx + 55, r.Top)
-                Helpers.DrawAlignedText(g, CStr(Globals.Items.bwf(monid, CharacterStats3.StatKind.回避)), fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
+                Helpers.DrawAlignedText(g, CStr(Globals.Items.GetCreatureStat(monid, CharacterStats3.StatKind.Wisdom)), fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
                 r.Location = New PointF(dbposx + 80, r.Top)
                 Helpers.DrawAlignedText(g, "魔攻", fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
                 r.Location = New PointF(dbposx + 135, r.Top)
-                Helpers.DrawAlignedText(g, CStr(Globals.Items.bwf(monid, CharacterStats3.StatKind.魔攻)), fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
+                Helpers.DrawAlignedText(g, CStr(Globals.Items.GetCreatureStat(monid, CharacterStats3.StatKind.Charm)), fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
                 r.Location = New PointF(dbposx + 160, r.Top)
                 Helpers.DrawAlignedText(g, "魔防", fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
                 r.Location = New PointF(dbposx + 215, r.Top)
-                Helpers.DrawAlignedText(g, CStr(Globals.Items.bwf(monid, CharacterStats3.StatKind.魔防)), fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
+                Helpers.DrawAlignedText(g, CStr(Globals.Items.GetCreatureStat(monid, CharacterStats3.StatKind.Luck)), fname, r, Color.Black, StringAlignment.Near, StringAlignment.Center, False)
             End If
             fname.Dispose()
             Disp.Refresh()
@@ -284,29 +284,29 @@ Public Class NewGameForm
         Dim errstr As String = "/:;.,\"
         If cName.Text = "" Then
             '空文字列チェック
-            ConfirmDialog.bhk(Disp, "", False)
+            ConfirmDialog.ShowMessage(Disp, "", False)
         ElseIf cName.TextLength > 8 Then
             '文字列文字数チェック
-            ConfirmDialog.bhk(Disp, "", False)
+            ConfirmDialog.ShowMessage(Disp, "", False)
         ElseIf Helpers.NoSuffixMatch(cName.Text, errstr) = False Then
             '文字種別チェック
-            ConfirmDialog.bhk(Disp, "プレイヤー名に禁止文字が含まれています" & vbCrLf & "禁止文字(" & errstr & ")", False)
+            ConfirmDialog.ShowMessage(Disp, "プレイヤー名に禁止文字が含まれています" & vbCrLf & "禁止文字(" & errstr & ")", False)
         ElseIf cMonName.Text = "" Then
             '空文字列チェック
-            ConfirmDialog.bhk(Disp, "", False)
+            ConfirmDialog.ShowMessage(Disp, "", False)
         ElseIf cMonName.TextLength > 8 Then
             '文字列文字数チェック
-            ConfirmDialog.bhk(Disp, "", False)
+            ConfirmDialog.ShowMessage(Disp, "", False)
         ElseIf Helpers.NoSuffixMatch(cMonName.Text, errstr) = False Then
             '文字種別チェック
-            ConfirmDialog.bhk(Disp, "モンスター名に禁止文字が含まれています" & vbCrLf & "禁止文字(" & errstr & ")", False)
+            ConfirmDialog.ShowMessage(Disp, "モンスター名に禁止文字が含まれています" & vbCrLf & "禁止文字(" & errstr & ")", False)
         ElseIf select_startdice = 0 Then
-            ConfirmDialog.bhk(Disp, "", False)
+            ConfirmDialog.ShowMessage(Disp, "", False)
         Else
             Disp.Enabled = False
             Globals.Trophies.StartNewGame(cName.Text)               'データ登録
             Globals.Monsters.StartNewGame(draw_startdice)
-            Globals.Items.bwy(monid, cMonName.Text)   'モンスター名設定
+            Globals.Items.ResetAndCreate(monid, cMonName.Text)   'モンスター名設定
             Select Case select_starteq
                 Case 0
                     '金1000

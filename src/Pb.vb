@@ -158,6 +158,26 @@ Public Class HeaderCollection
         currentName = name
     End Sub
 
+    ''' <summary>
+    ''' Check headers use the default image and size from SetDefaultImage and have no caption.
+    ''' </summary>
+    Public Sub AddCheckHeader()
+        Dim header As New ColumnHeader
+        If currentName = "" Then
+            Exit Sub
+        End If
+        With header
+            .Title = currentName
+            .Kind = ColumnHeader.HeaderKind.Caption
+            .ColumnIndex = CountHeaders(currentName) + 1
+            .Caption = ""
+            .Width = defaultImageSize
+            .SetImage(defaultImage)
+        End With
+        headers.Add(header, "Header" & headerCount)
+        headerCount = headerCount + 1
+    End Sub
+
     Public Sub AddTextHeader(ByVal caption As String, ByVal width As Integer, ByVal alignment As Drawing.StringAlignment)
         Dim header As New ColumnHeader
         ' In Visual Basic, comparing to "" also matches Nothing. Until SetCurrentName gets a

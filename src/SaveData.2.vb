@@ -322,6 +322,27 @@ Public Class ItemData
             Return IntValueRP
         End Get
     End Property
+    ''' <summary>
+    ''' 種類を指定して値を返す
+    ''' </summary>
+    ''' <param name="category">ItemCategory, the ParseLine column plus one</param>
+    Public Function dpr(ByVal category As ItemCategory) As Integer
+        ' Column 1, the name, has no member. A value with no case returns 0.
+        Dim value As Integer = 0
+        Select Case category
+            Case ItemCategory.Category1
+                value = IdxValue
+            Case ItemCategory.Category3
+                value = IntValueBB
+            Case ItemCategory.Category4
+                value = IntValueXP
+            Case ItemCategory.Category5
+                value = IntValueLP
+            Case ItemCategory.Category6
+                value = IntValueRP
+        End Select
+        Return value
+    End Function
 
     Public Enum ItemCategory As Integer
         Category1 = 1
@@ -846,6 +867,112 @@ Public Class Viewport
 End Class
 Public Class ReservedSlot
 
+    Public Function ImageCreate() As Boolean
+        Dim ReturnBool As Boolean
+        ReturnBool = False
+        Dim DataFilePath As String
+        DataFilePath = Application.StartupPath & "\Data\mgcttrialimage.yrt"
+
+        ' When FileExists reports False, nothing is read or registered and False is returned.
+        ReturnBool = Globals.Files.FileExists(DataFilePath)
+        If ReturnBool Then
+            Dim ImageFile() As Byte = Globals.Files.ReadAllBytes(DataFilePath)
+            ' The ranges are contiguous, as in the sound pack: each start is the previous end plus 1.
+            ' ExtractBytes restores bytes 4 to 7 of its range inside ImageFile itself, so a range may
+            ' be cut only once. Keys that share one picture cut it once into a local array and build
+            ' a Bitmap from that array for each key. Every key must be unique (the cache ignores case
+            ' and keeps the first image of a duplicate key).
+            Globals.Images.AddImage("メイン", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 0, 2756)))
+            Globals.Images.AddImage("メイン画面", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 2757, 5514)))
+            Globals.Images.AddImage("闘技場", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 5515, 8272)))
+            Globals.Images.AddImage("闘技場火属性", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 8273, 11029)))
+            Globals.Images.AddImage("闘技場水属性", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 11030, 13787)))
+            Globals.Images.AddImage("闘技場風属性", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 13788, 16545)))
+            Globals.Images.AddImage("闘技場土属性", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 16546, 19302)))
+            Globals.Images.AddImage("塔背景", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 19303, 25175)))
+            Globals.Images.AddImage("塔枠", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 25176, 25504)))
+            Globals.Images.AddImage("地上階", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 25505, 25834)))
+            Globals.Images.AddImage("塔基礎", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 25835, 25999)))
+            Globals.Images.AddImage("モンスター情報", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 26000, 26195)))
+            Globals.Images.AddImage("モンスター詳細情報", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 26196, 26835)))
+            Globals.Images.AddImage("塔詳細情報", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 26836, 27158)))
+            Globals.Images.AddImage("トロフィ", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 27159, 27339)))
+            Globals.Images.AddImage("メニュbase", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 27340, 27793)))
+            Globals.Images.AddImage("メニュover", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 27794, 28247)))
+            Globals.Images.AddImage("進行", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 28248, 29077)))
+            Dim DropTargetImage() As Byte = Helpers.ExtractBytes(ImageFile, 29078, 29234)
+            Globals.Images.AddImage("バイト", Helpers.BytesToBitmap(DropTargetImage))
+            Globals.Images.AddImage("大会", Helpers.BytesToBitmap(DropTargetImage))
+            Globals.Images.AddImage("探索", Helpers.BytesToBitmap(DropTargetImage))
+            Globals.Images.AddImage("疲労", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 29235, 29333)))
+            Globals.Images.AddImage("経験値", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 29334, 29432)))
+            Dim RankImage() As Byte = Helpers.ExtractBytes(ImageFile, 29433, 29538)
+            Globals.Images.AddImage("ランク1", Helpers.BytesToBitmap(RankImage))
+            Globals.Images.AddImage("ランク2", Helpers.BytesToBitmap(RankImage))
+            Globals.Images.AddImage("ランク3", Helpers.BytesToBitmap(RankImage))
+            Globals.Images.AddImage("ランク4", Helpers.BytesToBitmap(RankImage))
+            Globals.Images.AddImage("ランク5", Helpers.BytesToBitmap(RankImage))
+            Globals.Images.AddImage("ランク6", Helpers.BytesToBitmap(RankImage))
+            Globals.Images.AddImage("check", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 29539, 29649)))
+            Globals.Images.AddImage("スクロール", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 29650, 29865)))
+            Globals.Images.AddImage("素材", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 29866, 30010)))
+            Globals.Images.AddImage("ランク", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 30011, 30137)))
+            Globals.Images.AddImage("情報base", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 30138, 30504)))
+            Globals.Images.AddImage("情報over", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 30505, 30871)))
+            Globals.Images.AddImage("メッセージ画面1", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 30872, 31832)))
+            Globals.Images.AddImage("メッセージ画面2", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 31833, 32793)))
+            Globals.Images.AddImage("メッセージ画面3", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 32794, 33754)))
+            Globals.Images.AddImage("メッセージ画面4", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 33755, 34715)))
+            Globals.Images.AddImage("メッセージ画面5", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 34716, 35675)))
+            Globals.Images.AddImage("発動base", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 35676, 35823)))
+            Globals.Images.AddImage("発動over", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 35824, 35971)))
+            Globals.Images.AddImage("体力", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 35972, 36086)))
+            Dim ConditionImage() As Byte = Helpers.ExtractBytes(ImageFile, 36087, 36190)
+            Globals.Images.AddImage("睡眠", Helpers.BytesToBitmap(ConditionImage))
+            Globals.Images.AddImage("混乱", Helpers.BytesToBitmap(ConditionImage))
+            Globals.Images.AddImage("暗闇", Helpers.BytesToBitmap(ConditionImage))
+            Globals.Images.AddImage("毒", Helpers.BytesToBitmap(ConditionImage))
+            Globals.Images.AddImage("麻痺", Helpers.BytesToBitmap(ConditionImage))
+            Dim SkillKindImage() As Byte = Helpers.ExtractBytes(ImageFile, 36191, 36294)
+            Globals.Images.AddImage("魔法", Helpers.BytesToBitmap(SkillKindImage))
+            Globals.Images.AddImage("物理", Helpers.BytesToBitmap(SkillKindImage))
+            Globals.Images.AddImage("無属性", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 36295, 36396)))
+            Globals.Images.AddImage("火属性", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 36397, 36500)))
+            Globals.Images.AddImage("水属性", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 36501, 36604)))
+            Globals.Images.AddImage("風属性", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 36605, 36708)))
+            Globals.Images.AddImage("土属性", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 36709, 36812)))
+            Globals.Images.AddImage("作成", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 36813, 37095)))
+            Globals.Images.AddImage("作成枠base", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 37096, 37390)))
+            Globals.Images.AddImage("作成枠over", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 37391, 37684)))
+            Globals.Images.AddImage("因子一覧", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 37685, 37931)))
+            Globals.Images.AddImage("レシピ一覧", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 37932, 38161)))
+            Globals.Images.AddImage("レシピ無属性", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 38162, 38263)))
+            Globals.Images.AddImage("レシピ火属性", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 38264, 38367)))
+            Globals.Images.AddImage("レシピ水属性", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 38368, 38471)))
+            Globals.Images.AddImage("レシピ風属性", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 38472, 38575)))
+            Globals.Images.AddImage("レシピ土属性", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 38576, 38679)))
+            Globals.Images.AddImage("レシピ自由", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 38680, 38783)))
+            Globals.Images.AddImage("無のマテリアル", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 38784, 38904)))
+            Globals.Images.AddImage("火のマテリアル", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 38905, 39030)))
+            Globals.Images.AddImage("水のマテリアル", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 39031, 39156)))
+            Globals.Images.AddImage("風のマテリアル", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 39157, 39282)))
+            Globals.Images.AddImage("土のマテリアル", Helpers.BytesToBitmap(Helpers.ExtractBytes(ImageFile, 39283, 39408)))
+            Dim SpeciesImage() As Byte = Helpers.ExtractBytes(ImageFile, 39409, 39648)
+            Globals.Images.AddImage("鬼火", Helpers.BytesToBitmap(SpeciesImage))
+            Globals.Images.AddImage("スライム", Helpers.BytesToBitmap(SpeciesImage))
+            Globals.Images.AddImage("インプ", Helpers.BytesToBitmap(SpeciesImage))
+            Globals.Images.AddImage("ゾンビ", Helpers.BytesToBitmap(SpeciesImage))
+            Dim ThumbnailImage() As Byte = Helpers.ExtractBytes(ImageFile, 39649, 39784)
+            Globals.Images.AddImage("縮小鬼火", Helpers.BytesToBitmap(ThumbnailImage))
+            Globals.Images.AddImage("縮小スライム", Helpers.BytesToBitmap(ThumbnailImage))
+            Globals.Images.AddImage("縮小インプ", Helpers.BytesToBitmap(ThumbnailImage))
+            Globals.Images.AddImage("縮小ゾンビ", Helpers.BytesToBitmap(ThumbnailImage))
+        End If
+
+        Return ReturnBool
+
+    End Function
+
 End Class
 
 Public Class TrialSoundLoader
@@ -857,77 +984,77 @@ Public Class TrialSoundLoader
         DataFilePath = Application.StartupPath & "\Data\mgcttrialsound.yrt"
 
         ' When oc reports False, nothing is read or registered and False is returned.
-        ReturnBool = Globals.Files.oc(DataFilePath)
+        ReturnBool = Globals.Files.FileExists(DataFilePath)
         If ReturnBool Then
-            Dim SoundFile() As Byte = Globals.Files.og(DataFilePath)
+            Dim SoundFile() As Byte = Globals.Files.ReadAllBytes(DataFilePath)
             ' The ranges are contiguous: each start is the previous end plus 1, so inserting or
             ' resizing one sound shifts every later range. For LOOP entries the last argument
             ' equals end minus start plus 1, here 1585412 - 0 + 1 = 1585413. PLAY entries pass 0.
-            Globals.Sounds.AddSound("通常戦闘", Helpers.ExtractBytes(SoundFile, 0, 1585412), SoundEntry.SoundKind.LOOP, 1585413)
-            Globals.Sounds.AddSound("お金", Helpers.ExtractBytes(SoundFile, 1585413, 1705316), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("トロフィ", Helpers.ExtractBytes(SoundFile, 1705317, 1738118), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("ランクアップ", Helpers.ExtractBytes(SoundFile, 1738119, 1791538), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("レベルアップ", Helpers.ExtractBytes(SoundFile, 1791539, 1858856), SoundEntry.SoundKind.PLAY, 0)
+            Globals.Sounds.AddSound("通常戦闘", Helpers.ExtractBytes(SoundFile, 0, 1585412), SoundEntry.SoundKind.Music, 1585413)
+            Globals.Sounds.AddSound("お金", Helpers.ExtractBytes(SoundFile, 1585413, 1705316), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("トロフィ", Helpers.ExtractBytes(SoundFile, 1705317, 1738118), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("ランクアップ", Helpers.ExtractBytes(SoundFile, 1738119, 1791538), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("レベルアップ", Helpers.ExtractBytes(SoundFile, 1791539, 1858856), SoundEntry.SoundKind.Effect, 0)
             ' Same rule as the first loop: 3855288 - 1858857 + 1 = 1996432. Change this argument
             ' whenever the range changes.
-            Globals.Sounds.AddSound("夏", Helpers.ExtractBytes(SoundFile, 1858857, 3855288), SoundEntry.SoundKind.LOOP, 1996432)
-            Globals.Sounds.AddSound("秋", Helpers.ExtractBytes(SoundFile, 3855289, 6804060), SoundEntry.SoundKind.LOOP, 2948772)
-            Globals.Sounds.AddSound("春", Helpers.ExtractBytes(SoundFile, 6804061, 10047757), SoundEntry.SoundKind.LOOP, 3243697)
-            Globals.Sounds.AddSound("冬", Helpers.ExtractBytes(SoundFile, 10047758, 11424423), SoundEntry.SoundKind.LOOP, 1376666)
-            Globals.Sounds.AddSound("beep12", Helpers.ExtractBytes(SoundFile, 11424424, 11438719), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("bell01", Helpers.ExtractBytes(SoundFile, 11438720, 11445321), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("biri00", Helpers.ExtractBytes(SoundFile, 11445322, 11448477), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("biri02", Helpers.ExtractBytes(SoundFile, 11448478, 11454081), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("bom06", Helpers.ExtractBytes(SoundFile, 11454082, 11468019), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("bom15", Helpers.ExtractBytes(SoundFile, 11468020, 11551887), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("bom00", Helpers.ExtractBytes(SoundFile, 11551888, 11575637), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("bom01", Helpers.ExtractBytes(SoundFile, 11575638, 11596595), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("bom20_c", Helpers.ExtractBytes(SoundFile, 11596596, 11627298), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("bom32", Helpers.ExtractBytes(SoundFile, 11627299, 11698862), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("bosu16", Helpers.ExtractBytes(SoundFile, 11698863, 11706130), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("bosu25_b", Helpers.ExtractBytes(SoundFile, 11706131, 11738774), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("buble03", Helpers.ExtractBytes(SoundFile, 11738775, 11785328), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("burst00", Helpers.ExtractBytes(SoundFile, 11785329, 11816515), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("byoro06", Helpers.ExtractBytes(SoundFile, 11816516, 11830863), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("chari10", Helpers.ExtractBytes(SoundFile, 11830864, 11873061), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("close01", Helpers.ExtractBytes(SoundFile, 11873062, 11896537), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("cursor02", Helpers.ExtractBytes(SoundFile, 11896538, 11936017), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("cursor09", Helpers.ExtractBytes(SoundFile, 11936018, 11963281), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("cursor10", Helpers.ExtractBytes(SoundFile, 11963282, 11998877), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("cursor26", Helpers.ExtractBytes(SoundFile, 11998878, 12057569), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("don03", Helpers.ExtractBytes(SoundFile, 12057570, 12098461), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("don09_a", Helpers.ExtractBytes(SoundFile, 12098462, 12140253), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("don19", Helpers.ExtractBytes(SoundFile, 12140254, 12249019), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("don20", Helpers.ExtractBytes(SoundFile, 12249020, 12292605), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("eat05", Helpers.ExtractBytes(SoundFile, 12292606, 12335145), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("eco00", Helpers.ExtractBytes(SoundFile, 12335146, 12373563), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("eco01", Helpers.ExtractBytes(SoundFile, 12373564, 12408875), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("eco03", Helpers.ExtractBytes(SoundFile, 12408876, 12463959), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("fall04", Helpers.ExtractBytes(SoundFile, 12463960, 12580339), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("fire00", Helpers.ExtractBytes(SoundFile, 12580340, 12646943), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("fire01", Helpers.ExtractBytes(SoundFile, 12646944, 12715283), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("fire02", Helpers.ExtractBytes(SoundFile, 12715284, 12831807), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("freeze02", Helpers.ExtractBytes(SoundFile, 12831808, 12858439), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("gara00", Helpers.ExtractBytes(SoundFile, 12858440, 12889605), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("gas03", Helpers.ExtractBytes(SoundFile, 12889606, 12933425), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("gun00_r", Helpers.ExtractBytes(SoundFile, 12933426, 12949563), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("gun04", Helpers.ExtractBytes(SoundFile, 12949564, 12976151), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("gun05", Helpers.ExtractBytes(SoundFile, 12976152, 13002739), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("gun28", Helpers.ExtractBytes(SoundFile, 13002740, 13025718), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("hit18", Helpers.ExtractBytes(SoundFile, 13025719, 13034846), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("hit79", Helpers.ExtractBytes(SoundFile, 13034847, 13054274), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("kachi07", Helpers.ExtractBytes(SoundFile, 13054275, 13063772), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("mecha04", Helpers.ExtractBytes(SoundFile, 13063773, 13083840), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("mecha15", Helpers.ExtractBytes(SoundFile, 13083841, 13177068), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("mecha23_a", Helpers.ExtractBytes(SoundFile, 13177069, 13199964), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("mizu03", Helpers.ExtractBytes(SoundFile, 13199965, 13235968), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("power07", Helpers.ExtractBytes(SoundFile, 13235969, 13248266), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("puu26", Helpers.ExtractBytes(SoundFile, 13248267, 13267538), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("swing04", Helpers.ExtractBytes(SoundFile, 13267539, 13278548), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("swing10", Helpers.ExtractBytes(SoundFile, 13278549, 13294308), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("swing20", Helpers.ExtractBytes(SoundFile, 13294309, 13299989), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("swing41", Helpers.ExtractBytes(SoundFile, 13299990, 13392493), SoundEntry.SoundKind.PLAY, 0)
-            Globals.Sounds.AddSound("water02", Helpers.ExtractBytes(SoundFile, 13392494, 13481625), SoundEntry.SoundKind.PLAY, 0)
+            Globals.Sounds.AddSound("夏", Helpers.ExtractBytes(SoundFile, 1858857, 3855288), SoundEntry.SoundKind.Music, 1996432)
+            Globals.Sounds.AddSound("秋", Helpers.ExtractBytes(SoundFile, 3855289, 6804060), SoundEntry.SoundKind.Music, 2948772)
+            Globals.Sounds.AddSound("春", Helpers.ExtractBytes(SoundFile, 6804061, 10047757), SoundEntry.SoundKind.Music, 3243697)
+            Globals.Sounds.AddSound("冬", Helpers.ExtractBytes(SoundFile, 10047758, 11424423), SoundEntry.SoundKind.Music, 1376666)
+            Globals.Sounds.AddSound("beep12", Helpers.ExtractBytes(SoundFile, 11424424, 11438719), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("bell01", Helpers.ExtractBytes(SoundFile, 11438720, 11445321), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("biri00", Helpers.ExtractBytes(SoundFile, 11445322, 11448477), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("biri02", Helpers.ExtractBytes(SoundFile, 11448478, 11454081), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("bom06", Helpers.ExtractBytes(SoundFile, 11454082, 11468019), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("bom15", Helpers.ExtractBytes(SoundFile, 11468020, 11551887), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("bom00", Helpers.ExtractBytes(SoundFile, 11551888, 11575637), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("bom01", Helpers.ExtractBytes(SoundFile, 11575638, 11596595), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("bom20_c", Helpers.ExtractBytes(SoundFile, 11596596, 11627298), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("bom32", Helpers.ExtractBytes(SoundFile, 11627299, 11698862), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("bosu16", Helpers.ExtractBytes(SoundFile, 11698863, 11706130), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("bosu25_b", Helpers.ExtractBytes(SoundFile, 11706131, 11738774), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("buble03", Helpers.ExtractBytes(SoundFile, 11738775, 11785328), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("burst00", Helpers.ExtractBytes(SoundFile, 11785329, 11816515), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("byoro06", Helpers.ExtractBytes(SoundFile, 11816516, 11830863), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("chari10", Helpers.ExtractBytes(SoundFile, 11830864, 11873061), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("close01", Helpers.ExtractBytes(SoundFile, 11873062, 11896537), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("cursor02", Helpers.ExtractBytes(SoundFile, 11896538, 11936017), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("cursor09", Helpers.ExtractBytes(SoundFile, 11936018, 11963281), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("cursor10", Helpers.ExtractBytes(SoundFile, 11963282, 11998877), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("cursor26", Helpers.ExtractBytes(SoundFile, 11998878, 12057569), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("don03", Helpers.ExtractBytes(SoundFile, 12057570, 12098461), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("don09_a", Helpers.ExtractBytes(SoundFile, 12098462, 12140253), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("don19", Helpers.ExtractBytes(SoundFile, 12140254, 12249019), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("don20", Helpers.ExtractBytes(SoundFile, 12249020, 12292605), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("eat05", Helpers.ExtractBytes(SoundFile, 12292606, 12335145), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("eco00", Helpers.ExtractBytes(SoundFile, 12335146, 12373563), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("eco01", Helpers.ExtractBytes(SoundFile, 12373564, 12408875), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("eco03", Helpers.ExtractBytes(SoundFile, 12408876, 12463959), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("fall04", Helpers.ExtractBytes(SoundFile, 12463960, 12580339), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("fire00", Helpers.ExtractBytes(SoundFile, 12580340, 12646943), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("fire01", Helpers.ExtractBytes(SoundFile, 12646944, 12715283), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("fire02", Helpers.ExtractBytes(SoundFile, 12715284, 12831807), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("freeze02", Helpers.ExtractBytes(SoundFile, 12831808, 12858439), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("gara00", Helpers.ExtractBytes(SoundFile, 12858440, 12889605), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("gas03", Helpers.ExtractBytes(SoundFile, 12889606, 12933425), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("gun00_r", Helpers.ExtractBytes(SoundFile, 12933426, 12949563), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("gun04", Helpers.ExtractBytes(SoundFile, 12949564, 12976151), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("gun05", Helpers.ExtractBytes(SoundFile, 12976152, 13002739), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("gun28", Helpers.ExtractBytes(SoundFile, 13002740, 13025718), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("hit18", Helpers.ExtractBytes(SoundFile, 13025719, 13034846), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("hit79", Helpers.ExtractBytes(SoundFile, 13034847, 13054274), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("kachi07", Helpers.ExtractBytes(SoundFile, 13054275, 13063772), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("mecha04", Helpers.ExtractBytes(SoundFile, 13063773, 13083840), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("mecha15", Helpers.ExtractBytes(SoundFile, 13083841, 13177068), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("mecha23_a", Helpers.ExtractBytes(SoundFile, 13177069, 13199964), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("mizu03", Helpers.ExtractBytes(SoundFile, 13199965, 13235968), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("power07", Helpers.ExtractBytes(SoundFile, 13235969, 13248266), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("puu26", Helpers.ExtractBytes(SoundFile, 13248267, 13267538), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("swing04", Helpers.ExtractBytes(SoundFile, 13267539, 13278548), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("swing10", Helpers.ExtractBytes(SoundFile, 13278549, 13294308), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("swing20", Helpers.ExtractBytes(SoundFile, 13294309, 13299989), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("swing41", Helpers.ExtractBytes(SoundFile, 13299990, 13392493), SoundEntry.SoundKind.Effect, 0)
+            Globals.Sounds.AddSound("water02", Helpers.ExtractBytes(SoundFile, 13392494, 13481625), SoundEntry.SoundKind.Effect, 0)
         End If
 
         Return ReturnBool
@@ -946,9 +1073,9 @@ Public Class TrialDataLoader
         Dim DataFilePath As String
         DataFilePath = Application.StartupPath & "\Data\mgcttrialgamedata.yrt"
 
-        ReturnBool = Globals.Files.oc(DataFilePath)
+        ReturnBool = Globals.Files.FileExists(DataFilePath)
         If ReturnBool Then
-            Dim yomuData() As Byte = Globals.Files.og(DataFilePath)
+            Dim yomuData() As Byte = Globals.Files.ReadAllBytes(DataFilePath)
             Dim GameData() As String
             Dim WaRaWaRa As Byte() = Helpers.DecodeWithKey(yomuData, Key)
             ' The decoded bytes are read as UTF-16 little-endian, so the data must be in that
@@ -968,18 +1095,18 @@ Public Class TrialDataLoader
                 For Contami As Integer = 0 To GameData.Length - 1
                     Select Case Contami
                         Case 0, 6, 15, 16
-                            Globals.Monsters.bap(Contami, GameData(Contami))
+                            Globals.Monsters.ApplyDataSection(Contami, GameData(Contami))
                         Case 1, 2, 5, 9, 11, 21
-                            Globals.Trophies.bmr(Contami, GameData(Contami))
+                            Globals.Trophies.ImportSection(Contami, GameData(Contami))
                         Case 22, 23
-                            Globals.Storage.cuj(Contami, GameData(Contami))
+                            Globals.Storage.LoadTable(Contami, GameData(Contami))
                         Case 24
                             ' Section 24 must be integer text, or CInt throws
                             ' InvalidCastException. Sections 0 to 23 have already been handed out
                             ' by then.
-                            Globals.Localizer.sg(CInt(GameData(Contami)))
+                            Globals.Localizer.WriteValue(CInt(GameData(Contami)))
                         Case Else
-                            Globals.Items.bxb(Contami, GameData(Contami))
+                            Globals.Items.LoadSection(Contami, GameData(Contami))
                     End Select
                 Next
             Else

@@ -33,8 +33,8 @@ Public Class SaveLoadScreen
 		Dim s As String = System.Text.Encoding.Unicode.GetString(bytWork)
 		Dim ss() As String = s.Split(",")
 		If UBound(ss) = 2 Then
-			Globals.Trophies.Deserialize(ss(0))
-			Globals.Monsters.Deserialize(ss(1))
+			Globals.Trophies.LoadSaveData(ss(0))
+			Globals.Monsters.DeserializeState(ss(1))
 			Globals.Items.Deserialize(ss(2))
 		End If
 
@@ -43,11 +43,11 @@ Public Class SaveLoadScreen
 		Dim pIP As String = System.Windows.Forms.Application.StartupPath + "\Save" _
 			+ "\mgct_" & pIndex & ".sav"
 
-		Dim bSave As Byte() = System.Text.Encoding.Unicode.GetBytes(Globals.Trophies.GetSaveHeader())
+		Dim bSave As Byte() = System.Text.Encoding.Unicode.GetBytes(Globals.Trophies.GetStatusSummary())
 
 		Dim ssArr(2) As String
-		ssArr(0) = Globals.Trophies.Serialize()
-		ssArr(1) = Globals.Monsters.Serialize()
+		ssArr(0) = Globals.Trophies.GetSaveData()
+		ssArr(1) = Globals.Monsters.SerializeState()
 		ssArr(2) = Globals.Items.Serialize()
 
 		Dim ss As String = String.Join(",", ssArr)
@@ -62,6 +62,18 @@ Public Class SaveLoadScreen
 
 		Globals.Files.DeleteFile(pIP)
 		Globals.Files.WriteAllBytes(pIP, b)
+	End Sub
+
+	''' <summary>
+	''' 週送り後のオートセーブ。画面もイベントも出さずに、決まったスロット(20番)に記録する
+	''' </summary>
+	Public Sub AutoSave()
+		Const autoSaveSlot As Integer = 20
+		Dim folder As String = System.Windows.Forms.Application.StartupPath + "\Save"
+		If Not Globals.Files.DirectoryExists(folder) Then
+			System.IO.Directory.CreateDirectory(folder)
+		End If
+		Call SaveData(autoSaveSlot)
 	End Sub
 
 	Private Sub SetList()
@@ -113,7 +125,7 @@ Public Class SaveLoadScreen
 		'一覧の更新
 		With cList
 			.SortEnabled = False
-			.LoadData(Globals.Table.Create("ゲームデータ"), tmpArr)
+			.LoadData(Globals.Table.GetHeadersNamed("ゲームデータ"), tmpArr)
 		End With
 	End Sub
 
@@ -207,7 +219,7 @@ Public Class SaveLoadScreen
 	End Sub
 
 	Private Sub cTitle_Click() Handles cTitle.LeftClicked
-		If ConfirmDialog.Confirm(Disp, "", True) Then
+		If ConfirmDialog.ShowMessage(Disp, "", True) Then
 			Disp.Enabled = False
 			Globals.Sounds.StopMusic()
 			RaiseEvent TitleRequested()
@@ -247,13 +259,13 @@ Public Class SaveLoadScreen
 	Private Sub cCmd_Click() Handles cCmd.LeftClicked
 		Disp.Enabled = False
 		If MyType = "save" Then
-			If ConfirmDialog.Confirm(Disp, curIndex & "番にデータを記録します", True) = True Then
+			If ConfirmDialog.ShowMessage(Disp, curIndex & "番にデータを記録します", True) = True Then
 				Call SaveData(curIndex)
 				Call SetList()
 			End If
 			Disp.Enabled = True
 		Else
-			If ConfirmDialog.Confirm(Disp, curIndex & "番のデータを読み込みます", True) = True Then
+			If ConfirmDialog.ShowMessage(Disp, curIndex & "番のデータを読み込みます", True) = True Then
 				Call ReadData(curIndex)
 				RaiseEvent LoadCompleted()
 			Else

@@ -50,42 +50,42 @@ Public Class SettingsForm
         Dim my As Integer = 20
         DrawCaption("メッセージ画面", 50, 200, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
 
-        cMSG1 = New GraphicalButton(New Point(mx, 230), New Size(mw, 25), GraphicalButton.ButtonMode.Radio, 0)
+        cMSG1 = New GraphicalButton(New Point(mx, 230), New Size(mw, 25), GraphicalButton.ButtonMode.Toggle, 0)
         With cMSG1
             .FontSize = 14
             .SetCaption(DisplayPicture.Image, Globals.Images.GetImage("check"), "無地", False, True)
         End With
         DisplayPicture.Controls.Add(cMSG1)
         mx += (mw + my)
-        cMSG2 = New GraphicalButton(New Point(mx, 230), New Size(mw, 25), GraphicalButton.ButtonMode.Radio, 0)
+        cMSG2 = New GraphicalButton(New Point(mx, 230), New Size(mw, 25), GraphicalButton.ButtonMode.Toggle, 0)
         With cMSG2
             .FontSize = 14
             .SetCaption(DisplayPicture.Image, Globals.Images.GetImage("check"), "柄物", False, True)
         End With
         DisplayPicture.Controls.Add(cMSG2)
         mx += (mw + my)
-        cMSG3 = New GraphicalButton(New Point(mx, 230), New Size(mw, 25), GraphicalButton.ButtonMode.Radio, 0)
+        cMSG3 = New GraphicalButton(New Point(mx, 230), New Size(mw, 25), GraphicalButton.ButtonMode.Toggle, 0)
         With cMSG3
             .FontSize = 14
             .SetCaption(DisplayPicture.Image, Globals.Images.GetImage("check"), "キルト", False, True)
         End With
         DisplayPicture.Controls.Add(cMSG3)
         mx += (mw + my)
-        cMSG4 = New GraphicalButton(New Point(mx, 230), New Size(mw, 25), GraphicalButton.ButtonMode.Radio, 0)
+        cMSG4 = New GraphicalButton(New Point(mx, 230), New Size(mw, 25), GraphicalButton.ButtonMode.Toggle, 0)
         With cMSG4
             .FontSize = 14
             .SetCaption(DisplayPicture.Image, Globals.Images.GetImage("check"), "木目", False, True)
         End With
         DisplayPicture.Controls.Add(cMSG4)
         mx += (mw + my)
-        cMSG5 = New GraphicalButton(New Point(mx, 230), New Size(mw, 25), GraphicalButton.ButtonMode.Radio, 0)
+        cMSG5 = New GraphicalButton(New Point(mx, 230), New Size(mw, 25), GraphicalButton.ButtonMode.Toggle, 0)
         With cMSG5
             .FontSize = 14
             .SetCaption(DisplayPicture.Image, Globals.Images.GetImage("check"), "アート", False, True)
         End With
         DisplayPicture.Controls.Add(cMSG5)
         mx += (mw + my)
-        cMSG6 = New GraphicalButton(New Point(mx, 230), New Size(mw, 25), GraphicalButton.ButtonMode.Radio, 0)
+        cMSG6 = New GraphicalButton(New Point(mx, 230), New Size(mw, 25), GraphicalButton.ButtonMode.Toggle, 0)
         With cMSG6
             .FontSize = 14
             .SetCaption(DisplayPicture.Image, Globals.Images.GetImage("check"), "半透明", False, True)
@@ -104,13 +104,13 @@ Public Class SettingsForm
 
         DrawCaption("オートセーブ", 50, 360, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
 
-        cAutoSave1 = New GraphicalButton(New Point(50, 390), New Size(mw, 25), GraphicalButton.ButtonMode.Radio, 0)
+        cAutoSave1 = New GraphicalButton(New Point(50, 390), New Size(mw, 25), GraphicalButton.ButtonMode.Toggle, 0)
         With cAutoSave1
             .FontSize = 14
             .SetCaption(DisplayPicture.Image, Globals.Images.GetImage("check"), "する", False, True)
         End With
         DisplayPicture.Controls.Add(cAutoSave1)
-        cAutoSave2 = New GraphicalButton(New Point(130, 390), New Size(mw, 25), GraphicalButton.ButtonMode.Radio, 0)
+        cAutoSave2 = New GraphicalButton(New Point(130, 390), New Size(mw, 25), GraphicalButton.ButtonMode.Toggle, 0)
         With cAutoSave2
             .FontSize = 14
             .SetCaption(DisplayPicture.Image, Globals.Images.GetImage("check"), "しない", False, True)

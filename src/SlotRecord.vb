@@ -4,8 +4,8 @@
 Public Class SlotRecord
 #Region "定数宣言"
     ''' <summary>
-    ''' Numbers 2 to 6 are not assigned. Value1 to Value6 use 7 to 12, each six above its index, so
-    ''' Value3 is 9.
+    ''' Number 2 is not assigned, and 3 to 6 are the season flags. Value1 to Value6 use 7 to 12,
+    ''' each six above its index, so Value3 is 9.
     ''' </summary>
     Public Enum SlotField
         ''' <summary>
@@ -36,6 +36,14 @@ Public Class SlotRecord
         ''' 行移動禁止[←を消せ]
         ''' </summary>
         Value6 = &HC
+        ''' <summary>
+        ''' Season codes for the four flags (field index plus one, Flag1 to Flag4): spring, summer,
+        ''' autumn and winter. GetTournamentEntries picks one by month and tests that flag.
+        ''' </summary>
+        _Spring_ = &H3
+        _Summer_ = &H4
+        _Fall_ = &H5
+        _Winter_ = &H6
     End Enum
 #End Region
 

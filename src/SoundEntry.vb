@@ -54,4 +54,25 @@ Public Class SoundEntry
 
   End Sub
 
+  ''' <summary>
+  ''' 再生する(BGMはループ再生、ＳＥは音量を設定して一回だけ再生)
+  ''' </summary>
+  ''' <param name="volume">ＳＥの音量(BGMの音量は呼び出し側で設定済み)</param>
+  Public Sub Play(ByVal volume As Integer)
+
+    If Me.myeType = SoundKind.Music Then
+
+      'ループ再生
+      Call SoundTools.STLoop(Me.myiChanel)
+
+    Else
+
+      'ＳＥはループ指定なし
+      Call SoundTools.STSetVolume(Me.myiChanel, volume)
+      Call SoundTools.STPlay(Me.myiChanel)
+
+    End If
+
+  End Sub
+
 End Class

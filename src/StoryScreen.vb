@@ -40,11 +40,11 @@ Partial Public Class StoryScreen
 		s &= "その瞬間が訪れると、闘技場は盛大な拍手と歓声に沸いた" & vbNewLine
 		s &= "今まで誰も達成したことがない<color=#ffd700>『四冠王』</color>" & vbNewLine
 		s &= "祖父が叶えられなかった壮大な夢" & vbNewLine
-		s &= "それを引き継いだ<color=#ffd700>" & Globals.Trophies.PlayerName & "</color>の夢" & vbNewLine
+		s &= "それを引き継いだ<color=#ffd700>" & Globals.Trophies.SaveName & "</color>の夢" & vbNewLine
 		s &= "闘技場にいる観客たちが待ち望んだ瞬間でもある" & vbNewLine & vbNewLine
 
 		s &= "しばらくして、拍手と歓声が静まると、魔術師の長老が言った" & vbNewLine
-		s &= "<color=#ffd700>" & Globals.Trophies.PlayerName & "</color>の名前は永遠に刻まれるだろう" & vbNewLine & vbNewLine & vbNewLine
+		s &= "<color=#ffd700>" & Globals.Trophies.SaveName & "</color>の名前は永遠に刻まれるだろう" & vbNewLine & vbNewLine & vbNewLine
 
 		s &= "　スタッフロール" & vbNewLine & vbNewLine
 		s &= "　≪魔術師の塔≫" & vbNewLine & vbNewLine
@@ -77,7 +77,7 @@ Partial Public Class StoryScreen
 		s &= "　この周辺には100近い塔の痕跡が認められた" & vbNewLine & vbNewLine
 		s &= "　崩れた塔と散らばる瓦礫の量などから計算すると、" & vbNewLine
 		s &= "　現存する『魔術師の塔』がもっとも高くそびえ立っていた" & vbNewLine & vbNewLine
-		s &= "　塔に記された、その魔術師の名は・・・<color=#ffd700>" & Globals.Trophies.PlayerName & "</color>』"
+		s &= "　塔に記された、その魔術師の名は・・・<color=#ffd700>" & Globals.Trophies.SaveName & "</color>』"
 
 		cMovie.Visible = True
 		cMovie.PlayText(s, 100, 2000)
@@ -88,7 +88,7 @@ Partial Public Class StoryScreen
 		Disp.Visible = True
 		Disp.BringToFront()
 		If pType = 0 Then
-			If ConfirmDialog.Confirm(Disp, "", True) Then
+			If ConfirmDialog.ShowMessage(Disp, "", True) Then
 				Application.DoEvents()
 				Call setEndTitle()
 			End If
@@ -137,6 +137,13 @@ Partial Public Class StoryScreen
 
 		Disp.Controls.Add(cMovie)
 		AddHandler Disp.Click, AddressOf Disp_Click
+	End Sub
+
+	''' <summary>
+	''' Clicks on the background around the text do nothing, as on the title screen; a click on the
+	''' text itself reaches cMovie, which skips the scroll.
+	''' </summary>
+	Private Sub Disp_Click(ByVal sender As Object, ByVal e As System.EventArgs)
 	End Sub
 
 End Class

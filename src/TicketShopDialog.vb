@@ -63,8 +63,8 @@ Public Class TicketShopDialog
             .[ReadOnly] = False
             .VisibleRows = 21
 
-            .SetScrollImage(Globals.Images.oo("スクロール"))
-            .LoadData(Globals.Table.vd("チケット"), Globals.Trophies.GetTicketRows())
+            .SetScrollImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.GetHeadersNamed("チケット"), Globals.Trophies.GetTicketRows())
             .Enabled = True
             .Visible = True
         End With
@@ -101,7 +101,7 @@ Public Class TicketShopDialog
             nWNum = Globals.Monsters.GetResearchValue(_selectedId - 100, ItemDefinition2.ItemField.Category)
             nNum = Globals.Monsters.GetResearchValue(_selectedId - 100, ItemDefinition2.ItemField.Price)
             Globals.Monsters.CompleteResearch(_selectedId - 100)
-            _resultText = Helpers.ra(_resultText, Globals.Trophies.ClaimTrophy(GameSession.TrophyType.ResearchComplete, _selectedId - 100))
+            _resultText = Helpers.AppendLine(_resultText, Globals.Trophies.ClaimTrophy(GameSession.TrophyType.ExploreUnlock, _selectedId - 100))
         Else
             nWNum = Globals.Trophies.GetTicketStat(_selectedId, StatDefinition.StatField.ValueB)
             nNum = Globals.Trophies.GetTicketStat(_selectedId, StatDefinition.StatField.ValueC)
@@ -116,30 +116,30 @@ Public Class TicketShopDialog
                 Case 2
                     Globals.Monsters.AddGauge(CType(rewardId, GameDataStore.Element), rewardValue)
                 Case 3
-                    recipeIndex = Globals.Items.bwp(rewardId)
-                    Globals.Items.bwh(recipeIndex)
-                    ConfirmDialog.bhk(DisplayPicture, Globals.Items.bwe(recipeIndex) & "のレシピを入手しました", "", "", 50)
-                    _resultText = Helpers.ra(_resultText, Globals.Trophies.ClaimTrophy(GameSession.TrophyType.RecipeCount, Globals.Items.bwo()))
+                    recipeIndex = Globals.Items.GetLowestMoveInSlot(rewardId)
+                    Globals.Items.RefreshCreature(recipeIndex)
+                    ConfirmDialog.ShowMessage(DisplayPicture, Globals.Items.GetCreatureName(recipeIndex) & "のレシピを入手しました", "", "", 50)
+                    _resultText = Helpers.AppendLine(_resultText, Globals.Trophies.ClaimTrophy(GameSession.TrophyType.RecipesAcquired, Globals.Items.CountActive()))
                 Case 4
                     Globals.Monsters.bac(rewardId)
-                    _resultText = Helpers.ra(_resultText, Globals.Monsters.BuildFacilityStatSummary())
+                    _resultText = Helpers.AppendLine(_resultText, Globals.Monsters.BuildFacilityStatSummary())
                 Case 5
-                    skillBookId = Globals.Items.bsa(rewardId, False)
+                    skillBookId = Globals.Items.GetSkillIdsByKind(rewardId, False)
                     ' An already learned skill book is still announced, but it is neither learned
                     ' again nor counted toward the trophy.
-                    If Globals.Items.brw(skillBookId) Then
-                        ConfirmDialog.bhk(DisplayPicture, "<color=#ffa500>" & Globals.Items.bsb(skillBookId) & "</color>の技本を入手しました(習得済み)", "", "", 50)
+                    If Globals.Items.IsSkillLocked(skillBookId) Then
+                        ConfirmDialog.ShowMessage(DisplayPicture, "<color=#ffa500>" & Globals.Items.GetSkillNote(skillBookId) & "</color>の技本を入手しました(習得済み)", "", "", 50)
                     Else
-                        ConfirmDialog.bhk(DisplayPicture, "<color=#ffa500>" & Globals.Items.bsb(skillBookId) & "</color>の技本を入手しました", "", "", 50)
-                        Globals.Items.bry(skillBookId)
-                        _resultText = Helpers.ra(_resultText, Globals.Trophies.ClaimTrophy(GameSession.TrophyType.SkillBookCount, Globals.Items.brz()))
+                        ConfirmDialog.ShowMessage(DisplayPicture, "<color=#ffa500>" & Globals.Items.GetSkillNote(skillBookId) & "</color>の技本を入手しました", "", "", 50)
+                        Globals.Items.MarkSkillUsed(skillBookId)
+                        _resultText = Helpers.AppendLine(_resultText, Globals.Trophies.ClaimTrophy(GameSession.TrophyType.TechniquesAcquired, Globals.Items.CountUnlockedSkills()))
                     End If
                 Case 6
                     ' Unlike case 5, no learned check is made before learning and counting.
-                    skillBookId = Globals.Items.bsa(rewardId, True)
-                    ConfirmDialog.bhk(DisplayPicture, Globals.Items.bsb(skillBookId) & "の技本を入手しました", "", "", 50)
-                    Globals.Items.bry(skillBookId)
-                    _resultText = Helpers.ra(_resultText, Globals.Trophies.ClaimTrophy(GameSession.TrophyType.SkillBookCount, Globals.Items.brz()))
+                    skillBookId = Globals.Items.GetSkillIdsByKind(rewardId, True)
+                    ConfirmDialog.ShowMessage(DisplayPicture, Globals.Items.GetSkillNote(skillBookId) & "の技本を入手しました", "", "", 50)
+                    Globals.Items.MarkSkillUsed(skillBookId)
+                    _resultText = Helpers.AppendLine(_resultText, Globals.Trophies.ClaimTrophy(GameSession.TrophyType.TechniquesAcquired, Globals.Items.CountUnlockedSkills()))
             End Select
         End If
 
@@ -151,7 +151,7 @@ Public Class TicketShopDialog
         Me.DisplayPicture.Enabled = False
 
         ' Reloads so the rows reflect the new ticket counts and completed research.
-        cList.LoadData(Globals.Table.vd("チケット"), Globals.Trophies.GetTicketRows())
+        cList.LoadData(Globals.Table.GetHeadersNamed("チケット"), Globals.Trophies.GetTicketRows())
 
         ' Clears the counts area before redrawing. A width of 180 covers the names from 520 to the
         ' counts ending at 700, and a height of 150 covers six 25-pixel rows.

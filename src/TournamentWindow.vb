@@ -20,8 +20,8 @@ Public Class TournamentWindow
         With cList
             .[ReadOnly] = False
             .VisibleRows = 21
-            .SetScrollImage(Globals.Images.oo("スクロール"))
-            .LoadData(Globals.Table.vd("特訓"), _items)
+            .SetScrollImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.GetHeadersNamed("特訓"), _items)
             .Enabled = True
             .Visible = True
         End With
@@ -30,7 +30,7 @@ Public Class TournamentWindow
         '項目リスト
         DrawCaption("大会スケジュール", 620, 250, 180, 20, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         ' Passes True to bjm, while DojoWindow passes False for the same caption.
-        DrawCaption(Globals.Trophies.bjm(facilityId, True), 620, 270, 180, 400, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+        DrawCaption(Globals.Trophies.BuildTournamentSchedule(facilityId, True), 620, 270, 180, 400, Color.White, StringAlignment.Near, StringAlignment.Near, True)
 
     End Sub
 
@@ -48,7 +48,7 @@ Public Class TournamentWindow
         ' An ID of 0 or less draws nothing, so the previous description stays on screen.
         If skillId > 0 Then
             DrawCaption("技の効果", 620, 50, 180, 20, Color.White, StringAlignment.Near, StringAlignment.Near, True)
-            DrawCaption(Globals.Items.brn(skillId), 620, 70, 180, 120, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+            DrawCaption(Globals.Items.GetSkillDescription(skillId), 620, 70, 180, 120, Color.White, StringAlignment.Near, StringAlignment.Near, True)
             DisplayPicture.Refresh()
 
         End If
@@ -68,6 +68,6 @@ Public Class TournamentWindow
     Private Sub RegisterSchedule() Handles MyBase.Confirmed
         ' The fourth argument is bse of the selected skill with ProgressKind.Tier. The last
         ' argument is always 0.
-        Globals.Items.bvr(facilityId, CharacterStats.Phase2.Training, selectedId, Globals.Items.bse(selectedId, TrainingProgress.ProgressKind.Tier), ownerId, 0)
+        Globals.Items.SetSlotAssignment(facilityId, CharacterStats.Phase2.Stage6, selectedId, Globals.Items.GetSkillLevelValue(selectedId, TrainingProgress.ProgressKind.Tier), ownerId, 0)
     End Sub
 End Class

@@ -63,35 +63,35 @@ Partial Public Class TowerScreen
         Dim MID As Integer
         Dim Text As String = ""
         Dim py As Integer
-        Dim FloarIndex As Integer = Globals.Trophies.GetFacilityStat(Index, SessionData.ActionType.Floor)
-        Dim SpaceNumb As Integer = Globals.Trophies.GetFacilityStat(Index, SessionData.ActionType.Slot)
+        Dim FloarIndex As Integer = Globals.Trophies.GetFacilityStat(Index, SessionData.ActionType.Physical)
+        Dim SpaceNumb As Integer = Globals.Trophies.GetFacilityStat(Index, SessionData.ActionType.Mental)
 
         Using g As Drawing.Graphics = Drawing.Graphics.FromImage(PictureInfoTower)
             py = PictureInfoTower.Height - FloarIndex * 90 + 10
             g.DrawImage(Globals.Images.GetImage("塔背景"), 25 + (SpaceNumb - 1) * 70, py, New Rectangle(25 + (SpaceNumb - 1) * 70, py, 70, 70), GraphicsUnit.Pixel)
             '基礎
-            MID = Globals.Trophies.GetFacilityStat(Index, SessionData.ActionType.MaterialId)
-            If Globals.Trophies.GetFacilityStat(Index, SessionData.ActionType.Floor) > 1 Then
+            MID = Globals.Trophies.GetFacilityStat(Index, SessionData.ActionType.Combat)
+            If Globals.Trophies.GetFacilityStat(Index, SessionData.ActionType.Physical) > 1 Then
                 If MID > 0 Then
                     Text = Globals.Trophies.GetMaterialName(MID)
                 Else
                     Text = "塔基礎"
                 End If
-                If Globals.Thumbnails.Exists(Text) Then
+                If Globals.Thumbnails.ContainsKey(Text) Then
                     g.DrawImage(Globals.Thumbnails.GetImage(Text), 25 + (SpaceNumb - 1) * 70, py, New Rectangle(0, 0, 70, 70), GraphicsUnit.Pixel)
                 Else
                     g.DrawImage(Globals.Images.GetImage(Text), 25 + (SpaceNumb - 1) * 70, py, New Rectangle(0, 0, 70, 70), GraphicsUnit.Pixel)
                 End If
-            ElseIf Globals.Thumbnails.Exists("地上階") Then
+            ElseIf Globals.Thumbnails.ContainsKey("地上階") Then
                 '地上階
                 g.DrawImage(Globals.Thumbnails.GetImage("地上階"), 25 + (SpaceNumb - 1) * 70, py, New Rectangle(25 + (SpaceNumb - 1) * 70, 10, 70, 70), GraphicsUnit.Pixel)
             Else
                 g.DrawImage(Globals.Images.GetImage("地上階"), 25 + (SpaceNumb - 1) * 70, py, New Rectangle(25 + (SpaceNumb - 1) * 70, 10, 70, 70), GraphicsUnit.Pixel)
             End If
             '駐屯(縮小)
-            ID = Globals.Trophies.GetFacilityStat(Globals.Trophies.FindFacilityId(FloarIndex, SpaceNumb), SessionData.ActionType.Occupant)
+            ID = Globals.Trophies.GetFacilityStat(Globals.Trophies.FindFacilityId(FloarIndex, SpaceNumb), SessionData.ActionType.Support)
             If ID > 0 Then
-                g.DrawImage(Globals.Images.GetImage("縮小" & Globals.Items.GetSpeciesImageName(Globals.Items.GetStatus(ID, CharacterStats2.StatusField.Species))), 25 + (SpaceNumb - 1) * 70 + 11, py + 17, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                g.DrawImage(Globals.Images.GetImage("縮小" & Globals.Items.GetCreatureName(Globals.Items.GetPlayerCategoryValue(ID, CharacterStats2.StatusField.Rarity))), 25 + (SpaceNumb - 1) * 70 + 11, py + 17, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
             End If
         End Using
     End Sub
@@ -108,16 +108,16 @@ Partial Public Class TowerScreen
                 FloarTop = PictureInfoTower.Height - f * 90
                 If f = 1 Then
                     '地上階
-                    If Globals.Thumbnails.Exists("地上階") Then
+                    If Globals.Thumbnails.ContainsKey("地上階") Then
                         g.DrawImage(Globals.Thumbnails.GetImage("地上階"), 25, FloarTop + 10, New Rectangle(0, 0, 350, 70), GraphicsUnit.Pixel)
                     Else
                         g.DrawImage(Globals.Images.GetImage("地上階"), 0, FloarTop, New Rectangle(0, 0, 400, 90), GraphicsUnit.Pixel)
                     End If
                     For c As Integer = 1 To 5
-                        ID = Globals.Trophies.GetFacilityStat(Globals.Trophies.FindFacilityId(f, c), SessionData.ActionType.Occupant)
+                        ID = Globals.Trophies.GetFacilityStat(Globals.Trophies.FindFacilityId(f, c), SessionData.ActionType.Support)
                         If ID > 0 Then
                             '駐屯(縮小)
-                            g.DrawImage(Globals.Images.GetImage("縮小" & Globals.Items.GetSpeciesImageName(Globals.Items.GetStatus(ID, CharacterStats2.StatusField.Species))), 25 + (c - 1) * 70 + 11, FloarTop + 10 + 17, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                            g.DrawImage(Globals.Images.GetImage("縮小" & Globals.Items.GetCreatureName(Globals.Items.GetPlayerCategoryValue(ID, CharacterStats2.StatusField.Rarity))), 25 + (c - 1) * 70 + 11, FloarTop + 10 + 17, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
                         End If
                     Next
                 Else
@@ -125,23 +125,23 @@ Partial Public Class TowerScreen
                     g.DrawImage(Globals.Images.GetImage("塔枠"), 0, FloarTop, New Rectangle(0, 0, 400, 90), GraphicsUnit.Pixel)
                     'material
                     For c As Integer = 1 To 5
-                        MID = Globals.Trophies.GetFacilityStat(Globals.Trophies.FindFacilityId(f, c), SessionData.ActionType.MaterialId)
+                        MID = Globals.Trophies.GetFacilityStat(Globals.Trophies.FindFacilityId(f, c), SessionData.ActionType.Combat)
                         If MID > 0 Then
                             Text = Globals.Trophies.GetMaterialName(MID)
                         Else
                             Text = "塔基礎"
                         End If
 
-                        If Globals.Thumbnails.Exists(Text) Then
+                        If Globals.Thumbnails.ContainsKey(Text) Then
                             g.DrawImage(Globals.Thumbnails.GetImage(Text), 25 + (c - 1) * 70, FloarTop + 10, New Rectangle(0, 0, 70, 70), GraphicsUnit.Pixel)
                         Else
                             g.DrawImage(Globals.Images.GetImage(Text), 25 + (c - 1) * 70, FloarTop + 10, New Rectangle(0, 0, 70, 70), GraphicsUnit.Pixel)
                         End If
 
-                        ID = Globals.Trophies.GetFacilityStat(Globals.Trophies.FindFacilityId(f, c), SessionData.ActionType.Occupant)
+                        ID = Globals.Trophies.GetFacilityStat(Globals.Trophies.FindFacilityId(f, c), SessionData.ActionType.Support)
                         If ID > 0 Then
                             '駐屯(縮小)
-                            g.DrawImage(Globals.Images.GetImage("縮小" & Globals.Items.GetSpeciesImageName(Globals.Items.GetStatus(ID, CharacterStats2.StatusField.Species))), 25 + (c - 1) * 70 + 11, FloarTop + 10 + 17, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                            g.DrawImage(Globals.Images.GetImage("縮小" & Globals.Items.GetCreatureName(Globals.Items.GetPlayerCategoryValue(ID, CharacterStats2.StatusField.Rarity))), 25 + (c - 1) * 70 + 11, FloarTop + 10 + 17, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
                         End If
                     Next
                 End If
@@ -190,26 +190,26 @@ Partial Public Class TowerScreen
             Dim FontBtn As Font
             Dim FontF As Font
             Dim Width_Bar As Integer
-            ID = Globals.Items.GetMonsterId(Index)
+            ID = Globals.Items.GetPlayerIdByKey(Index)
             If ID > 0 Then
                 '*** ボタン　上段左　モンスター画像
                 FontBtn = New Font("MS UI Gothic", 10.0F)
                 FontF = New Font("MS UI Gothic", 14.0F)
-                g.DrawImage(Globals.Images.GetImage("縮小" & Globals.Items.GetSpeciesImageName(Globals.Items.GetStatus(ID, CharacterStats2.StatusField.Species))), 1, 1, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                g.DrawImage(Globals.Images.GetImage("縮小" & Globals.Items.GetCreatureName(Globals.Items.GetPlayerCategoryValue(ID, CharacterStats2.StatusField.Rarity))), 1, 1, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
                 '*** ボタン　上段右　ランク
-                g.DrawImage(Globals.Images.GetImage("ランク" & Globals.Items.GetStatus(ID, CharacterStats2.StatusField.Rank)), 50, 3, New Rectangle(0, 0, 20, 24), GraphicsUnit.Pixel)
-                Helpers.DrawAlignedText(g, CStr(Globals.Items.GetStatus(ID, CharacterStats2.StatusField.Level)), FontBtn, New RectangleF(50, 26, 20, 23), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                g.DrawImage(Globals.Images.GetImage("ランク" & Globals.Items.GetPlayerCategoryValue(ID, CharacterStats2.StatusField.Rank)), 50, 3, New Rectangle(0, 0, 20, 24), GraphicsUnit.Pixel)
+                Helpers.DrawAlignedText(g, CStr(Globals.Items.GetPlayerCategoryValue(ID, CharacterStats2.StatusField.Level)), FontBtn, New RectangleF(50, 26, 20, 23), Color.White, StringAlignment.Far, StringAlignment.Center, False)
 
                 '*** ボタン　下段
-                Helpers.DrawAlignedText(g, Globals.Items.GetName(ID), FontF, New RectangleF(72, 1, 128, 21), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+                Helpers.DrawAlignedText(g, Globals.Items.GetPlayerName(ID), FontF, New RectangleF(72, 1, 128, 21), Color.White, StringAlignment.Center, StringAlignment.Center, False)
 
                 'fatigue
-                Width_Bar = Fix(128.0 * Globals.Items.GetStatus(ID, CharacterStats2.StatusField.Fatigue) / 100)
+                Width_Bar = Fix(128.0 * Globals.Items.GetPlayerCategoryValue(ID, CharacterStats2.StatusField.Fatigue) / 100)
                 g.DrawImage(Globals.Images.GetImage("疲労"), 71, 23, New Rectangle(0, 0, Width_Bar, 2), GraphicsUnit.Pixel)
                 'experience
-                Width_Bar = Fix(128 * (Globals.Items.GetStatus(ID, CharacterStats2.StatusField.Experience) / 100))
+                Width_Bar = Fix(128 * (Globals.Items.GetPlayerCategoryValue(ID, CharacterStats2.StatusField.HpPercent) / 100))
                 g.DrawImage(Globals.Images.GetImage("経験値"), 71, 47, New Rectangle(0, 0, Width_Bar, 2), GraphicsUnit.Pixel)
-                Helpers.DrawAlignedText(g, Globals.Items.GetStatusText(Index), FontBtn, New RectangleF(72, 26, 128, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+                Helpers.DrawAlignedText(g, Globals.Items.DescribeSlot(Index), FontBtn, New RectangleF(72, 26, 128, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
             End If
         End Using
         Me.panDisp_Monsters(Index).Refresh()
@@ -229,7 +229,7 @@ Partial Public Class TowerScreen
             Helpers.DrawAlignedText(g, Globals.Trophies.SaveName, FontL, New Rectangle(10, 45, 180, 30), Color.White, StringAlignment.Center, StringAlignment.Far, False)
             Helpers.DrawAlignedText(g, CStr(Globals.Trophies.GetAbility()), FontS, New Rectangle(205, 45, 80, 30), Color.White, StringAlignment.Far, StringAlignment.Far, False)
             Helpers.DrawAlignedText(g, CStr(Globals.Trophies.Money), FontS, New Rectangle(40, 82, 110, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-            Helpers.DrawAlignedText(g, CStr(Globals.Items.GetUpkeep() + Globals.Trophies.GetCraftCost()), FontS, New Rectangle(165, 82, 140, 25), Color.White, StringAlignment.Near, StringAlignment.Far, False)
+            Helpers.DrawAlignedText(g, CStr(Globals.Items.CalcTotalCost() + Globals.Trophies.GetCraftCost()), FontS, New Rectangle(165, 82, 140, 25), Color.White, StringAlignment.Near, StringAlignment.Far, False)
             Helpers.DrawAlignedText(g, CStr(Globals.Monsters.GetTotalCompanionCount()), FontS, New Rectangle(40, 117, 110, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
             Helpers.DrawAlignedText(g, CStr(Globals.Trophies.GetRoomLimitLarge()), FontS, New Rectangle(165, 117, 140, 25), Color.White, StringAlignment.Near, StringAlignment.Far, False)
             Helpers.DrawAlignedText(g, CStr(Globals.Monsters.GetEquipmentCount()), FontS, New Rectangle(40, 151, 110, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
@@ -251,13 +251,13 @@ Partial Public Class TowerScreen
             Helpers.DrawAlignedText(g, CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.Water)), FontS, New Rectangle(386, 31, 80, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
             Helpers.DrawAlignedText(g, CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.Wind)), FontS, New Rectangle(459, 31, 80, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
             Helpers.DrawAlignedText(g, CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.Earth)), FontS, New Rectangle(315, 73, 80, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-            Helpers.DrawAlignedText(g, CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.Light)), FontS, New Rectangle(386, 73, 80, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Helpers.DrawAlignedText(g, CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.None)), FontS, New Rectangle(386, 73, 80, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
             Helpers.DrawAlignedText(g, CStr(Globals.Trophies.GetTicketCount(GameSession.TicketColor.Gold)), FontS, New Rectangle(350, 114, TicketWidth, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
             Helpers.DrawAlignedText(g, CStr(Globals.Trophies.GetTicketCount(GameSession.TicketColor.Silver)), FontS, New Rectangle(420, 114, TicketWidth, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
             Helpers.DrawAlignedText(g, CStr(Globals.Trophies.GetTicketCount(GameSession.TicketColor.Pink)), FontS, New Rectangle(495, 114, TicketWidth, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
             Helpers.DrawAlignedText(g, CStr(Globals.Trophies.GetTicketCount(GameSession.TicketColor.Blue)), FontS, New Rectangle(350, 154, TicketWidth, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-            Helpers.DrawAlignedText(g, CStr(Globals.Trophies.GetTicketCount(GameSession.TicketColor.Orange)), FontS, New Rectangle(420, 154, TicketWidth, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-            Helpers.DrawAlignedText(g, CStr(Globals.Trophies.GetTicketCount(GameSession.TicketColor.White)), FontS, New Rectangle(495, 154, TicketWidth, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Helpers.DrawAlignedText(g, CStr(Globals.Trophies.GetTicketCount(GameSession.TicketColor.Yellow)), FontS, New Rectangle(420, 154, TicketWidth, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Helpers.DrawAlignedText(g, CStr(Globals.Trophies.GetTicketCount(GameSession.TicketColor.Black)), FontS, New Rectangle(495, 154, TicketWidth, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
             FontS.Dispose()
         End Using
     End Sub
@@ -424,7 +424,7 @@ Partial Public Class TowerScreen
         Dim FliesIDArray() As Integer = {1, 2, 3, 2, 3, 0, 2, 0, 1, 2, 1, 3, 1, 0}
         Dim MessageFirst() As String = {"フロア建設", "研究", "装備購入", "錬金", "装備売却", "チケット交換", "コア分析", "モンスター作成", "古文書解読", "アビリティ", "情報", "システム", "セーブ", "ロード"}
         For ctr = 0 To 13
-            cOrgManagement1(ctr) = New GraphicalButton(New Point(325 + (ctr Mod 4) * 55, 184 + (ctr \ 4) * 55), New Drawing.Size(50, 50), GraphicalButton.ButtonMode.Large, 0)
+            cOrgManagement1(ctr) = New GraphicalButton(New Point(325 + (ctr Mod 4) * 55, 184 + (ctr \ 4) * 55), New Drawing.Size(50, 50), GraphicalButton.ButtonMode.PixelMask, 0)
             With cOrgManagement1(ctr)
                 .SetImages(Me.Disp.Image, Globals.Images.GetImage("メニュbase"), Globals.Images.GetImage("メニュover"), 50, 50, IconIndex(ctr), FliesIDArray(ctr), MessageFirst(ctr))
                 .Visible = True
@@ -448,7 +448,7 @@ Partial Public Class TowerScreen
         End With
         Me.Disp.Controls.Add(TextInfomationWin)
 
-        Me.cTurn = New GraphicalButton(New Point(380, 520), New Size(100, 50), GraphicalButton.ButtonMode.Small, 0)
+        Me.cTurn = New GraphicalButton(New Point(380, 520), New Size(100, 50), GraphicalButton.ButtonMode.Animated, 0)
         With cTurn
             .BuildAnimationFrames(Me.Disp.Image, Globals.Images.GetImage("進行"), 11, 75, False)
             .PlaybackMode = 1
@@ -479,13 +479,13 @@ Partial Public Class TowerScreen
             Me.Disp.Controls.Add(panConstruction(ctr))
         Next
 
-        Me.cLog = New GraphicalReportControl(New Point(5, 184), New Size(305, 400), GraphicalReportControl.ReportMode.Log)
+        Me.cLog = New GraphicalReportControl(New Point(5, 184), New Size(305, 400), GraphicalReportControl.ReportMode.Paged)
         With Me.cLog
             .SetImage(Me.Disp.Image)
             .FontSize = 12
         End With
         Me.Disp.Controls.Add(Me.cLog)
-        Me.cReport = New GraphicalReportControl(New Point(5, 184), New Size(305, 400), GraphicalReportControl.ReportMode.Report)
+        Me.cReport = New GraphicalReportControl(New Point(5, 184), New Size(305, 400), GraphicalReportControl.ReportMode.Scrolling)
         With Me.cReport
             .SetImage(Me.Disp.Image)
             .Visible = False
@@ -693,7 +693,7 @@ Partial Public Class TowerScreen
             If m1.StartsWith("魔術師の塔:") Then
                 temp = m1.Split(":"c)
                 oriIndex = CInt(temp(1))
-                If Globals.Items.GetPhase(oriIndex) = CharacterStats.Phase2.Idle Then
+                If Globals.Items.GetSlotStatus(oriIndex) = CharacterStats.Phase2.Stage0 Then
                     Select Case NewBtnID
                         Case "探索", "バイト"
                             e.Effect = DragDropEffects.Move
@@ -745,7 +745,7 @@ Partial Public Class TowerScreen
                             Dim WorkDialog As TournamentSchedule
                             WorkDialog = New TournamentSchedule(DialogPoint, SizeOfParentForm, oriIndex, "決定")
                             If WorkDialog.ShowDialog() = DialogResult.OK Then
-                                Construction_disp(Globals.Items.GetStatus(oriIndex, CharacterStats2.StatusField.PanelIndex))
+                                Construction_disp(Globals.Items.GetPlayerCategoryValue(oriIndex, CharacterStats2.StatusField.Potential))
                                 FacilityID = Globals.Trophies.TakeFacilityUse(oriIndex, False)
                                 dispStopping(FacilityID)
                                 AdjustViewScreen_Bottom(0, True)
@@ -756,25 +756,25 @@ Partial Public Class TowerScreen
                             If Not Globals.Trophies.TryGetTournamentResult(oriIndex, HitMember_InCaseOfCalledMinute) Then
                                 ConfirmDialog.ShowMessage(Disp, "", False)
                             Else
-                                Ok = Globals.Items.CanEnterTournament(HitMember_InCaseOfCalledMinute)
+                                Ok = Globals.Items.IsPetAvailable(HitMember_InCaseOfCalledMinute)
                                 If Ok Then
-                                    If ConfirmDialog.ShowMessage(Disp, Globals.Items.GetName(oriIndex) & "を" & Globals.Trophies.GetTournamentName(HitMember_InCaseOfCalledMinute) & "に出場させます", True) Then
-                                        Globals.Items.SetPhase(oriIndex, CharacterStats.Phase2.Tournament, HitMember_InCaseOfCalledMinute, 1, 0, 0)
-                                        Construction_disp(Globals.Items.GetStatus(oriIndex, CharacterStats2.StatusField.PanelIndex))
+                                    If ConfirmDialog.ShowMessage(Disp, Globals.Items.GetPlayerName(oriIndex) & "を" & Globals.Trophies.GetTournamentName(HitMember_InCaseOfCalledMinute) & "に出場させます", True) Then
+                                        Globals.Items.SetSlotAssignment(oriIndex, CharacterStats.Phase2.Stage3, HitMember_InCaseOfCalledMinute, 1, 0, 0)
+                                        Construction_disp(Globals.Items.GetPlayerCategoryValue(oriIndex, CharacterStats2.StatusField.Potential))
                                         FacilityID = Globals.Trophies.TakeFacilityUse(oriIndex, False)
                                         dispStopping(FacilityID)
                                         AdjustViewScreen_Bottom(0, True)
                                         InitializeNewSelectFunction()
                                     End If
                                 Else
-                                    ConfirmDialog.ShowMessage(Disp, Globals.Trophies.GetTournamentName(HitMember_InCaseOfCalledMinute) & "には" & Globals.Items.GetEntrantName(HitMember_InCaseOfCalledMinute) & "が登録しているので、出場できません", False)
+                                    ConfirmDialog.ShowMessage(Disp, Globals.Trophies.GetTournamentName(HitMember_InCaseOfCalledMinute) & "には" & Globals.Items.GetSlotName(HitMember_InCaseOfCalledMinute) & "が登録しているので、出場できません", False)
                                 End If
                             End If
                         Case "探索"
                             Dim ExploreDialog As ExplorationPanel
                             ExploreDialog = New ExplorationPanel(DialogPoint, SizeOfParentForm, oriIndex, "決定")
                             If ExploreDialog.ShowDialog() = DialogResult.OK Then
-                                Construction_disp(Globals.Items.GetStatus(oriIndex, CharacterStats2.StatusField.PanelIndex))
+                                Construction_disp(Globals.Items.GetPlayerCategoryValue(oriIndex, CharacterStats2.StatusField.Potential))
                                 FacilityID = Globals.Trophies.TakeFacilityUse(oriIndex, False)
                                 dispStopping(FacilityID)
                                 AdjustViewScreen_Bottom(0, True)
@@ -871,7 +871,7 @@ Partial Public Class TowerScreen
                         AdjustViewScreen_Bottom(0, True)
                         InitializeNewSelectFunction()
                         Disp.Refresh()
-                        TextDitailShow(Globals.Trophies.GetTrophyReward(GameSession.TrophyType.FloorBuilt))
+                        TextDitailShow(Globals.Trophies.GetTrophyReward(GameSession.TrophyType.TowerFloor))
                     End If
                 End If
             Case "研究"
@@ -955,21 +955,21 @@ Partial Public Class TowerScreen
                 listMaterial = Globals.Monsters.GetFacilityEffectRows()
                 If listMaterial.Count = 0 Then
                     ConfirmDialog.ShowMessage(Disp, "", False)
-                ElseIf Globals.Items.GetMonsterCount() >= 4 Then
+                ElseIf Globals.Items.GetPlayerCount() >= 4 Then
                     ConfirmDialog.ShowMessage(Disp, "", False)
                 Else
                     Dim cDialogBuff As AppraisalForm
                     cDialogBuff = New AppraisalForm(DialogPoint, SizeOfParentForm, listMaterial, "選択")
                     If cDialogBuff.ShowDialog() = DialogResult.OK Then
                         SlctID = cDialogBuff.GetSelectedQuantity()
-                        Construction_disp(Globals.Items.GetStatus(SlctID, CharacterStats2.StatusField.PanelIndex))
+                        Construction_disp(Globals.Items.GetPlayerCategoryValue(SlctID, CharacterStats2.StatusField.Potential))
                         dispStopping(Globals.Trophies.FindFacilityByUse(SlctID))
                         InitializeNewSelectFunction()
                         InitializeNewStockDisp()
                         Disp.Refresh()
-                        TextDitailShow(Globals.Trophies.GetTrophyReward(GameSession.TrophyType.FirstCreation))
-                        TextDitailShow(Globals.Trophies.ClaimTrophy(GameSession.TrophyType.CreatedCount, Globals.Items.GetCreatedCount()))
-                        TextDitailShow(Globals.Trophies.ClaimTrophy(GameSession.TrophyType.SkillCount, Globals.Items.GetLearnedSkillCount()))
+                        TextDitailShow(Globals.Trophies.GetTrophyReward(GameSession.TrophyType.MonstersCreated))
+                        TextDitailShow(Globals.Trophies.ClaimTrophy(GameSession.TrophyType.MonstersCreated, Globals.Items.SumEssence()))
+                        TextDitailShow(Globals.Trophies.ClaimTrophy(GameSession.TrophyType.TechniquesAcquired, Globals.Items.CountUnlockedSkills()))
                     End If
                     cDialogBuff.Dispose()
                 End If
@@ -985,7 +985,7 @@ Partial Public Class TowerScreen
                     If AbilityDialog.ShowDialog() = DialogResult.OK Then
                         InitializeNewSelectFunction()
                         Disp.Refresh()
-                        TextDitailShow(Globals.Trophies.GetTrophyReward(GameSession.TrophyType.AbilityLearned))
+                        TextDitailShow(Globals.Trophies.GetTrophyReward(GameSession.TrophyType.AbilitiesAcquired))
                     End If
                     AbilityDialog.Dispose()
                 End If
@@ -1024,12 +1024,25 @@ Partial Public Class TowerScreen
         InitialMousePoint = Point.Empty
     End Sub
 
+    ''' <summary>
+    ''' A left press on a slot that holds a monster records the slot and the press point, which
+    ''' MouseMove needs to start dragging; Click and MouseUp clear the point again.
+    ''' </summary>
+    Private Sub Stopping_Monster_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+        If e.Button <> MouseButtons.Left Then Exit Sub
+        Dim slotIndex As Integer = CInt(CType(sender, PictureBox).Tag)
+        If Globals.Items.GetPlayerIdByKey(slotIndex) > 0 Then
+            MoveData_MonsterSelect = slotIndex
+            InitialMousePoint = e.Location
+        End If
+    End Sub
+
     Private Sub Stopping_Monster_GiveFeedback(ByVal sender As Object, ByVal e As GiveFeedbackEventArgs)
         e.UseDefaultCursors = False
         Dim myCursor As Cursor
         Dim myIcon As Icon
         Dim filename As String
-        filename = "縮小" & Globals.Items.GetSpeciesImageName(Globals.Items.GetStatus(Globals.Items.GetMonsterId(MoveData_MonsterSelect), CharacterStats2.StatusField.Species))
+        filename = "縮小" & Globals.Items.GetCreatureName(Globals.Items.GetPlayerCategoryValue(Globals.Items.GetPlayerIdByKey(MoveData_MonsterSelect), CharacterStats2.StatusField.Rarity))
         If e.Effect = DragDropEffects.Copy Then
             myIcon = ImageIcon(Globals.Images.GetImage(filename), 0)
         ElseIf e.Effect = DragDropEffects.Move Then
@@ -1059,11 +1072,11 @@ Partial Public Class TowerScreen
                 End If
                 MoveData_MonsterSelect = CInt(CType(sender, PictureBox).Tag)
                 Dim cur As Cursor
-                Dim result As DragDropEffects = panDisp_Monsters(MoveData_MonsterSelect).DoDragDrop("魔術師の塔:" & Globals.Items.GetMonsterId(MoveData_MonsterSelect), DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link Or DragDropEffects.Scroll)
+                Dim result As DragDropEffects = panDisp_Monsters(MoveData_MonsterSelect).DoDragDrop("魔術師の塔:" & Globals.Items.GetPlayerIdByKey(MoveData_MonsterSelect), DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link Or DragDropEffects.Scroll)
                 InitialMousePoint = Point.Empty
                 Dim custom_In_Icon As Icon
                 Dim filename As String
-                filename = "縮小" & Globals.Items.GetSpeciesImageName(Globals.Items.GetStatus(Globals.Items.GetMonsterId(MoveData_MonsterSelect), CharacterStats2.StatusField.Species))
+                filename = "縮小" & Globals.Items.GetCreatureName(Globals.Items.GetPlayerCategoryValue(Globals.Items.GetPlayerIdByKey(MoveData_MonsterSelect), CharacterStats2.StatusField.Rarity))
                 custom_In_Icon = ImageIcon(Globals.Images.GetImage(filename), 2)
                 cur = New Cursor(custom_In_Icon.Handle)
                 Cursor.Current = cur
@@ -1078,37 +1091,37 @@ Partial Public Class TowerScreen
             Dim SendionbackFlag As Boolean = False
             Dim OrderbackFlag As Boolean = False
             Dim slotIndex As Integer = CInt(CType(sender, PictureBox).Tag)
-            baseID = Globals.Items.GetMonsterId(slotIndex)
+            baseID = Globals.Items.GetPlayerIdByKey(slotIndex)
             If baseID > 0 Then
                 With Globals.Items
-                    Select Case .GetPhase(baseID)
-                        Case CharacterStats.Phase2.Idle
-                        Case CharacterStats.Phase2.Exploring
-                            If .GetPhaseValue(baseID, CharacterStats.StatKind.Remaining) = .GetPhaseValue(baseID, CharacterStats.StatKind.Duration) Then
+                    Select Case .GetSlotStatus(baseID)
+                        Case CharacterStats.Phase2.Stage0
+                        Case CharacterStats.Phase2.Stage2
+                            If .GetSlotValue(baseID, CharacterStats.StatKind.Defense) = .GetSlotValue(baseID, CharacterStats.StatKind.Losses) Then
                                 SendionbackFlag = True
                             End If
-                        Case CharacterStats.Phase2.Working
-                            If .GetPhaseValue(baseID, CharacterStats.StatKind.Remaining) = .GetPhaseValue(baseID, CharacterStats.StatKind.Duration) Then
+                        Case CharacterStats.Phase2.Stage1
+                            If .GetSlotValue(baseID, CharacterStats.StatKind.Defense) = .GetSlotValue(baseID, CharacterStats.StatKind.Losses) Then
                                 SendionbackFlag = True
                             End If
-                        Case CharacterStats.Phase2.Tournament
+                        Case CharacterStats.Phase2.Stage3
                             SendionbackFlag = True
-                        Case CharacterStats.Phase2.Practicing
-                            If .GetPhaseValue(baseID, CharacterStats.StatKind.Remaining) = .GetPhaseValue(baseID, CharacterStats.StatKind.Duration) Then
+                        Case CharacterStats.Phase2.Stage7
+                            If .GetSlotValue(baseID, CharacterStats.StatKind.Defense) = .GetSlotValue(baseID, CharacterStats.StatKind.Losses) Then
                                 SendionbackFlag = True
                                 OrderbackFlag = True
                             End If
-                        Case CharacterStats.Phase2.Resting
-                        Case CharacterStats.Phase2.Studying
-                            If .GetPhaseValue(baseID, CharacterStats.StatKind.Remaining) = .GetPhaseValue(baseID, CharacterStats.StatKind.Duration) Then
+                        Case CharacterStats.Phase2.Stage5
+                        Case CharacterStats.Phase2.Stage6
+                            If .GetSlotValue(baseID, CharacterStats.StatKind.Defense) = .GetSlotValue(baseID, CharacterStats.StatKind.Losses) Then
                                 SendionbackFlag = True
                                 OrderbackFlag = True
                             End If
-                        Case CharacterStats.Phase2.Training
-                            If .GetPhaseValue(baseID, CharacterStats.StatKind.Remaining) = 99 Then
+                        Case CharacterStats.Phase2.Stage4
+                            If .GetSlotValue(baseID, CharacterStats.StatKind.Defense) = 99 Then
                                 SendionbackFlag = True
                                 OrderbackFlag = True
-                            ElseIf .GetPhaseValue(baseID, CharacterStats.StatKind.Remaining) = .GetPhaseValue(baseID, CharacterStats.StatKind.Duration) Then
+                            ElseIf .GetSlotValue(baseID, CharacterStats.StatKind.Defense) = .GetSlotValue(baseID, CharacterStats.StatKind.Losses) Then
                                 SendionbackFlag = True
                                 OrderbackFlag = True
                             End If
@@ -1132,7 +1145,7 @@ Partial Public Class TowerScreen
                         facilityIndex = Globals.Trophies.FindFacilityForUse(baseID)
                         Globals.Trophies.SetFacilityUses(facilityIndex, baseID, True)
                         dispStopping(facilityIndex)
-                        Globals.Items.ClearAssignment(baseID)
+                        Globals.Items.ResetSlotStatus(baseID)
                         Construction_disp(slotIndex)
                         InitializeNewSelectFunction()
                         Disp.Refresh()
@@ -1146,17 +1159,17 @@ Partial Public Class TowerScreen
         MoveData_MonsterSelect = CInt(CType(sender, PictureBox).Tag)
         panDisp_Monsters(MoveData_MonsterSelect).Focus()
         Dim MonsterID As Integer
-        MonsterID = Globals.Items.GetMonsterId(MoveData_MonsterSelect)
+        MonsterID = Globals.Items.GetPlayerIdByKey(MoveData_MonsterSelect)
         If MonsterID > 0 Then
             Dim EquipID As Integer
             Dim ctr As Integer
             With infoMonster
                 .Location = New Point(panDisp_Monsters(MoveData_MonsterSelect).Left - .Width, panDisp_Monsters(MoveData_MonsterSelect).Top - (.Height - panDisp_Monsters(MoveData_MonsterSelect).Height) - 20)
                 For ctr = 1 To 6
-                    If Globals.Items.CanEquip(MonsterID, CType(ctr, CharacterStats2.AptitudeKind)) Then
-                        EquipID = Globals.Items.GetEquipment(MonsterID, CType(ctr, CharacterStats2.AptitudeKind))
+                    If Globals.Items.CheckPetFlag(MonsterID, CType(ctr, CharacterStats2.AptitudeKind)) Then
+                        EquipID = Globals.Items.GetPetNumeric(MonsterID, CType(ctr, CharacterStats2.AptitudeKind))
                         If EquipID > 0 Then
-                            cLine_TowerOwnNamePlateValue(ctr - 1).Text = Globals.Monsters.GetManuscriptName(Globals.Monsters.GetEquipmentStat(EquipID, SaveData.ItemStat.NameId))
+                            cLine_TowerOwnNamePlateValue(ctr - 1).Text = Globals.Monsters.GetManuscriptName(Globals.Monsters.GetEquipmentStat(EquipID, SaveData.ItemStat.Value))
                         Else
                             cLine_TowerOwnNamePlateValue(ctr - 1).Text = "なし"
                         End If
@@ -1165,13 +1178,13 @@ Partial Public Class TowerScreen
                     End If
                 Next
                 For ctr = 0 To 5
-                    cLine_TowerAbilityName(ctr).Text = Globals.Items.GetSkillName(MonsterID, ctr)
+                    cLine_TowerAbilityName(ctr).Text = Globals.Items.GetPlayerStatusText(MonsterID, ctr)
                 Next
                 For ctr = 0 To 7
-                    cLine_TowerOwnDataValue(ctr).Text = Globals.Items.GetProfileText(MonsterID, ctr)
+                    cLine_TowerOwnDataValue(ctr).Text = Globals.Items.GetPetInfo(MonsterID, ctr)
                 Next
                 For ctr = 1 To 8
-                    cLine_TowerParameterValue(ctr - 1).Text = Globals.Items.GetParameterText(MonsterID, ctr)
+                    cLine_TowerParameterValue(ctr - 1).Text = Globals.Items.GetStatDisplay(MonsterID, ctr)
                 Next
                 .Visible = True
                 .BringToFront()
@@ -1188,7 +1201,7 @@ Partial Public Class TowerScreen
         Dim baseIdx As Integer
         Dim Dialog_LeftupPos As System.Drawing.Point
         Dim Index As Integer = CInt(CType(sender, Label).Tag)
-        baseIdx = Globals.Items.GetMonsterId(MoveData_MonsterSelect)
+        baseIdx = Globals.Items.GetPlayerIdByKey(MoveData_MonsterSelect)
         Dim WinLeftTop As System.Drawing.Point = Disp.PointToScreen(Disp.Bounds.Location)
         Dim Dialog_SizeWin As Size = New Size(800, 560)
         Dialog_LeftupPos = New Point(CInt(WinLeftTop.X + (Globals.Config.ClientSize.Width - Dialog_SizeWin.Width) / 2), CInt(WinLeftTop.Y + (Globals.Config.ClientSize.Height - Dialog_SizeWin.Height) / 2))
@@ -1198,20 +1211,20 @@ Partial Public Class TowerScreen
         Select Case Index
             Case 5
                 infoMonster.Visible = False
-                If Globals.Items.GetPhase(baseIdx) = CharacterStats.Phase2.Exploring Then
+                If Globals.Items.GetSlotStatus(baseIdx) = CharacterStats.Phase2.Stage2 Then
                     ConfirmDialog.ShowMessage(Disp, "", False)
-                ElseIf Globals.Items.GetPhase(baseIdx) = CharacterStats.Phase2.Resting Then
+                ElseIf Globals.Items.GetSlotStatus(baseIdx) = CharacterStats.Phase2.Stage5 Then
                     ConfirmDialog.ShowMessage(Disp, "", False)
-                ElseIf Globals.Items.GetPhase(baseIdx) = CharacterStats.Phase2.Missing Then
+                ElseIf Globals.Items.GetSlotStatus(baseIdx) = CharacterStats.Phase2.Stage8 Then
                     ConfirmDialog.ShowMessage(Disp, "", False)
-                ElseIf ConfirmDialog.ShowMessage(Disp, Globals.Items.GetName(baseIdx) & "に与える食事を選択してください", Globals.Items.GetFoodRows(), "えさ", Ok, "ID") Then
-                    Globals.Items.SetFood(baseIdx, Ok)
+                ElseIf ConfirmDialog.ShowMessage(Disp, Globals.Items.GetPlayerName(baseIdx) & "に与える食事を選択してください", Globals.Items.BuildFoodList(), "えさ", Ok, "ID") Then
+                    Globals.Items.SetPetStage(baseIdx, Ok)
                     InitializeNewSelectFunction()
                     Disp.Refresh()
                 End If
             Case 7
                 infoMonster.Visible = False
-                cSelect = Globals.Items.GetBattleHistory(baseIdx)
+                cSelect = Globals.Items.GetPlayerResults(baseIdx)
                 If cSelect.Count > 0 Then
                     HistoryDialog = New BattleHistoryDialog(Dialog_LeftupPos, Dialog_SizeWin, cSelect, "閉じる")
                     HistoryDialog.ShowDialog()
@@ -1248,7 +1261,7 @@ Partial Public Class TowerScreen
         If newName = "未修得" Then
             Exit Sub
         End If
-        If Globals.Items.GetSkillValue(Globals.Items.GetMonsterId(MoveData_MonsterSelect), 4) = 0 Then
+        If Globals.Items.GetMemberStage(Globals.Items.GetPlayerIdByKey(MoveData_MonsterSelect), 4) = 0 Then
             '習得済みのskillがない
             infoMonster.Visible = False
             Application.DoEvents()
@@ -1258,7 +1271,7 @@ Partial Public Class TowerScreen
         tempPoint = Disp.PointToScreen(Disp.Bounds.Location)
         tempSize = New Size(800, 560)
         WinPos = New Point(CInt(tempPoint.X + (Globals.Config.ClientSize.Width - tempSize.Width) / 2), CInt(tempPoint.Y + (Globals.Config.ClientSize.Height - tempSize.Height) / 2))
-        SkillInfo = New SkillListDialog(WinPos, tempSize, Globals.Items.GetMonsterId(MoveData_MonsterSelect), "閉じる")
+        SkillInfo = New SkillListDialog(WinPos, tempSize, Globals.Items.GetPlayerIdByKey(MoveData_MonsterSelect), "閉じる")
         SkillInfo.ShowDialog()
         SkillInfo.Dispose()
     End Sub
@@ -1297,20 +1310,20 @@ Partial Public Class TowerScreen
         If e.Button = MouseButtons.Left Then
             infoMonster.Visible = False
             Application.DoEvents()
-            If Globals.Items.GetPhase(Globals.Items.GetMonsterId(MoveData_MonsterSelect)) = CharacterStats.Phase2.Missing Then
+            If Globals.Items.GetSlotStatus(Globals.Items.GetPlayerIdByKey(MoveData_MonsterSelect)) = CharacterStats.Phase2.Stage8 Then
                 DurintTurn = False
                 ConfirmDialog.ShowMessage(Disp, "", False)
-            ElseIf Globals.Items.GetPhase(Globals.Items.GetMonsterId(MoveData_MonsterSelect)) = CharacterStats.Phase2.Exploring Then
+            ElseIf Globals.Items.GetSlotStatus(Globals.Items.GetPlayerIdByKey(MoveData_MonsterSelect)) = CharacterStats.Phase2.Stage2 Then
                 DurintTurn = False
                 ConfirmDialog.ShowMessage(Disp, "", False)
             End If
             If DurintTurn Then
-                StorageList = Globals.Monsters.GetEquipmentRowsByFilter(Globals.Items.GetMonsterId(MoveData_MonsterSelect), CType(Index + 1, CharacterStats2.AptitudeKind))
+                StorageList = Globals.Monsters.GetEquipmentRowsByFilter(Globals.Items.GetPlayerIdByKey(MoveData_MonsterSelect), CType(Index + 1, CharacterStats2.AptitudeKind))
                 tempPoint = Disp.PointToScreen(Disp.Bounds.Location)
                 tempSize = New Size(800, 560)
                 Win_LeftUp = New Point(CInt(tempPoint.X + (Globals.Config.ClientSize.Width - tempSize.Width) / 2), CInt(tempPoint.Y + (Globals.Config.ClientSize.Height - tempSize.Height) / 2))
                 If StorageList.Count > 0 Then
-                    Win_selectEquip = New ItemEquipDialog(Win_LeftUp, tempSize, Globals.Items.GetMonsterId(MoveData_MonsterSelect), CType(Index + 1, CharacterStats2.AptitudeKind), StorageList, "装備")
+                    Win_selectEquip = New ItemEquipDialog(Win_LeftUp, tempSize, Globals.Items.GetPlayerIdByKey(MoveData_MonsterSelect), CType(Index + 1, CharacterStats2.AptitudeKind), StorageList, "装備")
                     If Win_selectEquip.ShowDialog() = DialogResult.OK Then
                     End If
                     Win_selectEquip.Dispose()
@@ -1319,16 +1332,16 @@ Partial Public Class TowerScreen
                 End If
             End If
         ElseIf e.Button = MouseButtons.Right Then
-            If Globals.Items.GetPhase(Globals.Items.GetMonsterId(MoveData_MonsterSelect)) = CharacterStats.Phase2.Missing Then
+            If Globals.Items.GetSlotStatus(Globals.Items.GetPlayerIdByKey(MoveData_MonsterSelect)) = CharacterStats.Phase2.Stage8 Then
                 infoMonster.Visible = False
                 Application.DoEvents()
                 ConfirmDialog.ShowMessage(Disp, "", False)
-            ElseIf Globals.Items.GetPhase(Globals.Items.GetMonsterId(MoveData_MonsterSelect)) = CharacterStats.Phase2.Exploring Then
+            ElseIf Globals.Items.GetSlotStatus(Globals.Items.GetPlayerIdByKey(MoveData_MonsterSelect)) = CharacterStats.Phase2.Stage2 Then
                 infoMonster.Visible = False
                 Application.DoEvents()
                 ConfirmDialog.ShowMessage(Disp, "", False)
             Else
-                Globals.Items.SetEquipment(Globals.Items.GetMonsterId(MoveData_MonsterSelect), CType(Index + 1, CharacterStats2.AptitudeKind), 0)
+                Globals.Items.SetPetNumeric(Globals.Items.GetPlayerIdByKey(MoveData_MonsterSelect), CType(Index + 1, CharacterStats2.AptitudeKind), 0)
                 cLine_TowerOwnNamePlateValue(Index).Text = "なし"
             End If
         End If
@@ -1377,7 +1390,7 @@ Partial Public Class TowerScreen
                 WinLeftTop = Disp.PointToScreen(Disp.Bounds.Location)
                 SizeOfParentForm = New Size(800, 560)
                 DialogPoint = New Point(CInt(WinLeftTop.X + (Globals.Config.ClientSize.Width - SizeOfParentForm.Width) / 2), CInt(WinLeftTop.Y + (Globals.Config.ClientSize.Height - SizeOfParentForm.Height) / 2))
-                Select Case Globals.Trophies.GetMaterialStatForKind(px_dropTower, py_dropTower, MaterialInfo.Element.Kind)
+                Select Case Globals.Trophies.GetMaterialStatForKind(px_dropTower, py_dropTower, MaterialInfo.Element.Water)
                     Case 1, 16
                         result = True
                         target = True
@@ -1390,7 +1403,7 @@ Partial Public Class TowerScreen
                         End If
                         TrainDialog.Dispose()
                     Case 4
-                        StorageList = Globals.Items.GetTournamentRows(oriIndex, FacilityID)
+                        StorageList = Globals.Items.BuildItemRows(oriIndex, FacilityID)
                         If StorageList.Count > 0 Then
                             EntryDialog = New TournamentWindow(DialogPoint, SizeOfParentForm, oriIndex, FacilityID, StorageList, "決定")
                             If EntryDialog.ShowDialog() = DialogResult.OK Then
@@ -1401,7 +1414,7 @@ Partial Public Class TowerScreen
                             ConfirmDialog.ShowMessage(Disp, "", False)
                         End If
                     Case 5
-                        StorageList = Globals.Items.GetDojoRows(oriIndex, FacilityID)
+                        StorageList = Globals.Items.BuildExtendedItemRows(oriIndex, FacilityID)
                         If StorageList.Count > 0 Then
                             LessonDialog = New DojoWindow(DialogPoint, SizeOfParentForm, oriIndex, FacilityID, StorageList, "決定")
                             If LessonDialog.ShowDialog() = DialogResult.OK Then
@@ -1418,7 +1431,7 @@ Partial Public Class TowerScreen
                     dispStopping(oldFacilityID)
                     dispStopping(FacilityID)
                     AdjustViewScreen_Bottom(0, True)
-                    Construction_disp(Globals.Items.GetStatus(oriIndex, CharacterStats2.StatusField.PanelIndex))
+                    Construction_disp(Globals.Items.GetPlayerCategoryValue(oriIndex, CharacterStats2.StatusField.Potential))
                     InitializeNewSelectFunction()
                     Disp.Refresh()
                 End If
@@ -1472,21 +1485,21 @@ Partial Public Class TowerScreen
                 getpositionTower(CursorPositionClient.X, CursorPositionClient.Y + SelectF, FloarNumb, SpaceNumb)
                 If FloarNumb > 0 AndAlso SpaceNumb > 0 Then
                     FacilityID = Globals.Trophies.FindFacilityId(FloarNumb, SpaceNumb)
-                    MaterialID = Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.MaterialId)
+                    MaterialID = Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Combat)
                     idleFlag = False
                     restFlag = False
-                    If Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Occupant) = 0 AndAlso MaterialID > 0 Then
-                        Select Case Globals.Items.GetPhase(oriIndex)
-                            Case CharacterStats.Phase2.Idle
+                    If Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Support) = 0 AndAlso MaterialID > 0 Then
+                        Select Case Globals.Items.GetSlotStatus(oriIndex)
+                            Case CharacterStats.Phase2.Stage0
                                 idleFlag = True
-                            Case CharacterStats.Phase2.Resting
+                            Case CharacterStats.Phase2.Stage5
                                 restFlag = True
                         End Select
                         If idleFlag Then
-                            matAffinity = Globals.Trophies.GetMaterialStat(MaterialID, MaterialInfo.Element.Affinity)
-                            Select Case Globals.Trophies.GetMaterialStat(MaterialID, MaterialInfo.Element.Kind)
+                            matAffinity = Globals.Trophies.GetMaterialStat(MaterialID, MaterialInfo.Element.Fire)
+                            Select Case Globals.Trophies.GetMaterialStat(MaterialID, MaterialInfo.Element.Water)
                                 Case 1, 3, 4, 5
-                                    If matAffinity = 0 OrElse matAffinity = Globals.Items.GetSpeciesStat(Globals.Items.GetStatus(oriIndex, CharacterStats2.StatusField.Species), CharacterStats3.StatKind.Affinity) Then
+                                    If matAffinity = 0 OrElse matAffinity = Globals.Items.GetCreatureStat(Globals.Items.GetPlayerCategoryValue(oriIndex, CharacterStats2.StatusField.Rarity), CharacterStats3.StatKind.Strength) Then
                                         e.Effect = DragDropEffects.Move
                                     Else
                                         e.Effect = DragDropEffects.None
@@ -1497,9 +1510,9 @@ Partial Public Class TowerScreen
                                     e.Effect = DragDropEffects.None
                             End Select
                         ElseIf restFlag Then
-                            Select Case Globals.Trophies.GetMaterialStat(MaterialID, MaterialInfo.Element.Kind)
+                            Select Case Globals.Trophies.GetMaterialStat(MaterialID, MaterialInfo.Element.Water)
                                 Case 2
-                                    If matAffinity = 0 OrElse matAffinity = Globals.Items.GetSpeciesStat(Globals.Items.GetStatus(oriIndex, CharacterStats2.StatusField.Species), CharacterStats3.StatKind.Affinity) Then
+                                    If matAffinity = 0 OrElse matAffinity = Globals.Items.GetCreatureStat(Globals.Items.GetPlayerCategoryValue(oriIndex, CharacterStats2.StatusField.Rarity), CharacterStats3.StatKind.Strength) Then
                                         e.Effect = DragDropEffects.Move
                                     Else
                                         e.Effect = DragDropEffects.None
@@ -1541,11 +1554,11 @@ Partial Public Class TowerScreen
         Dim ResearchDialog As MaterialResearchDialog
         Dim TrainDialog As TrainingDialog
         If px_selectTower0 > 0 AndAlso py_selectTower > 0 AndAlso FacilityID > 0 Then
-            MaterialID = Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.MaterialId)
+            MaterialID = Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Combat)
             If e.Button = MouseButtons.Right Then
                 If MaterialID > 0 Then
-                    If Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Occupant) > 0 Then
-                        ConfirmDialog.ShowMessage(Disp, Globals.Items.GetName(Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Occupant)) & "が利用しているので解体できません", False)
+                    If Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Support) > 0 Then
+                        ConfirmDialog.ShowMessage(Disp, Globals.Items.GetPlayerName(Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Support)) & "が利用しているので解体できません", False)
                     ElseIf px_selectTower0 = 1 Then
                         ConfirmDialog.ShowMessage(Disp, "", False)
                     Else
@@ -1597,17 +1610,17 @@ Partial Public Class TowerScreen
                             Disp.Refresh()
                             ResearchDialog.Dispose()
                         Case 11 To 15
-                            If Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Occupant) > 0 Then
-                                If Globals.Items.GetPhaseValue(Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Occupant), CharacterStats.StatKind.Remaining) = 99 Then
-                                    TrainDialog = New TrainingDialog(DialogPoint, SizeOfParentForm, FacilityID, Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Occupant), "設定")
+                            If Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Support) > 0 Then
+                                If Globals.Items.GetSlotValue(Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Support), CharacterStats.StatKind.Defense) = 99 Then
+                                    TrainDialog = New TrainingDialog(DialogPoint, SizeOfParentForm, FacilityID, Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Support), "設定")
                                     If TrainDialog.ShowDialog() = DialogResult.OK Then
-                                        Construction_disp(Globals.Items.GetStatus(Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Occupant), CharacterStats2.StatusField.PanelIndex))
+                                        Construction_disp(Globals.Items.GetPlayerCategoryValue(Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Support), CharacterStats2.StatusField.Potential))
                                     End If
                                     TrainDialog.Dispose()
                                     InitializeNewSelectFunction()
                                     Disp.Refresh()
                                 Else
-                                    ConfirmDialog.ShowMessage(Disp, "訓練中です(あと" & Globals.Items.GetPhaseValue(Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Occupant), CharacterStats.StatKind.Remaining) & "週)", False)
+                                    ConfirmDialog.ShowMessage(Disp, "訓練中です(あと" & Globals.Items.GetSlotValue(Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Support), CharacterStats.StatKind.Defense) & "週)", False)
                                 End If
                             End If
                     End Select
@@ -1658,7 +1671,7 @@ Partial Public Class TowerScreen
         Dim productText As String
         If SpaceNumb > 0 Then
             FacilityID = Globals.Trophies.FindFacilityId(FloarIndex, SpaceNumb)
-            MaterialID = Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.MaterialId)
+            MaterialID = Globals.Trophies.GetFacilityStat(FacilityID, SessionData.ActionType.Combat)
             Using g As Graphics = Graphics.FromImage(infoTower.Image)
                 g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
                 g.DrawImage(Globals.Images.GetImage("塔詳細情報"), 0, 0, New Rectangle(0, 0, 150, 150), GraphicsUnit.Pixel)
@@ -1668,14 +1681,14 @@ Partial Public Class TowerScreen
                         Helpers.DrawAlignedText(g, Globals.Monsters.GetElementName(ctr) & "Lv" & Globals.Trophies.CountFacilitySlots(FloarIndex, ctr), f, New RectangleF(0, 20 + ctr * 20, infoTower.Width, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                     Next
                 Else
-                    upkeep = Globals.Trophies.GetMaterialStat(MaterialID, MaterialInfo.Element.Upkeep)
-                    discount = Globals.Trophies.SumPerkValues(ItemRecord.Grade.UpkeepDiscount)
+                    upkeep = Globals.Trophies.GetMaterialStat(MaterialID, MaterialInfo.Element.Thunder)
+                    discount = Globals.Trophies.SumPerkValues(ItemRecord.Grade.Grade6)
                     If discount > 0 Then
                         upkeep = Fix(upkeep * ((100 - discount) / 100))
                     End If
-                    Helpers.DrawAlignedText(g, Globals.Trophies.GetMaterialName(MaterialID) & " Lv" & Globals.Trophies.CountFacilitySlots(FloarIndex, Globals.Trophies.GetMaterialStat(MaterialID, MaterialInfo.Element.Affinity)), f, New RectangleF(0, 20, infoTower.Width, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+                    Helpers.DrawAlignedText(g, Globals.Trophies.GetMaterialName(MaterialID) & " Lv" & Globals.Trophies.CountFacilitySlots(FloarIndex, Globals.Trophies.GetMaterialStat(MaterialID, MaterialInfo.Element.Fire)), f, New RectangleF(0, 20, infoTower.Width, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
                     Helpers.DrawAlignedText(g, "維持費 " & upkeep, f, New RectangleF(0, 40, infoTower.Width, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-                    If Globals.Trophies.GetMaterialStat(MaterialID, MaterialInfo.Element.Kind) = 8 Then
+                    If Globals.Trophies.GetMaterialStat(MaterialID, MaterialInfo.Element.Water) = 8 Then
                         productText = ""
                         If Globals.Monsters.HasProduction(FacilityID) Then
                             Globals.Monsters.GetProductionStatus(FacilityID, productText, reserveCount)
@@ -1881,7 +1894,7 @@ Partial Public Class TowerScreen
                 Globals.Monsters.ResetResearchProgress()
                 HelpMessage_AutoSave("<color=#ff69b4>マテリアル</color>の研究ができます")
             End If
-            TextDitailShow(Globals.Trophies.ClaimTrophy(GameSession.TrophyType.MaxLevel, Globals.Monsters.CountMaxLevelCompanions()))
+            TextDitailShow(Globals.Trophies.ClaimTrophy(GameSession.TrophyType.MaterialsResearched, Globals.Monsters.CountMaxLevelCompanions()))
             decipherMsg = ""
             If Globals.Monsters.UpdateDecipher(decipherMsg) Then
                 HelpMessage_AutoSave(decipherMsg)
@@ -1896,29 +1909,29 @@ Partial Public Class TowerScreen
             Disp.Refresh()
             battled = False
             For slot = 0 To 3
-                MonsterID = Globals.Items.GetMonsterId(slot)
+                MonsterID = Globals.Items.GetPlayerIdByKey(slot)
                 resultText = ""
                 If MonsterID > 0 Then
                     facilityIndex = 0
                     stayIndex = 0
                     gainExp = 0
-                    Globals.Items.BeginWeek(MonsterID)
-                    If Globals.Items.GetPhase(MonsterID) = CharacterStats.Phase2.Tournament Then
+                    Globals.Items.ResetPet(MonsterID)
+                    If Globals.Items.GetSlotStatus(MonsterID) = CharacterStats.Phase2.Stage3 Then
                         If Not battled Then
                             battled = True
                         End If
-                        TournamentID = Globals.Items.GetPhaseValue(MonsterID, CharacterStats.StatKind.Target)
-                        Opponents = Globals.Items.GetOpponentIds(TournamentID)
-                        PlayerTeam = Globals.Items.CreateFormation(MonsterID)
-                        TournamentGrade = CInt(Globals.Trophies.GetTournamentValue(TournamentID, ProgressRecord.ProgressSlot.Grade))
+                        TournamentID = Globals.Items.GetSlotValue(MonsterID, CharacterStats.StatKind.Attack)
+                        Opponents = Globals.Items.GetSkillIds(TournamentID)
+                        PlayerTeam = Globals.Items.BuildMonster(MonsterID)
+                        TournamentGrade = CInt(Globals.Trophies.GetTournamentValue(TournamentID, ProgressRecord.ProgressSlot.Value1))
                         HelpMessage_AutoSave(Globals.Trophies.GetTournamentName(TournamentID) & "が開催しました")
-                        If Globals.Trophies.GetTournamentValue(TournamentID, ProgressRecord.ProgressSlot.Grade) = 6 Then
+                        If Globals.Trophies.GetTournamentValue(TournamentID, ProgressRecord.ProgressSlot.Value1) = 6 Then
                             Globals.Sounds.Play("マスター戦闘")
                         Else
                             Globals.Sounds.Play("通常戦闘")
                         End If
                         For round = 0 To Opponents.Length - 1
-                            Enemy = Globals.Items.GetOpponentFormation(Opponents(round))
+                            Enemy = Globals.Items.BuildSkill(Opponents(round))
                             BattleDialog = New BattleForm2(WinLeftTop, New Size(1056, 594), PlayerTeam, Enemy)
                             BattleDialog.ShowDialog()
                             IsWon = BattleDialog.IsPlayerWon()
@@ -1934,23 +1947,23 @@ Partial Public Class TowerScreen
                             End If
                         Next
                         Globals.Sounds.StopMusic()
-                        Globals.Items.AddFatigue(MonsterID, Helpers.NextRandom(60, 80) - (7 - TournamentGrade) * 5)
+                        Globals.Items.SetPetMood(MonsterID, Helpers.NextRandom(60, 80) - (7 - TournamentGrade) * 5)
                         For unit = 0 To 5
                             If PlayerTeam.GetUnitId(unit) > 0 Then
-                                Globals.Items.AddUnitResult(MonsterID, PlayerTeam.GetUnitId(unit), PlayerTeam.GetTotal(unit))
+                                Globals.Items.SetPetPair(MonsterID, PlayerTeam.GetUnitId(unit), PlayerTeam.GetTotal(unit))
                             End If
                         Next
                         If loseRound = 0 Then
                             wonTournament = True
                             Globals.Trophies.RunTournament(TournamentID)
-                            Globals.Items.RecordTournament(MonsterID, TournamentID, 0)
-                            HelpMessage_AutoSave(colorTag & Globals.Items.GetName(MonsterID) & "</color>は優勝しました")
+                            Globals.Items.RecordPetEvent(MonsterID, TournamentID, 0)
+                            HelpMessage_AutoSave(colorTag & Globals.Items.GetPlayerName(MonsterID) & "</color>は優勝しました")
                             If Globals.Trophies.IsTournamentDone(TournamentID) Then
                                 Globals.Sounds.Play("ランクアップ")
                                 gainExp = TournamentGrade * 20
-                                Globals.Items.RankUp(MonsterID)
+                                Globals.Items.FinishPet(MonsterID)
                                 rankText = ""
-                                Select Case Globals.Items.GetStatus(MonsterID, CharacterStats2.StatusField.Rank)
+                                Select Case Globals.Items.GetPlayerCategoryValue(MonsterID, CharacterStats2.StatusField.Rank)
                                     Case 2
                                         rankText = "<color=#ffa500>D級</color>になりました"
                                     Case 3
@@ -1963,31 +1976,31 @@ Partial Public Class TowerScreen
                                         rankText = "<color=#ffd700>S級</color>になりました"
                                 End Select
                                 HelpMessage_AutoSave(rankText)
-                                TextDitailShow(Globals.Trophies.ClaimTrophyByRecord(GameSession.TrophyType.RankUp, Globals.Items.GetStatus(MonsterID, CharacterStats2.StatusField.Rank), Globals.Items.GetAge(MonsterID), Globals.Items.GetWinCount(MonsterID)))
-                                TextDitailShow(Globals.Trophies.ClaimTrophyByStep(GameSession.TrophyType.RankTraining, Globals.Items.GetStatus(MonsterID, CharacterStats2.StatusField.Rank), Globals.Items.GetTrainingCount(MonsterID)))
-                                TextDitailShow(Globals.Trophies.ClaimTrophyByStep(GameSession.TrophyType.RankAge, Globals.Items.GetStatus(MonsterID, CharacterStats2.StatusField.Rank), Globals.Items.GetAge(MonsterID)))
-                                TextDitailShow(Globals.Trophies.ClaimTrophyByTeam(GameSession.TrophyType.TeamRank, Globals.Items.GetStatus(MonsterID, CharacterStats2.StatusField.Rank), Globals.Items.GetTeamRanks(MonsterID)))
+                                TextDitailShow(Globals.Trophies.ClaimTrophyByRecord(GameSession.TrophyType.MonsterSpecialRecord, Globals.Items.GetPlayerCategoryValue(MonsterID, CharacterStats2.StatusField.Rank), Globals.Items.GetPetAge(MonsterID), Globals.Items.GetPlayerMetricB(MonsterID)))
+                                TextDitailShow(Globals.Trophies.ClaimTrophyByStep(GameSession.TrophyType.MonsterDefeats, Globals.Items.GetPlayerCategoryValue(MonsterID, CharacterStats2.StatusField.Rank), Globals.Items.GetPlayerMetricD(MonsterID)))
+                                TextDitailShow(Globals.Trophies.ClaimTrophyByStep(GameSession.TrophyType.AgeAtClass, Globals.Items.GetPlayerCategoryValue(MonsterID, CharacterStats2.StatusField.Rank), Globals.Items.GetPetAge(MonsterID)))
+                                TextDitailShow(Globals.Trophies.ClaimTrophyByTeam(GameSession.TrophyType.MonsterStats, Globals.Items.GetPlayerCategoryValue(MonsterID, CharacterStats2.StatusField.Rank), Globals.Items.GetPlayerStatsVector(MonsterID)))
                             Else
                                 gainExp = TournamentGrade * 10
                                 Globals.Sounds.Play("お金")
-                                HelpMessage_AutoSave("賞金" & Globals.Trophies.GetTournamentValue(TournamentID, ProgressRecord.ProgressSlot.Prize) & "を貰いました")
-                                Globals.Trophies.SetMoney(CInt(Globals.Trophies.GetTournamentValue(TournamentID, ProgressRecord.ProgressSlot.Prize)))
+                                HelpMessage_AutoSave("賞金" & Globals.Trophies.GetTournamentValue(TournamentID, ProgressRecord.ProgressSlot.Value5) & "を貰いました")
+                                Globals.Trophies.SetMoney(CInt(Globals.Trophies.GetTournamentValue(TournamentID, ProgressRecord.ProgressSlot.Value5)))
                             End If
                             Globals.Trophies.SetTicket(CType(TournamentGrade, GameSession.TicketColor), 1)
                             HelpMessage_AutoSave(Globals.Trophies.GetTicketName(CType(TournamentGrade, GameSession.TicketColor)) & "を一枚貰いました")
-                            Globals.Trophies.AddFame(CInt(Globals.Trophies.GetTournamentValue(TournamentID, ProgressRecord.ProgressSlot.Grade) ^ 2))
+                            Globals.Trophies.AddFame(CInt(Globals.Trophies.GetTournamentValue(TournamentID, ProgressRecord.ProgressSlot.Value1) ^ 2))
                             InitializeNewSelectFunction()
                             InitializeNewStockDisp()
-                            TextDitailShow(Globals.Trophies.ClaimTrophy(GameSession.TrophyType.BattleRecord, Globals.Items.GetBattleCount(MonsterID)))
-                            TextDitailShow(Globals.Trophies.ClaimTrophy(GameSession.TrophyType.BattleStreak, Globals.Items.GetStreak(MonsterID)))
+                            TextDitailShow(Globals.Trophies.ClaimTrophy(GameSession.TrophyType.MonsterWins, Globals.Items.GetPlayerMetricA(MonsterID)))
+                            TextDitailShow(Globals.Trophies.ClaimTrophy(GameSession.TrophyType.MonsterStreak, Globals.Items.GetPlayerMetricC(MonsterID)))
                             Globals.Trophies.IncrementPoints()
-                            TextDitailShow(Globals.Trophies.GetTrophyReward(GameSession.TrophyType.FirstVictory))
-                            TextDitailShow(Globals.Trophies.GetTrophyReward(GameSession.TrophyType.VictoryCount))
-                            TextDitailShow(Globals.Trophies.ClaimTrophy(GameSession.TrophyType.RankReached, Globals.Items.GetStatus(MonsterID, CharacterStats2.StatusField.Rank)))
+                            TextDitailShow(Globals.Trophies.GetTrophyReward(GameSession.TrophyType.PointsReached))
+                            TextDitailShow(Globals.Trophies.GetTrophyReward(GameSession.TrophyType.AllTournamentsWon))
+                            TextDitailShow(Globals.Trophies.ClaimTrophy(GameSession.TrophyType.ClassTournamentWins, Globals.Items.GetPlayerCategoryValue(MonsterID, CharacterStats2.StatusField.Rank)))
                             Select Case TournamentID
                                 Case 81 To 88
-                                    TextDitailShow(Globals.Trophies.ClaimTrophyByStep(GameSession.TrophyType.GrandTournament, Globals.Items.GetTournamentWins(MonsterID, TournamentID), TournamentID))
-                                    If TournamentID = 84 AndAlso Globals.Items.IsUndefeated(MonsterID) Then
+                                    TextDitailShow(Globals.Trophies.ClaimTrophyByStep(GameSession.TrophyType.ThreeStraightWins, Globals.Items.GetPlayerMetricWithConfig(MonsterID, TournamentID), TournamentID))
+                                    If TournamentID = 84 AndAlso Globals.Items.IsPetReady(MonsterID) Then
                                         If Not Globals.Trophies.IsEndingUnlocked(1) Then
                                             flagWaitTrohyState = True
                                             RaiseEvent ModalRequested(1)
@@ -1997,21 +2010,21 @@ Partial Public Class TowerScreen
                                             Loop While flagWaitTrohyState
                                             Globals.Trophies.UnlockEnding(1)
                                         End If
-                                        TextDitailShow(Globals.Trophies.GetTrophyReward(GameSession.TrophyType.GrandChampion))
-                                        TextDitailShow(Globals.Trophies.ClaimTrophyByStep(GameSession.TrophyType.ChampionTraining, Globals.Items.GetTrainingCount(MonsterID), Globals.Items.GetAge(MonsterID)))
-                                        TextDitailShow(Globals.Trophies.ClaimTrophyByRecord(GameSession.TrophyType.ChampionRecord, Globals.Items.GetAge(MonsterID), Globals.Items.GetWinCount(MonsterID), Globals.Items.GetBattleCount(MonsterID)))
+                                        TextDitailShow(Globals.Trophies.GetTrophyReward(GameSession.TrophyType.FourCrown))
+                                        TextDitailShow(Globals.Trophies.ClaimTrophyByStep(GameSession.TrophyType.UndefeatedYouth, Globals.Items.GetPlayerMetricD(MonsterID), Globals.Items.GetPetAge(MonsterID)))
+                                        TextDitailShow(Globals.Trophies.ClaimTrophyByRecord(GameSession.TrophyType.FlawlessYouth, Globals.Items.GetPetAge(MonsterID), Globals.Items.GetPlayerMetricB(MonsterID), Globals.Items.GetPlayerMetricA(MonsterID)))
                                     End If
                             End Select
                         Else
-                            Globals.Items.RecordTournament(MonsterID, TournamentID, loseRound)
-                            HelpMessage_AutoSave(colorTag & Globals.Items.GetName(MonsterID) & "</color>は" & loseRound & "回戦で敗退しました")
+                            Globals.Items.RecordPetEvent(MonsterID, TournamentID, loseRound)
+                            HelpMessage_AutoSave(colorTag & Globals.Items.GetPlayerName(MonsterID) & "</color>は" & loseRound & "回戦で敗退しました")
                             If Not Globals.Trophies.IsTournamentDone(TournamentID) Then
-                                Globals.Trophies.SetMoney(CInt((Globals.Trophies.GetTournamentValue(TournamentID, ProgressRecord.ProgressSlot.Prize) \ 10) * loseRound))
-                                HelpMessage_AutoSave("参加賞として金" & (Globals.Trophies.GetTournamentValue(TournamentID, ProgressRecord.ProgressSlot.Prize) \ 10) * loseRound & "貰いました")
+                                Globals.Trophies.SetMoney(CInt((Globals.Trophies.GetTournamentValue(TournamentID, ProgressRecord.ProgressSlot.Value5) \ 10) * loseRound))
+                                HelpMessage_AutoSave("参加賞として金" & (Globals.Trophies.GetTournamentValue(TournamentID, ProgressRecord.ProgressSlot.Value5) \ 10) * loseRound & "貰いました")
                             End If
                             gainExp = TournamentGrade * 3 * loseRound
                             injuryRate = PlayerTeam.GetPower() \ 2
-                            If PlayerTeam.ComputeStat(CharacterStats2.StatKind.Armor) = 0 Then
+                            If PlayerTeam.ComputeStat(CharacterStats2.StatKind.Hp) = 0 Then
                                 injuryRate = injuryRate + 20
                             End If
                             If injuryRate >= Helpers.NextRandom(1, 100) Then
@@ -2022,24 +2035,24 @@ Partial Public Class TowerScreen
                                     End If
                                 Next
                                 HelpMessage_AutoSave(PlayerTeam.Label & "は" & injuryWeeks & "週の怪我をしました")
-                                Globals.Items.SetPhase(MonsterID, CharacterStats.Phase2.Injured, 0, injuryWeeks, 0, 0)
+                                Globals.Items.SetSlotAssignment(MonsterID, CharacterStats.Phase2.Stage9, 0, injuryWeeks, 0, 0)
                             End If
                         End If
-                        TextDitailShow(Globals.Trophies.ClaimTrophy(GameSession.TrophyType.Battles, Globals.Items.GetWinCount(MonsterID)))
-                        If Globals.Items.GetPhase(MonsterID) <> CharacterStats.Phase2.Injured Then
-                            Globals.Items.ClearAssignment(MonsterID)
+                        TextDitailShow(Globals.Trophies.ClaimTrophy(GameSession.TrophyType.MonsterBattles, Globals.Items.GetPlayerMetricB(MonsterID)))
+                        If Globals.Items.GetSlotStatus(MonsterID) <> CharacterStats.Phase2.Stage9 Then
+                            Globals.Items.ResetSlotStatus(MonsterID)
                         End If
                         stayIndex = Globals.Trophies.FindFacilityForUse(MonsterID)
                         Globals.Trophies.SetFacilityUses(stayIndex, MonsterID, True)
                         dispStopping(stayIndex)
                         InitializeNewDisp()
                     Else
-                        HelpMessage_AutoSave(Globals.Items.ProcessWeek(slot, resultText, gainExp))
-                        If Globals.Items.GetPhaseValue(MonsterID, CharacterStats.StatKind.Remaining) = 0 Then
-                            Select Case Globals.Items.GetPhase(MonsterID)
-                                Case CharacterStats.Phase2.Working
+                        HelpMessage_AutoSave(Globals.Items.ProcessJob(slot, resultText, gainExp))
+                        If Globals.Items.GetSlotValue(MonsterID, CharacterStats.StatKind.Defense) = 0 Then
+                            Select Case Globals.Items.GetSlotStatus(MonsterID)
+                                Case CharacterStats.Phase2.Stage1
                                     InitializeNewSelectFunction()
-                                Case CharacterStats.Phase2.Exploring
+                                Case CharacterStats.Phase2.Stage2
                                     If resultText <> "" Then
                                         searchParts = resultText.Split(":"c)
                                         searchMsg = searchParts(0) & vbCrLf & "捜索隊を編成しますか?"
@@ -2062,8 +2075,8 @@ Partial Public Class TowerScreen
                                             End If
                                         Next
                                         If ConfirmDialog.ShowMessage(Disp, searchMsg, searchRows, "捜索隊", searchCount, "ID") Then
-                                            Globals.Items.SetPhase(MonsterID, CharacterStats.Phase2.Missing, 0, CInt(searchParts(2)), 0, 0)
-                                            Globals.Items.SetSearchParty(MonsterID, searchCount)
+                                            Globals.Items.SetSlotAssignment(MonsterID, CharacterStats.Phase2.Stage8, 0, CInt(searchParts(2)), 0, 0)
+                                            Globals.Items.AddRow(MonsterID, searchCount)
                                             If searchCount > 0 Then
                                                 Globals.Sounds.Play("お金")
                                                 Globals.Trophies.AdjustMoney(searchCount * unitCost)
@@ -2077,33 +2090,33 @@ Partial Public Class TowerScreen
                                         InitializeNewStockDisp()
                                         InitializeNewSelectFunction()
                                     End If
-                                Case CharacterStats.Phase2.Studying
+                                Case CharacterStats.Phase2.Stage6
                                     If resultText <> "" Then
                                         forgetDialog = New SkillForgetDialog(DialogPoint, SizeOfParentForm, MonsterID, resultText, "忘れる")
                                         forgetDialog.ShowDialog()
-                                        Globals.Items.ReplaceSkill(MonsterID, forgetDialog.GetSelectedSkillId(), CInt(resultText), Globals.Items.GetSkillStat(CInt(resultText), EnergyRecord.EnergySlot.Category))
+                                        Globals.Items.ConfigurePet(MonsterID, forgetDialog.GetSelectedSkillId(), CInt(resultText), Globals.Items.GetSkillValue(CInt(resultText), EnergyRecord.EnergySlot.Value7))
                                         forgetDialog.Dispose()
                                     End If
-                                    TextDitailShow(Globals.Trophies.ClaimTrophyByStep(GameSession.TrophyType.SkillMaster, Globals.Items.GetSkillTotal(MonsterID), Globals.Items.GetSkillMax(MonsterID)))
+                                    TextDitailShow(Globals.Trophies.ClaimTrophyByStep(GameSession.TrophyType.TechniqueVariety, Globals.Items.GetPlayerCikValue(MonsterID), Globals.Items.GetPlayerCilValue(MonsterID)))
                                     facilityIndex = Globals.Trophies.TakeFacilityUse(MonsterID, True)
-                                Case CharacterStats.Phase2.Practicing
-                                    TextDitailShow(Globals.Trophies.ClaimTrophyByStep(GameSession.TrophyType.SkillMaster, Globals.Items.GetSkillTotal(MonsterID), Globals.Items.GetSkillMax(MonsterID)))
+                                Case CharacterStats.Phase2.Stage7
+                                    TextDitailShow(Globals.Trophies.ClaimTrophyByStep(GameSession.TrophyType.TechniqueVariety, Globals.Items.GetPlayerCikValue(MonsterID), Globals.Items.GetPlayerCilValue(MonsterID)))
                                     facilityIndex = Globals.Trophies.TakeFacilityUse(MonsterID, True)
-                                Case CharacterStats.Phase2.Training
+                                Case CharacterStats.Phase2.Stage4
                                     facilityIndex = Globals.Trophies.TakeFacilityUse(MonsterID, True)
-                                Case CharacterStats.Phase2.Idle
+                                Case CharacterStats.Phase2.Stage0
                                     InitializeNewSelectFunction()
                                     InitializeNewStockDisp()
-                                Case CharacterStats.Phase2.Resting
+                                Case CharacterStats.Phase2.Stage5
                                     facilityIndex = Globals.Trophies.TakeFacilityUse(MonsterID, True)
                             End Select
                             If facilityIndex > 0 Then
                                 dispStopping(facilityIndex)
                             End If
-                            If Globals.Items.GetPhase(MonsterID) <> CharacterStats.Phase2.Missing Then
-                                Globals.Items.SetPhase(MonsterID, CharacterStats.Phase2.Idle, 0, 0, 0, 0)
-                            ElseIf Globals.Items.GetPhase(MonsterID) = CharacterStats.Phase2.Missing AndAlso Globals.Items.GetPhaseValue(MonsterID, CharacterStats.StatKind.Remaining) = 0 Then
-                                Globals.Items.SetPhase(MonsterID, CharacterStats.Phase2.Idle, 0, 0, 0, 0)
+                            If Globals.Items.GetSlotStatus(MonsterID) <> CharacterStats.Phase2.Stage8 Then
+                                Globals.Items.SetSlotAssignment(MonsterID, CharacterStats.Phase2.Stage0, 0, 0, 0, 0)
+                            ElseIf Globals.Items.GetSlotStatus(MonsterID) = CharacterStats.Phase2.Stage8 AndAlso Globals.Items.GetSlotValue(MonsterID, CharacterStats.StatKind.Defense) = 0 Then
+                                Globals.Items.SetSlotAssignment(MonsterID, CharacterStats.Phase2.Stage0, 0, 0, 0, 0)
                             End If
                             If facilityIndex > 0 Then
                                 stayIndex = Globals.Trophies.FindFacilityForUse(MonsterID)
@@ -2118,41 +2131,41 @@ Partial Public Class TowerScreen
                             InitializeNewDisp()
                         End If
                     End If
-                    If Globals.Items.AddExperience(MonsterID, gainExp) Then
+                    If Globals.Items.UpdatePetProgress(MonsterID, gainExp) Then
                         Globals.Sounds.Play("レベルアップ")
-                        HelpMessage_AutoSave(Globals.Items.GetLevelUpText(MonsterID))
+                        HelpMessage_AutoSave(Globals.Items.GetPetText(MonsterID))
                         resultText = ""
                         IsReplace = False
-                        resultText = Globals.Items.LearnNewSkill(MonsterID, IsReplace)
+                        resultText = Globals.Items.TakeActionMessage(MonsterID, IsReplace)
                         If resultText <> "" Then
-                            HelpMessage_AutoSave("<color=#ffa500>" & Globals.Items.GetSkillDisplayName(CInt(resultText)) & "</color>を覚えた!")
+                            HelpMessage_AutoSave("<color=#ffa500>" & Globals.Items.GetSkillNote(CInt(resultText)) & "</color>を覚えた!")
                             If IsReplace Then
                                 forgetDialog = New SkillForgetDialog(DialogPoint, SizeOfParentForm, MonsterID, resultText, "忘れる")
                                 forgetDialog.ShowDialog()
-                                Globals.Items.ReplaceSkill(MonsterID, forgetDialog.GetSelectedSkillId(), CInt(resultText), Globals.Items.GetSkillStat(CInt(resultText), EnergyRecord.EnergySlot.Category))
+                                Globals.Items.ConfigurePet(MonsterID, forgetDialog.GetSelectedSkillId(), CInt(resultText), Globals.Items.GetSkillValue(CInt(resultText), EnergyRecord.EnergySlot.Value7))
                                 forgetDialog.Dispose()
                             End If
-                            TextDitailShow(Globals.Trophies.ClaimTrophyByStep(GameSession.TrophyType.SkillMaster, Globals.Items.GetSkillTotal(MonsterID), Globals.Items.GetSkillMax(MonsterID)))
-                            TextDitailShow(Globals.Trophies.ClaimTrophy(GameSession.TrophyType.SkillCount, Globals.Items.GetLearnedSkillCount()))
+                            TextDitailShow(Globals.Trophies.ClaimTrophyByStep(GameSession.TrophyType.TechniqueVariety, Globals.Items.GetPlayerCikValue(MonsterID), Globals.Items.GetPlayerCilValue(MonsterID)))
+                            TextDitailShow(Globals.Trophies.ClaimTrophy(GameSession.TrophyType.TechniquesAcquired, Globals.Items.CountUnlockedSkills()))
                         End If
-                        TextDitailShow(Globals.Trophies.ClaimTrophyByTeam(GameSession.TrophyType.TeamRank, Globals.Items.GetStatus(MonsterID, CharacterStats2.StatusField.Rank), Globals.Items.GetTeamRanks(MonsterID)))
+                        TextDitailShow(Globals.Trophies.ClaimTrophyByTeam(GameSession.TrophyType.MonsterStats, Globals.Items.GetPlayerCategoryValue(MonsterID, CharacterStats2.StatusField.Rank), Globals.Items.GetPlayerStatsVector(MonsterID)))
                     End If
-                    Globals.Items.AgeOneWeek(MonsterID)
-                    If Globals.Items.GetStatus(MonsterID, CharacterStats2.StatusField.Lifespan) = 0 Then
-                        If Globals.Items.GetPhase(MonsterID) = CharacterStats.Phase2.Missing Then
-                            Globals.Items.EndSearch(MonsterID)
-                            If Globals.Items.WasFoundBySearch(MonsterID) Then
-                                HelpMessage_AutoSave("捜索隊が" & colorTag & Globals.Items.GetName(MonsterID) & "</color>のコアを発見")
+                    Globals.Items.ApplyDailyCare(MonsterID)
+                    If Globals.Items.GetPlayerCategoryValue(MonsterID, CharacterStats2.StatusField.TotalExp) = 0 Then
+                        If Globals.Items.GetSlotStatus(MonsterID) = CharacterStats.Phase2.Stage8 Then
+                            Globals.Items.RemoveRow(MonsterID)
+                            If Globals.Items.HasActiveRow(MonsterID) Then
+                                HelpMessage_AutoSave("捜索隊が" & colorTag & Globals.Items.GetPlayerName(MonsterID) & "</color>のコアを発見")
                             Else
-                                HelpMessage_AutoSave("商隊が" & colorTag & Globals.Items.GetName(MonsterID) & "</color>のコアを発見")
+                                HelpMessage_AutoSave("商隊が" & colorTag & Globals.Items.GetPlayerName(MonsterID) & "</color>のコアを発見")
                             End If
-                        ElseIf Globals.Items.GetPhase(MonsterID) = CharacterStats.Phase2.Exploring Then
-                            HelpMessage_AutoSave("旅人が" & colorTag & Globals.Items.GetName(MonsterID) & "</color>のコアを発見")
+                        ElseIf Globals.Items.GetSlotStatus(MonsterID) = CharacterStats.Phase2.Stage2 Then
+                            HelpMessage_AutoSave("旅人が" & colorTag & Globals.Items.GetPlayerName(MonsterID) & "</color>のコアを発見")
                         Else
-                            HelpMessage_AutoSave(colorTag & Globals.Items.GetName(MonsterID) & "</color>は寿命を迎え、コアに戻りました")
+                            HelpMessage_AutoSave(colorTag & Globals.Items.GetPlayerName(MonsterID) & "</color>は寿命を迎え、コアに戻りました")
                         End If
-                        TextDitailShow(Globals.Trophies.ClaimTrophyByStep(GameSession.TrophyType.Lifespan, Globals.Items.GetStatus(MonsterID, CharacterStats2.StatusField.Rank), Globals.Items.GetBattleCount(MonsterID)))
-                        HelpMessage_AutoSave(Globals.Items.ReturnToCore(MonsterID, trophyMsg))
+                        TextDitailShow(Globals.Trophies.ClaimTrophyByStep(GameSession.TrophyType.ReturnToCore, Globals.Items.GetPlayerCategoryValue(MonsterID, CharacterStats2.StatusField.Rank), Globals.Items.GetPlayerMetricA(MonsterID)))
+                        HelpMessage_AutoSave(Globals.Items.ProcessHarvest(MonsterID, trophyMsg))
                         TextDitailShow(trophyMsg)
                         stayIndex = Globals.Trophies.ReleaseFacility(MonsterID)
                         If stayIndex > 0 Then
@@ -2168,27 +2181,27 @@ Partial Public Class TowerScreen
             If battled Then
                 Globals.Sounds.Play(Globals.Trophies.ComputeSeason())
             End If
-            If Globals.Trophies.TurnIndex <= Globals.Localizer.GetTurnLimit() Then
-                If Globals.Trophies.Money >= Globals.Items.GetUpkeep() + Globals.Trophies.GetCraftCost() Then
+            If Globals.Trophies.TurnIndex <= Globals.Localizer.ReadValue() Then
+                If Globals.Trophies.Money >= Globals.Items.CalcTotalCost() + Globals.Trophies.GetCraftCost() Then
                     If wonTournament Then
                         HelpMessage_AutoSave("通算優勝回数は" & Globals.Trophies.GetPoints() & "回です")
                     End If
-                    Globals.Trophies.AdjustMoney(Globals.Items.GetUpkeep() + Globals.Trophies.GetCraftCost())
+                    Globals.Trophies.AdjustMoney(Globals.Items.CalcTotalCost() + Globals.Trophies.GetCraftCost())
                     Globals.Trophies.ResetTurnAndSeed()
                     InitializeNewSelectFunction()
                     Disp.Refresh()
                     For n = 0 To 3
-                        birthdayID = Globals.Items.GetMonsterId(n)
-                        If birthdayID > 0 AndAlso Globals.Items.HadBirthday(birthdayID) Then
-                            HelpMessage_AutoSave(colorTag & Globals.Items.GetName(birthdayID) & "</color>は" & Globals.Items.GetAge(birthdayID) & "才になりました")
-                            TextDitailShow(Globals.Trophies.ClaimTrophy(GameSession.TrophyType.AgeReached, Globals.Items.GetAge(birthdayID)))
+                        birthdayID = Globals.Items.GetPlayerIdByKey(n)
+                        If birthdayID > 0 AndAlso Globals.Items.IsPetAnniversary(birthdayID) Then
+                            HelpMessage_AutoSave(colorTag & Globals.Items.GetPlayerName(birthdayID) & "</color>は" & Globals.Items.GetPetAge(birthdayID) & "才になりました")
+                            TextDitailShow(Globals.Trophies.ClaimTrophy(GameSession.TrophyType.MonsterAge, Globals.Items.GetPetAge(birthdayID)))
                         End If
                     Next
                     If Globals.Trophies.Week = 1 Then
                         For n = 0 To 3
-                            memberID = Globals.Items.GetMonsterId(n)
-                            If memberID > 0 AndAlso Globals.Items.GetPhase(memberID) <> CharacterStats.Phase2.Resting Then
-                                HelpMessage_AutoSave(Globals.Items.GetMonthlyText(memberID))
+                            memberID = Globals.Items.GetPlayerIdByKey(n)
+                            If memberID > 0 AndAlso Globals.Items.GetSlotStatus(memberID) <> CharacterStats.Phase2.Stage5 Then
+                                HelpMessage_AutoSave(Globals.Items.GetGrowthComment(memberID))
                             End If
                         Next
                     End If

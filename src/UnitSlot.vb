@@ -3,7 +3,8 @@ Option Explicit On
 
 
 ''' <summary>
-''' Pairs a unit kind with a slot index; both are fixed at construction and read-only afterwards.
+''' Pairs a unit kind with a slot index. The kind is fixed at construction; the slot, read-only from
+''' outside, is the turns left and only CountDown lowers it.
 ''' </summary>
 Public Class UnitSlot
     '味方情報取得用クラス
@@ -23,4 +24,10 @@ Public Class UnitSlot
             Return _id
         End Get
     End Property
+    ''' <summary>
+    ''' Takes one turn off Slot and stops at 0, the value at which TickConditions drops the entry.
+    ''' </summary>
+    Public Sub CountDown()
+        If _id > 0 Then _id -= 1
+    End Sub
 End Class

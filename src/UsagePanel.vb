@@ -18,8 +18,8 @@ Partial Public Class UsagePanel
         With Me.cList
             .[ReadOnly] = False
             .VisibleRows = 21
-            .SetScrollImage(Globals.Images.oo("スクロール"))
-            .LoadData(Globals.Table.vd("研究"), Globals.Monsters.azl())
+            .SetScrollImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.GetHeadersNamed("研究"), Globals.Monsters.GetTrainingRows())
             .Enabled = True
             .Visible = True
         End With
@@ -28,10 +28,10 @@ Partial Public Class UsagePanel
         '使用量ラベルの生成
         Me.DrawCaption("使用個数", 580, 50, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         For i As Integer = 0 To 9
-            aList(i) = New GraphicalButton(New Point(580, 80 + i * 30), New Size(80, 25), GraphicalButton.ButtonMode.通常ボタン, i)
+            aList(i) = New GraphicalButton(New Point(580, 80 + i * 30), New Size(80, 25), GraphicalButton.ButtonMode.Toggle, i)
             With aList(i)
                 .FontSize = 14
-                .SetCaption(Me.DisplayPicture.Image, Globals.Images.oo("check"), CStr(i + 1) & "個", False, True)
+                .SetCaption(Me.DisplayPicture.Image, Globals.Images.GetImage("check"), CStr(i + 1) & "個", False, True)
                 .Visible = True
                 ' Counts stay disabled until EnableCounts opens them.
                 .Enabled = False
@@ -96,8 +96,8 @@ Partial Public Class UsagePanel
     End Sub
 
     Private Sub OnConfirmed() Handles MyBase.Confirmed
-        Globals.Monsters.azi(id, GetSelectedCount())
-        Globals.Monsters.azc(id, GetSelectedCount())
+        Globals.Monsters.AddCompanionExp(id, GetSelectedCount())
+        Globals.Monsters.SetResearchProgress(id, GetSelectedCount())
     End Sub
 
 End Class

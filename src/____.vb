@@ -115,25 +115,25 @@ Public Class TrophyScreen : Inherits MessageDialog
         '情報一覧の要素の生成
         Select Case msg
             Case "トロフィ"
-                cData = Globals.Trophies.bkd()
+                cData = Globals.Trophies.GetTrophyRows()
             Case "アビリティ"
-                cData = Globals.Trophies.bkl()
+                cData = Globals.Trophies.GetActivePerkRows()
             Case "マテリアル"
-                cData = Globals.Monsters.azk()
+                cData = Globals.Monsters.GetRecruitedRows()
             Case "装備"
-                cData = Globals.Monsters.axz()
+                cData = Globals.Monsters.GetEquipmentRows()
             Case "コア"
-                cData = Globals.Monsters.bah()
+                cData = Globals.Monsters.GetFacilityDetailRows()
             Case "モンスター"
-                cData = Globals.Items.bwk()
+                cData = Globals.Items.BuildActiveReport()
             Case "技"
-                cData = Globals.Items.bsp()
+                cData = Globals.Items.BuildSummaryRows()
             Case "大会"
-                cData = Globals.Trophies.bjk()
+                cData = Globals.Trophies.GetTournamentList()
             Case "殿堂入りモンスター"
-                cData = Globals.Trophies.bkp()
+                cData = Globals.Trophies.GetMonsterRows()
             Case "探索"
-                cData = Globals.Monsters.axn()
+                cData = Globals.Monsters.GetAvailableResearchList()
             Case Else
                 cData = New ArrayList
         End Select
@@ -142,7 +142,7 @@ Public Class TrophyScreen : Inherits MessageDialog
 
             With cList
                 If Not .Visible Then .Visible = True
-                .LoadData(Globals.Table.vd(msg & "一覧"), cData)
+                .LoadData(Globals.Table.GetHeadersNamed(msg & "一覧"), cData)
                 .Enabled = True
             End With
         Else
@@ -183,10 +183,10 @@ Public Class TrophyScreen : Inherits MessageDialog
         Dim MData() As String, msg As String, msgID As Integer
         Select Case cRichName
             Case "殿堂入りモンスター"
-                MData = Globals.Trophies.bko(cList.GetCellText(sid, "ID"))
+                MData = Globals.Trophies.GetMonsterDetails(cList.GetCellText(sid, "ID"))
 
                 CopyBackground(600, 30, 200, 470)
-                DrawOverlay(Globals.Images.oo(MData(0)), 600, 160 - Globals.Images.oq(MData(0)).Height, 0, 0, Globals.Images.oq(MData(0)).Width, Globals.Images.oq(MData(0)).Height, True)
+                DrawOverlay(Globals.Images.GetImage(MData(0)), 600, 160 - Globals.Images.GetImageSize(MData(0)).Height, 0, 0, Globals.Images.GetImageSize(MData(0)).Width, Globals.Images.GetImageSize(MData(0)).Height, True)
                 For i As Integer = 1 To 6
                     DrawCaption(MData(i), 600, 160 + (i - 1) * 20, 200, 20, Color.White, StringAlignment.Near, StringAlignment.Center, True)
                 Next
@@ -205,7 +205,7 @@ Public Class TrophyScreen : Inherits MessageDialog
                 msgID = cList.GetCellText(sid, "ID")
 
                 CopyBackground(600, 50, 200, 200)
-                DrawCaption(Globals.Trophies.bka(msgID), 600, 50, 200, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+                DrawCaption(Globals.Trophies.GetTrophyDescription(msgID), 600, 50, 200, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
 
                 DisplayPicture.Refresh()
 
@@ -213,18 +213,18 @@ Public Class TrophyScreen : Inherits MessageDialog
                 msgID = cList.GetCellText(sid, "ID")
 
                 DrawCaption("技の効果", 610, 50, 200, 400, Color.White, StringAlignment.Near, StringAlignment.Near, True)
-                DrawCaption(Globals.Items.brn(msgID), 610, 70, 200, 400, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+                DrawCaption(Globals.Items.GetSkillDescription(msgID), 610, 70, 200, 400, Color.White, StringAlignment.Near, StringAlignment.Near, True)
 
                 DisplayPicture.Refresh()
 
             Case "コア"
                 msgID = cList.GetCellText(sid, "ID")
 
-                If Globals.Items.bul(msgID) Then
+                If Globals.Items.IsPetRegistered(msgID) Then
                     DrawCaption("使用中", 600, 50, 200, 400, Color.White, StringAlignment.Near, StringAlignment.Near, True)
-                ElseIf Globals.Monsters.azx(msgID) Then
-                    DrawCaption(Globals.Monsters.azy(msgID, 0), 600, 50, 200, 140, Color.White, StringAlignment.Near, StringAlignment.Near, True)
-                    DrawCaption(Globals.Monsters.azy(msgID, 1), 600, 190, 200, 140, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+                ElseIf Globals.Monsters.IsFacilityEnabled(msgID) Then
+                    DrawCaption(Globals.Monsters.GetFacilityDescription(msgID, 0), 600, 50, 200, 140, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+                    DrawCaption(Globals.Monsters.GetFacilityDescription(msgID, 1), 600, 190, 200, 140, Color.White, StringAlignment.Near, StringAlignment.Near, True)
                 Else
                     DrawCaption("未鑑定", 600, 50, 200, 400, Color.White, StringAlignment.Near, StringAlignment.Near, True)
                 End If
@@ -233,17 +233,17 @@ Public Class TrophyScreen : Inherits MessageDialog
 
             Case "モンスター"
                 CopyBackground(600, 30, 200, 570)
-                msg = Globals.Items.bwe(cList.GetCellText(sid, "ID"))
-                DrawOverlay(Globals.Images.oo(msg), 600, 160 - Globals.Images.oq(msg).Height, 0, 0, Globals.Images.oq(msg).Width, Globals.Images.oq(msg).Height, True)
+                msg = Globals.Items.GetCreatureName(cList.GetCellText(sid, "ID"))
+                DrawOverlay(Globals.Images.GetImage(msg), 600, 160 - Globals.Images.GetImageSize(msg).Height, 0, 0, Globals.Images.GetImageSize(msg).Width, Globals.Images.GetImageSize(msg).Height, True)
 
-                DrawCaption(Globals.Items.bwi(cList.GetCellText(sid, "ID")), 600, 160, 200, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
-                DrawCaption(Globals.Items.bwg(cList.GetCellText(sid, "ID")), 600, 360, 200, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+                DrawCaption(Globals.Items.DescribeCompatibility(cList.GetCellText(sid, "ID")), 600, 160, 200, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+                DrawCaption(Globals.Items.BuildLearnableMoves(cList.GetCellText(sid, "ID")), 600, 360, 200, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
 
                 DisplayPicture.Refresh()
 
             Case "装備"
                 msgID = cList.GetCellText(sid, "ID")
-                DrawCaption(Globals.Monsters.axx(msgID), 720, 50, 80, 300, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+                DrawCaption(Globals.Monsters.GetEquipmentEffectText(msgID), 720, 50, 80, 300, Color.White, StringAlignment.Near, StringAlignment.Near, True)
 
                 DisplayPicture.Refresh()
         End Select
@@ -253,14 +253,14 @@ Public Class TrophyScreen : Inherits MessageDialog
 
         Select Case cRichName
             Case "殿堂入りモンスター"
-                ds = Globals.Trophies.bkn(cList.GetCellText(sid, "ID"))
+                ds = Globals.Trophies.GetTrainingResults(cList.GetCellText(sid, "ID"))
 
                 If ds.Count > 0 Then
                     view = New BattleHistoryDialog(Location, Size, ds)
                     view.ShowDialog()
                     view.Dispose()
                 Else
-                    ConfirmDialog.bhk(DisplayPicture, "", False)
+                    ConfirmDialog.ShowMessage(DisplayPicture, "", False)
                 End If
         End Select
     End Sub
@@ -274,8 +274,8 @@ Public Class TrophyScreen : Inherits MessageDialog
         With cList
             .[ReadOnly] = False
             .VisibleRows = 21
-            .SetScrollImage(Globals.Images.oo("スクロール"))
-            .LoadData(Globals.Table.vd("トロフィ一覧"), Globals.Trophies.bkd())
+            .SetScrollImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.GetHeadersNamed("トロフィ一覧"), Globals.Trophies.GetTrophyRows())
             .Enabled = True
             .Visible = True
         End With
@@ -286,9 +286,9 @@ Public Class TrophyScreen : Inherits MessageDialog
         Dim eX As Integer() = {0, 1, 1, 0, 0, 1, 2, 0, 2, 2}
         Dim eY As Integer() = {0, 0, 1, 2, 1, 2, 0, 3, 1, 2}
         For cI As Integer = 0 To 9
-            cSButton(cI) = New GraphicalButton(New Point(50 + cI * 60, 500), New Size(50, 50), GraphicalButton.ButtonMode.SBUTTON, cI)
+            cSButton(cI) = New GraphicalButton(New Point(50 + cI * 60, 500), New Size(50, 50), GraphicalButton.ButtonMode.PixelMask, cI)
             With cSButton(cI)
-                .SetImages(DisplayPicture.Image, Globals.Images.oo("情報base"), Globals.Images.oo("情報over"), 50, 50, eX(cI), eY(cI), eID(cI))
+                .SetImages(DisplayPicture.Image, Globals.Images.GetImage("情報base"), Globals.Images.GetImage("情報over"), 50, 50, eX(cI), eY(cI), eID(cI))
 
                 .Visible = True
                 .Enabled = True
@@ -312,20 +312,26 @@ Partial Public Class BattleHistoryDialog : Inherits MessageDialog
         With cList
             .[ReadOnly] = False
             .VisibleRows = 21
-            .SetScrollImage(Globals.Images.oo("スクロール"))
-            .LoadData(Globals.Table.vd("戦闘履歴"), list)
+            .SetScrollImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.GetHeadersNamed("戦闘履歴"), list)
             .Enabled = True
             .Visible = True
         End With
         DisplayPicture.Controls.Add(cList)
         AddHandler cList.SelectRow, AddressOf cRichInfo_ShowDetail
     End Sub
+    ''' <summary>
+    ''' The history rows (date, tournament, rank, result) carry no ID and the list has no check
+    ''' column, so a click has no further detail to open: each row already shows the whole record.
+    ''' </summary>
+    Private Sub cRichInfo_ShowDetail(ByVal sid As Integer, ByVal fid As Integer)
+    End Sub
 End Class
 Partial Public Class TournamentSchedule : Inherits MessageDialog
     Private WithEvents cList As GridControl
     Private cButton() As GraphicalButton = New GraphicalButton(7) {}
     Private Sub eMonsterOnly() Handles Me.Confirmed
-        Globals.Items.bvr(mID, CharacterStats.Phase2.Stage1, pID, 1 + predID, 0, 0)
+        Globals.Items.SetSlotAssignment(mID, CharacterStats.Phase2.Stage1, pID, 1 + predID, 0, 0)
     End Sub
     Private mID As Integer, pID As Integer, predID As Integer
     Public Sub New(ByVal location As Point, ByVal size As Size, ByVal monsterID As Integer, Optional ByVal closeStr As String = "閉じる")
@@ -338,8 +344,8 @@ Partial Public Class TournamentSchedule : Inherits MessageDialog
         With cList
             .[ReadOnly] = False
             .VisibleRows = 21
-            .SetScrollImage(Globals.Images.oo("スクロール"))
-            .LoadData(Globals.Table.vd("アルバイト"), Globals.Trophies.bjf(monsterID))
+            .SetScrollImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.GetHeadersNamed("アルバイト"), Globals.Trophies.GetTournamentEntries(monsterID))
             .Enabled = True
             .Visible = True
         End With
@@ -347,10 +353,10 @@ Partial Public Class TournamentSchedule : Inherits MessageDialog
 
         predID = 0
         For i As Integer = 0 To 7
-            cButton(i) = New GraphicalButton(New Point(320, 50 + i * 30), New Size(120, 25), GraphicalButton.ButtonMode.RADIO_DIGITAL, i)
+            cButton(i) = New GraphicalButton(New Point(320, 50 + i * 30), New Size(120, 25), GraphicalButton.ButtonMode.Toggle, i)
             With cButton(i)
                 .FontSize = 14
-                .SetCaption(DisplayPicture.Image, Globals.Images.oo("check"), (i + 1).ToString & "週間", False, True)
+                .SetCaption(DisplayPicture.Image, Globals.Images.GetImage("check"), (i + 1).ToString & "週間", False, True)
 
                 .Visible = True
                 .Enabled = True
@@ -364,8 +370,19 @@ Partial Public Class TournamentSchedule : Inherits MessageDialog
             DisplayPicture.Controls.Add(cButton(i))
         Next
         DrawCaption("大会スケジュール", 450, 50, 350, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
-        DrawCaption(Globals.Trophies.bjm(mID, False), 450, 80, 350, 400, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+        DrawCaption(Globals.Trophies.BuildTournamentSchedule(mID, False), 450, 80, 350, 400, Color.White, StringAlignment.Near, StringAlignment.Near, True)
         AddHandler cList.SelectRow, AddressOf cList_SelectRow
+    End Sub
+    ''' <summary>
+    ''' A checked row picks the part-time job sent by eMonsterOnly; unchecking turns OK off.
+    ''' </summary>
+    Private Sub cList_SelectRow(ByVal row As Integer, ByVal column As Integer)
+        If cList.IsRowChecked(row) Then
+            pID = CInt(cList.GetCellText(row, "ID"))
+            OkButtonEnabled = True
+        Else
+            OkButtonEnabled = False
+        End If
     End Sub
     Private Sub cRichChoice(ByVal sender As Object, ByVal e As EventArgs)
         Dim msg As String = CType(sender, PictureBox).Tag

@@ -28,8 +28,8 @@ Public Class MaterialSelectForm
             .[ReadOnly] = False
             ' 21 rows are visible at a time; longer lists scroll with the scroll image.
             .VisibleRows = 21
-            .SetScrollImage(Globals.Images.oo("スクロール"))
-            .LoadData(Globals.Table.vd(tableName), rows)
+            .SetScrollImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.GetHeadersNamed(tableName), rows)
             .Enabled = True
             .Visible = True
         End With
@@ -49,7 +49,7 @@ Public Class MaterialSelectForm
                 ' is at least its completion cost; otherwise OK stays off even though selectedId
                 ' has changed.
                 Case "加工装置"
-                    If Globals.Monsters.GetGaugeValue(CType(Globals.Monsters.GetCompanionValue(Me.selectedId, ItemState.StatKind.Attribute), GameDataStore.Element)) >= Globals.Monsters.GetCompanionCompletionCost(Me.selectedId) Then
+                    If Globals.Monsters.GetGaugeValue(CType(Globals.Monsters.GetCompanionValue(Me.selectedId, ItemState.StatKind.Cost), GameDataStore.Element)) >= Globals.Monsters.GetCompanionCompletionCost(Me.selectedId) Then
                         Me.OkButtonEnabled = True
                     Else
                         Me.OkButtonEnabled = False
@@ -82,8 +82,8 @@ Partial Public Class MonsterSelectForm
         With Me.cList
             .[ReadOnly] = False
             .VisibleRows = 21
-            .SetScrollImage(Globals.Images.oo("スクロール"))
-            .LoadData(Globals.Table.vd("モンスター作成"), rows)
+            .SetScrollImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.GetHeadersNamed("モンスター作成"), rows)
             .Enabled = True
             .Visible = True
         End With
@@ -103,12 +103,20 @@ Partial Public Class MonsterSelectForm
         Me.CopyBackground(600, 30, 200, 570)
 
         '説明描画
-        zname = Globals.Items.bwe(CType(Me.cList.GetCellText(rowIndex, "ID"), Integer))
+        zname = Globals.Items.GetCreatureName(CType(Me.cList.GetCellText(rowIndex, "ID"), Integer))
         ' The image is bottom-aligned to y = 160: a 100-px-tall image spans y 60 to 160, and the
         ' text starts right below it.
-        Me.DrawOverlay(Globals.Images.oo(zname), 600, 160 - Globals.Images.oq(zname).Height, 0, 0, Globals.Images.oq(zname).Width, Globals.Images.oq(zname).Height, True)
-        Me.DrawCaption(Globals.Items.bwi(CType(Me.cList.GetCellText(rowIndex, "ID"), Integer)), 600, 160, 200, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
-        Me.DrawCaption(Globals.Items.bwg(CType(Me.cList.GetCellText(rowIndex, "ID"), Integer)), 600, 360, 200, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+        Me.DrawOverlay(Globals.Images.GetImage(zname), 600, 160 - Globals.Images.GetImageSize(zname).Height, 0, 0, Globals.Images.GetImageSize(zname).Width, Globals.Images.GetImageSize(zname).Height, True)
+        Me.DrawCaption(Globals.Items.DescribeCompatibility(CType(Me.cList.GetCellText(rowIndex, "ID"), Integer)), 600, 160, 200, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+        Me.DrawCaption(Globals.Items.BuildLearnableMoves(CType(Me.cList.GetCellText(rowIndex, "ID"), Integer)), 600, 360, 200, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+        Me.DisplayPicture.Refresh()
+    End Sub
+
+    ''' <summary>
+    ''' Erases the description area that List_MouseRowChanged draws.
+    ''' </summary>
+    Private Sub List_MouseLeft()
+        Me.CopyBackground(600, 30, 200, 570)
         Me.DisplayPicture.Refresh()
     End Sub
 

@@ -38,6 +38,22 @@ Public Class Point3
             Return _z
         End Get
     End Property
+    ''' <summary>
+    ''' First is X (the type number the record is keyed by), Second is Y (the bg data number) and
+    ''' Third is Z (the parameter). Any other number returns 0.
+    ''' </summary>
+    Public Function GetStatus(ByVal axis As Axis) As Integer
+        Dim result As Integer = 0
+        Select Case axis
+            Case Axis.First
+                result = _x
+            Case Axis.Second
+                result = _y
+            Case Axis.Third
+                result = _z
+        End Select
+        Return result
+    End Function
 End Class
 
 Public Class Layout

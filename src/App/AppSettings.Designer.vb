@@ -18,7 +18,7 @@ Namespace Global.App
 
         <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced), Global.System.Diagnostics.DebuggerNonUserCodeAttribute()> _
         Private Shared Sub AutoSaveSettings(ByVal sender As Global.System.Object, ByVal e As Global.System.EventArgs)
-            If AppAccess.Application.SaveMySettingsOnExit Then
+            If My.Application.SaveMySettingsOnExit Then
                 UserSettingsHolder.Settings.Save()
             End If
         End Sub
@@ -28,7 +28,7 @@ Namespace Global.App
                 If Not addedHandler Then
                     SyncLock addedHandlerLockObject
                         If Not addedHandler Then
-                            AddHandler AppAccess.Application.Shutdown, AddressOf AutoSaveSettings
+                            AddHandler My.Application.Shutdown, AddressOf AutoSaveSettings
                             addedHandler = True
                         End If
                     End SyncLock
@@ -37,4 +37,16 @@ Namespace Global.App
             End Get
         End Property
     End Class
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()>  _
+    Friend Module UserSettingsHolder
+
+        Friend ReadOnly Property Settings() As AppSettings
+            Get
+                Return AppSettings.Instance
+            End Get
+        End Property
+    End Module
 End Namespace
