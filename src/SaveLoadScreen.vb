@@ -68,12 +68,7 @@ Public Class SaveLoadScreen
 	''' 週送り後のオートセーブ。画面もイベントも出さずに、決まったスロット(20番)に記録する
 	''' </summary>
 	Public Sub AutoSave()
-		Const autoSaveSlot As Integer = 20
-		Dim folder As String = System.Windows.Forms.Application.StartupPath + "\Save"
-		If Not Globals.Files.DirectoryExists(folder) Then
-			System.IO.Directory.CreateDirectory(folder)
-		End If
-		Call SaveData(autoSaveSlot)
+		Call SaveData(20)
 	End Sub
 
 	Private Sub SetList()
