@@ -15,6 +15,8 @@ Public Class GameFixture
     Public ReadOnly Main As MainForm
     Public Answer As Boolean = True
     Public Dialogs As Integer
+    ''' <summary>Set by a test to work a modal screen other than a MessageForm (pick a row, press OK).</summary>
+    Public OnDialog As Action(Of Form)
     Private WithEvents answerer As New Timer With {.Interval = 50}
 
     Public Sub New()
@@ -37,9 +39,15 @@ Public Class GameFixture
 
     Private Sub AnswerDialog() Handles answerer.Tick
         For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            If TypeOf f Is MessageForm AndAlso f.Modal AndAlso f.Visible Then
+            If f.Modal AndAlso f.Visible Then
                 Dialogs += 1
-                f.DialogResult = If(Answer, DialogResult.OK, DialogResult.Cancel)
+                If TypeOf f Is MessageForm Then
+                    f.DialogResult = If(Answer, DialogResult.OK, DialogResult.Cancel)
+                ElseIf OnDialog IsNot Nothing Then
+                    Dim work As Action(Of Form) = OnDialog
+                    OnDialog = Nothing
+                    work(f)
+                End If
             End If
         Next
     End Sub
