@@ -268,7 +268,7 @@ Partial Public Class CraftingForm
         For i As Integer = 1 To 20
             Dim elementID As Integer = (Me.coreElement - 1) * 20 + i
             ' All 12 positions are scored, even those beyond slotCount. AddCompanionExp sits
-            ' inside the candidate loop, so each placed material gets it 20 times per creation.
+            ' inside the candidate loop, so it runs for the first candidate only: once a material.
             For j As Integer = 0 To 11
 
                 '作成枠に置かれたマテリアルを処理
@@ -283,7 +283,7 @@ Partial Public Class CraftingForm
                         tmp(i) -= 10
                     End If
                     'doneに設定
-                    Globals.Monsters.AddCompanionExp(Me.slotMaterials(j), 1)
+                    If i = 1 Then Globals.Monsters.AddCompanionExp(Me.slotMaterials(j), 1)
                 ElseIf Globals.Monsters.GetCompatibilityValue(elementID, j) <> 5 Then
                     'レシピが自由型以外で素材が欠けている場合はすごく減点
                     tmp(i) -= 50
@@ -387,11 +387,6 @@ Partial Public Class CraftingForm
     Private Sub Guide_LeftClicked()
         Dim coreRank As Integer = Globals.Monsters.GetFacilityValue(Me.coreId, CoreData.CoreAttribute.Rank)
         Dim recipes As ArrayList = Globals.Items.GetLevelUpMoves(Me.coreElement, coreRank)
-
-        If recipes.Count = 0 Then
-            ConfirmDialog.ShowMessage(Me.DisplayPicture, "このコアで作れるレシピがありません", "", "", 50)
-            Exit Sub
-        End If
 
         Dim selector As New MonsterSelectForm(Me.Location, Me.Size, recipes, "選択")
         If selector.ShowDialog() = DialogResult.OK Then

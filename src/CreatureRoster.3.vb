@@ -487,6 +487,7 @@ Partial Public Class CreatureRoster
                         Globals.Sounds.Play("お金")
                     Case CharacterStats.Phase2.Stage5
                         '育成
+                        .Attack = Globals.Trophies.GetFacilityIdByUse(.OwnerId)
                         placeId = Globals.Trophies.GetFacilityStat(_slots(index).Attack, SessionData.ActionType.Combat)
 
                         Select Case Globals.Trophies.GetMaterialStat(placeId, MaterialInfo.Element.Water)

@@ -27,10 +27,10 @@ Partial Public Class FacilityWindow
 
         'テキスト表示
         DrawCaption(CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.None)), 650, 70, 100, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
-        DrawCaption(CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.Earth)), 650, 100, 100, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
-        DrawCaption(CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.Fire)), 650, 130, 100, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
-        DrawCaption(CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.Water)), 650, 160, 100, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
-        DrawCaption(CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.Wind)), 650, 190, 100, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
+        DrawCaption(CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.Fire)), 650, 100, 100, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
+        DrawCaption(CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.Water)), 650, 130, 100, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
+        DrawCaption(CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.Wind)), 650, 160, 100, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
+        DrawCaption(CStr(Globals.Monsters.GetGaugeValue(GameDataStore.Element.Earth)), 650, 190, 100, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
         '素材数
         For i As Integer = 0 To 4
             DrawOverlay(Globals.Images.GetImage("素材"), 750, 75 + (i * 30), 0, 15 * i, 15, 15, False)

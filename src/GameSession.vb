@@ -92,7 +92,7 @@ Public Class GameSession
         Dim yearText As String
         Dim monthText As String
         yearText = (turn \ 48 + 1) & "年"
-        monthText = turn Mod 48 \ 4 + 1
+        monthText = (turn Mod 48) \ 4 + 1
         weekText = (turn Mod 4) + 1 & "週"
         If monthText.Length = 1 Then monthText = "0" & monthText
 
@@ -287,7 +287,7 @@ Public Class GameSession
 
         For offset As Integer = 0 To 12
             Dim turn As Integer = Me.TurnIndex + offset
-            Dim entryMonth As Integer = turn Mod 48 \ 4 + 1
+            Dim entryMonth As Integer = (turn Mod 48) \ 4 + 1
             Dim entryWeek As Integer = turn Mod 4 + 1
 
             Dim tournament As ProgressRecord
@@ -1927,7 +1927,7 @@ Public Class GameSession
     End Property
     Public ReadOnly Property Month() As Integer
         Get
-            Dim result As Integer = Me.turnCounter.ReadValue Mod 48 \ 4 + 1
+            Dim result As Integer = (Me.turnCounter.ReadValue Mod 48) \ 4 + 1
             Return result
         End Get
     End Property

@@ -115,7 +115,7 @@ Module Helpers
         End If
         ClampPercent = result
     End Function
-    ''' <summary>テキストtextの末尾部分が、テキストotherの末尾部分の何れとも被っていないかを返す</summary>
+    ''' <summary>テキストtextの文字が、テキストotherの文字の何れとも被っていないかを返す</summary>
     ''' <param name="text">被っているか、調べるテキスト</param>
     ''' <param name="other">調べる対象のテキスト</param>
     ''' <returns>被っていない：True, 既に被っている:false</returns>
@@ -126,7 +126,7 @@ Module Helpers
             If other = vbNullString Then Return result
             For i = 0 To text.Length - 1
                 For j = 0 To other.Length - 1
-                    If text.Substring(i) = other.Substring(j) Then
+                    If text.Substring(i, 1) = other.Substring(j, 1) Then
                         result = False
                         Exit For
                     End If

@@ -204,7 +204,7 @@ Partial Public Class TowerScreen
                 Helpers.DrawAlignedText(g, Globals.Items.GetPlayerName(ID), FontF, New RectangleF(72, 1, 128, 21), Color.White, StringAlignment.Center, StringAlignment.Center, False)
 
                 'fatigue
-                Width_Bar = Fix(128.0 * Globals.Items.GetPlayerCategoryValue(ID, CharacterStats2.StatusField.Fatigue) / 100)
+                Width_Bar = Fix(128.0 * Globals.Items.GetPlayerCategoryValue(ID, CharacterStats2.StatusField.Stamina) / 100)
                 g.DrawImage(Globals.Images.GetImage("疲労"), 71, 23, New Rectangle(0, 0, Width_Bar, 2), GraphicsUnit.Pixel)
                 'experience
                 Width_Bar = Fix(128 * (Globals.Items.GetPlayerCategoryValue(ID, CharacterStats2.StatusField.HpPercent) / 100))
@@ -1072,6 +1072,7 @@ Partial Public Class TowerScreen
                 End If
                 MoveData_MonsterSelect = CInt(CType(sender, PictureBox).Tag)
                 Dim cur As Cursor
+                InitialMousePoint = Point.Empty
                 Dim result As DragDropEffects = panDisp_Monsters(MoveData_MonsterSelect).DoDragDrop("魔術師の塔:" & Globals.Items.GetPlayerIdByKey(MoveData_MonsterSelect), DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link Or DragDropEffects.Scroll)
                 InitialMousePoint = Point.Empty
                 Dim custom_In_Icon As Icon
@@ -1495,8 +1496,8 @@ Partial Public Class TowerScreen
                             Case CharacterStats.Phase2.Stage5
                                 restFlag = True
                         End Select
+                        matAffinity = Globals.Trophies.GetMaterialStat(MaterialID, MaterialInfo.Element.Fire)
                         If idleFlag Then
-                            matAffinity = Globals.Trophies.GetMaterialStat(MaterialID, MaterialInfo.Element.Fire)
                             Select Case Globals.Trophies.GetMaterialStat(MaterialID, MaterialInfo.Element.Water)
                                 Case 1, 3, 4, 5
                                     If matAffinity = 0 OrElse matAffinity = Globals.Items.GetCreatureStat(Globals.Items.GetPlayerCategoryValue(oriIndex, CharacterStats2.StatusField.Rarity), CharacterStats3.StatKind.Strength) Then

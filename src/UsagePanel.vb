@@ -88,6 +88,16 @@ Partial Public Class UsagePanel
         Next
     End Sub
 
+    Private Sub cList_SelectRow(ByVal row As Integer, ByVal column As Integer) Handles cList.SelectRow
+        If cList.IsRowChecked(row) Then
+            id = CInt(cList.GetCellText(row, "ID"))
+            EnableCounts(Globals.Monsters.GetCompanionValue(id, ItemState.StatKind.Count))
+        Else
+            EnableCounts(0)
+        End If
+        Me.OkButtonEnabled = False
+    End Sub
+
     Private Sub CountButton_Changed(ByVal sender As Object, ByVal e As EventArgs)
         ' Tag holds the zero-based button index, so the count is Tag + 1.
         Dim idx As String = CStr(DirectCast(sender, PictureBox).Tag)
