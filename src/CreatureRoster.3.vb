@@ -375,7 +375,7 @@ Partial Public Class CreatureRoster
                         rank = Globals.Trophies.CountFacilitySlots(Globals.Trophies.GetFacilityStat(Globals.Trophies.GetFacilityIdByUse(_slots(index).OwnerId), SessionData.ActionType.Physical), Globals.Trophies.GetMaterialStat(placeId, MaterialInfo.Element.Fire))
                         element = GetCreatureStat(GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Rarity), CharacterStats3.StatKind.Strength)
                         '----------------------------------------------------------------------
-                        If GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Fatigue) > 0 Then
+                        If GetPlayerCategoryValue(_slots(index).OwnerId, CharacterStats2.StatusField.Stamina) > 0 Then
                             Select Case Globals.Trophies.GetMaterialStat(placeId, MaterialInfo.Element.Water)
                                 Case 1
                                     If Globals.Trophies.GetMaterialStat(placeId, MaterialInfo.Element.Fire) = 0 Then

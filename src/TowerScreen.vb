@@ -1075,6 +1075,7 @@ Partial Public Class TowerScreen
                 InitialMousePoint = Point.Empty
                 Dim result As DragDropEffects = panDisp_Monsters(MoveData_MonsterSelect).DoDragDrop("魔術師の塔:" & Globals.Items.GetPlayerIdByKey(MoveData_MonsterSelect), DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link Or DragDropEffects.Scroll)
                 InitialMousePoint = Point.Empty
+                MoveData_MonsterSelect = CInt(CType(sender, PictureBox).Tag)
                 Dim custom_In_Icon As Icon
                 Dim filename As String
                 filename = "縮小" & Globals.Items.GetCreatureName(Globals.Items.GetPlayerCategoryValue(Globals.Items.GetPlayerIdByKey(MoveData_MonsterSelect), CharacterStats2.StatusField.Rarity))
