@@ -15,11 +15,10 @@ Public Class ActivityTests
 
     Public Sub New(ByVal fixture As GameFixture)
         game = fixture
-        ' Started before the fixture's answerer is started again, the watcher looks at each message first.
-        Dim answerer As Timer = CType(Field(game, "answerer"), Timer)
-        answerer.Stop()
+        ' The watcher looks at each message first and then lets the fixture answer, so no message
+        ' is answered before it is seen.
+        CType(Field(game, "answerer"), Timer).Stop()
         watcher.Start()
-        answerer.Start()
     End Sub
 
     Private Sub Watch() Handles watcher.Tick
@@ -29,10 +28,12 @@ Public Class ActivityTests
                 If Pick IsNot Nothing Then Pick(f)
             End If
         Next
+        If Pick Is Nothing Then GameFixture.Run(game, "AnswerDialog")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         watcher.Dispose()
+        CType(Field(game, "answerer"), Timer).Start()
     End Sub
 
     Private ReadOnly Property Tower As Object
@@ -284,13 +285,11 @@ Public Class ActivityTests
     Public Sub ALostExplorerIsSearchedForByThePartiesHired()
         game.NewGame(element:=1)                                      ' 金+1000: 1500
         Dim id As Integer = Globals.Items.GetPlayerIdByKey(0)
-        Dim answerer As Timer = CType(Field(game, "answerer"), Timer)
         Dim log As String = ""
         WithRolls(True, Sub()
                             ' a one-week trip to ほのお山 (area 4, too hard for it), as the 探索 window's OK sends it
                             Globals.Items.SetSlotAssignment(id, CharacterStats.Phase2.Stage2, 4, 1, 0, 0)
                             Globals.Trophies.TakeFacilityUse(id, False)
-                            answerer.Stop()
                             Pick = Sub(m)
                                        Dim parties As GridControl = CType(Field(m, "cList"), GridControl)
                                        If parties IsNot Nothing Then ClickRow(parties, RowOf(parties, 1))   ' 1隊編成
@@ -300,7 +299,6 @@ Public Class ActivityTests
                                 Assert.Contains("ほのお山</color>から帰還しません", AdvanceWeek())
                             Finally
                                 Pick = Nothing
-                                answerer.Start()
                             End Try
                             Assert.Equal(CharacterStats.Phase2.Stage8, Status(id))
                             Assert.Equal(1500 - 450 - Globals.Items.CalcTotalCost(), Globals.Trophies.Money)
