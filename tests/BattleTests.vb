@@ -8,6 +8,8 @@ Public Class BattleTests
 
     Public Sub New(ByVal fixture As GameFixture)
         game = fixture
+        ' The program's rolls start from a fixed seed, so each battle is fought the same way every run.
+        GetType(Helpers).GetField("Randomization", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, New Random(2))
     End Sub
 
     Private ReadOnly Property Tower As Object
