@@ -17,7 +17,7 @@ Public Class ActivityTests
         game = fixture
         ' The watcher looks at each message first and then lets the fixture answer, so no message
         ' is answered before it is seen.
-        CType(Field(game, "answerer"), Timer).Stop()
+        CType(GameFixture.Member(game, "answerer"), Timer).Stop()
         watcher.Start()
     End Sub
 
@@ -33,29 +33,12 @@ Public Class ActivityTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         watcher.Dispose()
-        CType(Field(game, "answerer"), Timer).Start()
+        CType(GameFixture.Member(game, "answerer"), Timer).Start()
     End Sub
-
-    Private ReadOnly Property Tower As Object
-        Get
-            Return game.Screen("m_cMain")
-        End Get
-    End Property
-
-    ''' <summary>A private field declared anywhere up the object's class chain.</summary>
-    Private Shared Function Field(ByVal target As Object, ByVal name As String) As Object
-        Dim t As Type = target.GetType()
-        Do
-            Dim f As FieldInfo = If(t.GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly),
-                                    t.GetField("_" & name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly))
-            If f IsNot Nothing Then Return f.GetValue(target)
-            t = t.BaseType
-        Loop
-    End Function
 
     ''' <summary>Moves the pointer onto a grid's data row (scrolling with the wheel) and clicks it.</summary>
     Private Shared Sub ClickRow(ByVal grid As GridControl, ByVal row As Integer)
-        Dim top As Func(Of Integer) = Function() CInt(Field(grid, "vGrid").GetType().GetField("TopRow").GetValue(Field(grid, "vGrid")))
+        Dim top As Func(Of Integer) = Function() CInt(GameFixture.Member(grid, "vGrid").GetType().GetField("TopRow").GetValue(GameFixture.Member(grid, "vGrid")))
         Dim move As Action(Of Integer) = Sub(r) GameFixture.Run(grid, "DispBox_MouseMove", grid, New MouseEventArgs(MouseButtons.None, 0, 5, r * grid.RowHeight + 2, 0))
         move(1)
         Do While row - top() + 1 >= grid.VisibleRows
@@ -74,48 +57,48 @@ Public Class ActivityTests
     End Function
 
     Private Shared Sub Toggle(ByVal button As GraphicalButton)
-        GameFixture.Run(button, "Display_Click", Field(button, "Display"), New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
+        GameFixture.Run(button, "Display_Click", GameFixture.Member(button, "Display"), New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
     End Sub
 
     ''' <summary>Clicks the dialog's OK button; a dialog that stays open (OK off) is then closed with ×.</summary>
     Private Shared Sub PressOk(ByVal dialog As Form)
-        Dim ok As Object = Field(dialog, "cmdOK")
+        Dim ok As Object = GameFixture.Member(dialog, "cmdOK")
         GameFixture.Run(ok, "DisplayPicture_MouseUp", ok, New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
         If dialog.Visible Then dialog.DialogResult = DialogResult.Cancel
     End Sub
 
     ''' <summary>Drags a monster onto one of the バイト/大会/探索 icons as the drag-and-drop does.</summary>
     Private Function DropOnIcon(ByVal icon As String, ByVal monsterId As Integer) As DragDropEffects
-        Dim target As PictureBox = CType(Field(Tower, "panConstruction"), PictureBox()).First(Function(p) CStr(p.Tag) = icon)
+        Dim target As PictureBox = CType(GameFixture.Member(game.Tower, "panConstruction"), PictureBox()).First(Function(p) CStr(p.Tag) = icon)
         Dim e As New DragEventArgs(New DataObject("魔術師の塔:" & monsterId), 0, 0, 0, DragDropEffects.All, DragDropEffects.None)
-        GameFixture.Run(Tower, "id_ConstructionMonsterMinute_DragOver", target, e)
-        If e.Effect <> DragDropEffects.None Then GameFixture.Run(Tower, "id_ConstructionMonsterMinute_DragDrop", target, e)
+        GameFixture.Run(game.Tower, "id_ConstructionMonsterMinute_DragOver", target, e)
+        If e.Effect <> DragDropEffects.None Then GameFixture.Run(game.Tower, "id_ConstructionMonsterMinute_DragDrop", target, e)
         Return e.Effect
     End Function
 
-    ''' <summary>A point on the tower picture over slot (floor, slot), in the Tower control's client space.</summary>
+    ''' <summary>A point on the tower picture over slot (floor, slot), in the game.Tower control's client space.</summary>
     Private Function SlotPoint(ByVal floor As Integer, ByVal slot As Integer) As Point
-        Dim height As Integer = CType(Field(Tower, "PictureInfoTower"), Bitmap).Height
-        Return New Point(25 + (slot - 1) * 70 + 35, height - floor * 90 + 45 - CInt(Field(Tower, "SelectF")))
+        Dim height As Integer = CType(GameFixture.Member(game.Tower, "PictureInfoTower"), Bitmap).Height
+        Return New Point(25 + (slot - 1) * 70 + 35, height - floor * 90 + 45 - CInt(GameFixture.Member(game.Tower, "SelectF")))
     End Function
 
     ''' <summary>Drags a monster over a tower slot and, when the slot accepts it, drops it there.</summary>
     Private Function DropOnSlot(ByVal floor As Integer, ByVal slot As Integer, ByVal monsterId As Integer) As DragDropEffects
-        Dim towerBox As PictureBox = CType(Field(Tower, "Tower"), PictureBox)
+        Dim towerBox As PictureBox = CType(GameFixture.Member(game.Tower, "Tower"), PictureBox)
         Dim p As Point = towerBox.PointToScreen(SlotPoint(floor, slot))
         Dim e As New DragEventArgs(New DataObject("魔術師の塔:" & monsterId), 0, p.X, p.Y, DragDropEffects.All, DragDropEffects.None)
-        GameFixture.Run(Tower, "Id_Tower_DragOver", towerBox, e)
-        CType(Field(Tower, "MoveTimer"), Timer).Enabled = False
-        If e.Effect <> DragDropEffects.None Then GameFixture.Run(Tower, "Id_Tower_DragDrop", towerBox, e)
+        GameFixture.Run(game.Tower, "Id_Tower_DragOver", towerBox, e)
+        CType(GameFixture.Member(game.Tower, "MoveTimer"), Timer).Enabled = False
+        If e.Effect <> DragDropEffects.None Then GameFixture.Run(game.Tower, "Id_Tower_DragDrop", towerBox, e)
         Return e.Effect
     End Function
 
     ''' <summary>Clicks a tower slot (pointer moved there first, as the hover pop-up needs).</summary>
     Private Sub ClickSlot(ByVal floor As Integer, ByVal slot As Integer, ByVal button As MouseButtons)
         Dim p As Point = SlotPoint(floor, slot)
-        Dim towerBox As PictureBox = CType(Field(Tower, "Tower"), PictureBox)
-        GameFixture.Run(Tower, "Id_Tower_MouseMove", towerBox, New MouseEventArgs(MouseButtons.None, 0, p.X, p.Y, 0))
-        GameFixture.Run(Tower, "Id_Tower_MouseClick", towerBox, New MouseEventArgs(button, 1, p.X, p.Y, 0))
+        Dim towerBox As PictureBox = CType(GameFixture.Member(game.Tower, "Tower"), PictureBox)
+        GameFixture.Run(game.Tower, "Id_Tower_MouseMove", towerBox, New MouseEventArgs(MouseButtons.None, 0, p.X, p.Y, 0))
+        GameFixture.Run(game.Tower, "Id_Tower_MouseClick", towerBox, New MouseEventArgs(button, 1, p.X, p.Y, 0))
     End Sub
 
     ''' <summary>Installs facility type kind in an empty slot through the 施設設置 window.</summary>
@@ -127,13 +110,13 @@ Public Class ActivityTests
 
     ''' <summary>Presses 進行 and returns the week's log.</summary>
     Private Function AdvanceWeek() As String
-        GameFixture.Run(Tower, "cTurn_Pressed")
-        Return CStr(Field(Tower, "WorkingMsg"))
+        GameFixture.Run(game.Tower, "cTurn_Pressed")
+        Return CStr(GameFixture.Member(game.Tower, "WorkingMsg"))
     End Function
 
     ''' <summary>Checks the row of id in the screen's list (cList) and presses OK.</summary>
     Private Shared Sub PickAndOk(ByVal dialog As Form, ByVal id As Integer)
-        Dim grid As GridControl = CType(Field(dialog, "cList"), GridControl)
+        Dim grid As GridControl = CType(GameFixture.Member(dialog, "cList"), GridControl)
         ClickRow(grid, RowOf(grid, id))
         PressOk(dialog)
     End Sub
@@ -150,15 +133,15 @@ Public Class ActivityTests
     Private Function NewGameWithStock(ByVal element As Integer, Optional ByVal exchangeRow As Integer = 4) As Integer
         game.NewGame(element:=element, bonus:=2)
         OnNext(Of TicketShopDialog)(Sub(f)
-                                        Dim grid As GridControl = CType(Field(f, "cList"), GridControl)
+                                        Dim grid As GridControl = CType(GameFixture.Member(f, "cList"), GridControl)
                                         For i As Integer = 1 To 2
                                             ClickRow(grid, RowOf(grid, exchangeRow))
-                                            Dim ok As Object = Field(f, "cmdOK")
+                                            Dim ok As Object = GameFixture.Member(f, "cmdOK")
                                             GameFixture.Run(ok, "DisplayPicture_MouseUp", ok, New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
                                         Next
                                         f.DialogResult = DialogResult.Cancel
                                     End Sub)
-        GameFixture.Run(Tower, "ExecManageJob", "チケット交換")
+        GameFixture.Run(game.Tower, "ExecManageJob", "チケット交換")
         Assert.Equal(0, Globals.Trophies.GetTicketCount(GameSession.TicketColor.Yellow))
         Return Globals.Items.GetPlayerIdByKey(0)
     End Function
@@ -212,7 +195,7 @@ Public Class ActivityTests
         Dim id As Integer = Globals.Items.GetPlayerIdByKey(0)
         OnNext(Of TournamentSchedule)(Sub(f)
                                           Assert.False(CBool(GameFixture.Run(f, "get_OkButtonEnabled")))   ' no job picked yet
-                                          Toggle(CType(Field(f, "cButton"), GraphicalButton())(1))           ' 2週間
+                                          Toggle(CType(GameFixture.Member(f, "cButton"), GraphicalButton())(1))           ' 2週間
                                           PickAndOk(f, 1)                                                      ' 荷物運び
                                       End Sub)
         Assert.Equal(DragDropEffects.Move, DropOnIcon("バイト", id))
@@ -237,10 +220,10 @@ Public Class ActivityTests
         Dim id As Integer = Globals.Items.GetPlayerIdByKey(0)
         Dim owned As Integer = Globals.Monsters.GetCompanionValue(1, ItemState.StatKind.Count)
         OnNext(Of ExplorationPanel)(Sub(f)
-                                        ClickRow(CType(Field(f, "cList"), GridControl), 0)
+                                        ClickRow(CType(GameFixture.Member(f, "cList"), GridControl), 0)
                                         OnNext(Of MaterialSelectForm)(Sub(m) PickAndOk(m, 1))
                                         f.BeginInvoke(Sub()
-                                                          Toggle(CType(Field(f, "chk"), GraphicalButton())(3))   ' 指定マテリアル
+                                                          Toggle(CType(GameFixture.Member(f, "chk"), GraphicalButton())(3))   ' 指定マテリアル
                                                           PressOk(f)
                                                       End Sub)
                                     End Sub)
@@ -264,10 +247,10 @@ Public Class ActivityTests
         Dim chosen As Boolean = True
         Dim shown As Integer = messages.Count
         OnNext(Of ExplorationPanel)(Sub(f)
-                                        Dim chk() As GraphicalButton = CType(Field(f, "chk"), GraphicalButton())
+                                        Dim chk() As GraphicalButton = CType(GameFixture.Member(f, "chk"), GraphicalButton())
                                         f.BeginInvoke(Sub()
                                                           Toggle(chk(3))                                    ' 探索エリアを指定してください
-                                                          ClickRow(CType(Field(f, "cList"), GridControl), 0)
+                                                          ClickRow(CType(GameFixture.Member(f, "cList"), GridControl), 0)
                                                           Toggle(chk(3))                                    ' この探索エリアではマテリアルを見つけていません
                                                           chosen = chk(3).ShowPressedImage
                                                           Toggle(chk(2))                                    ' 無属性素材
@@ -291,7 +274,7 @@ Public Class ActivityTests
                             Globals.Items.SetSlotAssignment(id, CharacterStats.Phase2.Stage2, 4, 1, 0, 0)
                             Globals.Trophies.TakeFacilityUse(id, False)
                             Pick = Sub(m)
-                                       Dim parties As GridControl = CType(Field(m, "cList"), GridControl)
+                                       Dim parties As GridControl = CType(GameFixture.Member(m, "cList"), GridControl)
                                        If parties IsNot Nothing Then ClickRow(parties, RowOf(parties, 1))   ' 1隊編成
                                        m.DialogResult = DialogResult.OK
                                    End Sub
@@ -317,7 +300,7 @@ Public Class ActivityTests
         Dim id As Integer = NewGameWithStock(1)
         Build(2, 1, 11)                                               ' 無の訓練所
         OnNext(Of TrainingDialog)(Sub(f)
-                                      Toggle(CType(Field(f, "mlblTerm"), GraphicalButton())(0))   ' 4週間
+                                      Toggle(CType(GameFixture.Member(f, "mlblTerm"), GraphicalButton())(0))   ' 4週間
                                       PressOk(f)
                                   End Sub)
         Assert.Equal(DragDropEffects.Move, DropOnSlot(2, 1, id))
@@ -345,9 +328,9 @@ Public Class ActivityTests
         Assert.Equal(DragDropEffects.Move, DropOnSlot(2, 1, id))
         Assert.Equal(99, Slot(id, CharacterStats.StatKind.Defense))
         OnNext(Of TrainingDialog)(Sub(f)
-                                      Toggle(CType(Field(f, "mlblTerm"), GraphicalButton())(2))   ' 6週間
-                                      Toggle(CType(Field(f, "mlblKind"), GraphicalButton())(2))   ' 攻撃限界突破
-                                      Toggle(CType(Field(f, "mlblRest"), GraphicalButton())(0))   ' 休みなし
+                                      Toggle(CType(GameFixture.Member(f, "mlblTerm"), GraphicalButton())(2))   ' 6週間
+                                      Toggle(CType(GameFixture.Member(f, "mlblKind"), GraphicalButton())(2))   ' 攻撃限界突破
+                                      Toggle(CType(GameFixture.Member(f, "mlblRest"), GraphicalButton())(0))   ' 休みなし
                                       PressOk(f)
                                   End Sub)
         ClickSlot(2, 1, MouseButtons.Left)
@@ -473,7 +456,7 @@ Public Class ActivityTests
         Dim id As Integer = NewGameWithStock(1)
         Build(2, 1, 11)
         OnNext(Of TrainingDialog)(Sub(f)
-                                      Toggle(CType(Field(f, "mlblTerm"), GraphicalButton())(0))
+                                      Toggle(CType(GameFixture.Member(f, "mlblTerm"), GraphicalButton())(0))
                                       PressOk(f)
                                   End Sub)
         Assert.Equal(DragDropEffects.Move, DropOnSlot(2, 1, id))
@@ -490,7 +473,7 @@ Public Class ActivityTests
         game.NewGame(element:=1)
         Dim id As Integer = Globals.Items.GetPlayerIdByKey(0)
         OnNext(Of TournamentSchedule)(Sub(f)
-                                          Toggle(CType(Field(f, "cButton"), GraphicalButton())(2))
+                                          Toggle(CType(GameFixture.Member(f, "cButton"), GraphicalButton())(2))
                                           PickAndOk(f, 1)
                                       End Sub)
         Assert.Equal(DragDropEffects.Move, DropOnIcon("バイト", id))
@@ -512,8 +495,8 @@ Public Class ActivityTests
     End Sub
 
     Private Sub RightClickPanel(ByVal index As Integer)
-        Dim panel As PictureBox = CType(Field(Tower, "panDisp_Monsters"), PictureBox())(index)
-        GameFixture.Run(Tower, "Stopping_Monster_MouseUp", panel, New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))
+        Dim panel As PictureBox = CType(GameFixture.Member(game.Tower, "panDisp_Monsters"), PictureBox())(index)
+        GameFixture.Run(game.Tower, "Stopping_Monster_MouseUp", panel, New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))
         Application.DoEvents()
     End Sub
 End Class

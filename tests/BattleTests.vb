@@ -12,25 +12,19 @@ Public Class BattleTests
         GetType(Helpers).GetField("Randomization", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, New Random(2))
     End Sub
 
-    Private ReadOnly Property Tower As Object
-        Get
-            Return game.Screen("m_cMain")
-        End Get
-    End Property
-
     ''' <summary>Drags a monster over the 大会 icon and drops it there when the icon accepts it.</summary>
     Private Function DropOnTournament(ByVal monsterId As Integer) As DragDropEffects
-        Dim icon As PictureBox = CType(GameFixture.Member(Tower, "panConstruction"), PictureBox()).First(Function(p) CStr(p.Tag) = "大会")
+        Dim icon As PictureBox = CType(GameFixture.Member(game.Tower, "panConstruction"), PictureBox()).First(Function(p) CStr(p.Tag) = "大会")
         Dim e As New DragEventArgs(New DataObject("魔術師の塔:" & monsterId), 0, 0, 0, DragDropEffects.All, DragDropEffects.None)
-        GameFixture.Run(Tower, "id_ConstructionMonsterMinute_DragOver", icon, e)
-        If e.Effect <> DragDropEffects.None Then GameFixture.Run(Tower, "id_ConstructionMonsterMinute_DragDrop", icon, e)
+        GameFixture.Run(game.Tower, "id_ConstructionMonsterMinute_DragOver", icon, e)
+        If e.Effect <> DragDropEffects.None Then GameFixture.Run(game.Tower, "id_ConstructionMonsterMinute_DragDrop", icon, e)
         Return e.Effect
     End Function
 
     ''' <summary>Presses 進行 and returns the week's log.</summary>
     Private Function AdvanceWeek() As String
-        GameFixture.Run(Tower, "cTurn_Pressed")
-        Return Plain(CStr(GameFixture.Member(Tower, "WorkingMsg")))
+        GameFixture.Run(game.Tower, "cTurn_Pressed")
+        Return Plain(CStr(GameFixture.Member(game.Tower, "WorkingMsg")))
     End Function
 
     Private Shared Function Side(ByVal battle As BattleForm2, ByVal name As String) As Formation

@@ -52,14 +52,24 @@ Public Class GameFixture
         Next
     End Sub
 
-    ''' <summary>A private field of one of the program's objects (a WithEvents field is kept as _name).</summary>
+    ''' <summary>
+    ''' A field of one of the program's objects, declared anywhere up its class chain (a WithEvents
+    ''' field is kept as _name); Nothing when there is none.
+    ''' </summary>
     Private Shared Function Field(ByVal target As Object, ByVal name As String) As FieldInfo
-        Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
-        Return If(target.GetType().GetField(name, flags), target.GetType().GetField("_" & name, flags))
+        Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly
+        Dim t As Type = target.GetType()
+        Do Until t Is Nothing
+            Dim f As FieldInfo = If(t.GetField(name, flags), t.GetField("_" & name, flags))
+            If f IsNot Nothing Then Return f
+            t = t.BaseType
+        Loop
+        Return Nothing
     End Function
 
     Public Shared Function Member(ByVal target As Object, ByVal name As String) As Object
-        Return Field(target, name).GetValue(target)
+        Dim f As FieldInfo = Field(target, name)
+        Return If(f Is Nothing, Nothing, f.GetValue(target))
     End Function
 
     Public Shared Sub SetMember(ByVal target As Object, ByVal name As String, ByVal value As Object)
@@ -75,6 +85,13 @@ Public Class GameFixture
     Public ReadOnly Property Screen(ByVal name As String) As Object
         Get
             Return Member(Main, name)
+        End Get
+    End Property
+
+    ''' <summary>The tower's main screen.</summary>
+    Public ReadOnly Property Tower As Object
+        Get
+            Return Member(Main, "m_cMain")
         End Get
     End Property
 

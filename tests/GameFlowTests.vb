@@ -13,12 +13,6 @@ Public Class GameFlowTests
         game = fixture
     End Sub
 
-    Private ReadOnly Property Tower As Object
-        Get
-            Return game.Screen("m_cMain")
-        End Get
-    End Property
-
     Private ReadOnly Property SaveScreen As Object
         Get
             Return game.Screen("m_cSaveLoad")
@@ -73,7 +67,7 @@ Public Class GameFlowTests
 
     ''' <summary>The tower's セーブ icon, slot n, セーブ (confirmed).</summary>
     Private Sub SaveInto(ByVal n As Integer)
-        GameFixture.Run(Tower, "ExecManageJob", "セーブ")
+        GameFixture.Run(game.Tower, "ExecManageJob", "セーブ")
         Assert.True(Front("m_cSaveLoad"))
         Assert.Equal("セーブ", Command.Caption)
         PickSlot(n)
@@ -122,7 +116,7 @@ Public Class GameFlowTests
         game.OnDialog = win
         played = False
         skipper.Start()
-        GameFixture.Run(Tower, "cTurn_Pressed")
+        GameFixture.Run(game.Tower, "cTurn_Pressed")
         skipper.Stop()
         game.OnDialog = Nothing
         Assert.True(played)
@@ -135,15 +129,15 @@ Public Class GameFlowTests
     <Fact>
     Public Sub SavedGameComesBackWholeFromItsSlot()
         game.NewGame(element:=4, bonus:=3, playerName:="セーブ")
-        GameFixture.Run(Tower, "cTurn_Pressed")
-        GameFixture.Run(Tower, "cTurn_Pressed")
+        GameFixture.Run(game.Tower, "cTurn_Pressed")
+        GameFixture.Run(game.Tower, "cTurn_Pressed")
         SaveInto(7)
         Dim saved() As String = State()
         Assert.Equal("セーブ", CType(GameFixture.Member(SaveScreen, "cList"), GridControl)(6, 2))
         Click(GameFixture.Member(SaveScreen, "cBack"))
         Assert.True(Front("m_cMain"))
         game.NewGame(element:=1, playerName:="べつ")
-        GameFixture.Run(Tower, "ExecManageJob", "ロード")
+        GameFixture.Run(game.Tower, "ExecManageJob", "ロード")
         Assert.Equal("ロード", Command.Caption)
         PickSlot(7)
         Click(Command)
@@ -189,11 +183,11 @@ Public Class GameFlowTests
         IO.File.Delete(SlotFile(20))
         Try
             Globals.Effects("autosave") = CStr(False)
-            GameFixture.Run(Tower, "cTurn_Pressed")
+            GameFixture.Run(game.Tower, "cTurn_Pressed")
             Assert.False(IO.File.Exists(SlotFile(20)))
             Globals.Effects("autosave") = CStr(True)
-            GameFixture.Run(Tower, "cTurn_Pressed")
-            Assert.Contains("オートセーブしました", CStr(GameFixture.Member(Tower, "WorkingMsg")))
+            GameFixture.Run(game.Tower, "cTurn_Pressed")
+            Assert.Contains("オートセーブしました", CStr(GameFixture.Member(game.Tower, "WorkingMsg")))
         Finally
             Globals.Effects("autosave") = setting
         End Try
@@ -224,7 +218,7 @@ Public Class GameFlowTests
                                 Press(GameFixture.Member(f, "cAutoSave2"))
                                 Click(GetType(MessageDialog).GetField("_cmdOK", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))
                             End Sub
-            GameFixture.Run(Tower, "ExecManageJob", "システム")
+            GameFixture.Run(game.Tower, "ExecManageJob", "システム")
             Assert.True(Globals.Sounds.MusicVolume < 50 AndAlso Globals.Sounds.EffectVolume > 50)
             Assert.Equal({CStr(Globals.Sounds.MusicVolume), CStr(Globals.Sounds.EffectVolume), "3", "False"}, keys.Select(Function(k) Globals.Effects(k)).ToArray())
         Finally

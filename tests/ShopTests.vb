@@ -15,34 +15,23 @@ Public Class ShopTests
     Public Sub New(ByVal fixture As GameFixture)
         game = fixture
         ' Watch goes before the fixture's own answer, which closes the box.
-        Dim timer As Timer = CType(Field(game, "answerer"), Timer)
+        Dim timer As Timer = CType(GameFixture.Member(game, "answerer"), Timer)
         Dim tick As FieldInfo = GetType(Timer).GetField("Tick", BindingFlags.NonPublic Or BindingFlags.Instance)
         tick.SetValue(timer, [Delegate].Combine(New EventHandler(AddressOf Watch), CType(tick.GetValue(timer), [Delegate])))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        RemoveHandler CType(Field(game, "answerer"), Timer).Tick, AddressOf Watch
+        RemoveHandler CType(GameFixture.Member(game, "answerer"), Timer).Tick, AddressOf Watch
     End Sub
 
     ''' <summary>Counts the message boxes shown and types a name into any that asks for one.</summary>
     Private Sub Watch(ByVal sender As Object, ByVal e As EventArgs)
         For Each f As MessageForm In Application.OpenForms.OfType(Of MessageForm)().ToList()
-            If f.Visible AndAlso messages.Add(f) AndAlso names.Count > 0 AndAlso Field(f, "cText") IsNot Nothing Then
-                CType(Field(f, "cText"), TextBox).Text = names.Dequeue()
+            If f.Visible AndAlso messages.Add(f) AndAlso names.Count > 0 AndAlso GameFixture.Member(f, "cText") IsNot Nothing Then
+                CType(GameFixture.Member(f, "cText"), TextBox).Text = names.Dequeue()
             End If
         Next
     End Sub
-
-    Private Shared Function Field(ByVal target As Object, ByVal name As String) As Object
-        Dim t As Type = target.GetType()
-        Do
-            Dim f As FieldInfo = If(t.GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance),
-                                    t.GetField("_" & name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance))
-            If f IsNot Nothing Then Return f.GetValue(target)
-            t = t.BaseType
-        Loop While t IsNot Nothing
-        Return Nothing
-    End Function
 
     Private Shared Sub Handler(ByVal target As Object, ByVal name As String, ParamArray args() As Object)
         Dim t As Type = target.GetType()
@@ -57,26 +46,26 @@ Public Class ShopTests
         If TypeOf control Is GraphicalLabelControl Then
             Handler(control, "DisplayPicture_MouseUp", Nothing, New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
         Else
-            Dim face As Object = Field(control, "Display")
+            Dim face As Object = GameFixture.Member(control, "Display")
             Handler(control, "Display_MouseMove", face, New MouseEventArgs(MouseButtons.None, 0, 25, 12, 0))
             Handler(control, "Display_Click", face, EventArgs.Empty)
         End If
     End Sub
 
     Private Shared Sub Ok(ByVal dialog As Form)
-        Click(Field(dialog, "cmdOK"))
+        Click(GameFixture.Member(dialog, "cmdOK"))
     End Sub
 
     Private Shared Function OkEnabled(ByVal dialog As Form) As Boolean
-        Return CType(Field(dialog, "cmdOK"), GraphicalLabelControl).Interactive
+        Return CType(GameFixture.Member(dialog, "cmdOK"), GraphicalLabelControl).Interactive
     End Function
 
     ''' <summary>Checks the list row whose ID is id: the pointer moves onto it (scrolling if needed) and clicks.</summary>
     Private Shared Sub Pick(ByVal dialog As Object, ByVal id As Integer, Optional ByVal click As Boolean = True)
-        Dim grid As GridControl = CType(Field(dialog, "cList"), GridControl)
+        Dim grid As GridControl = CType(GameFixture.Member(dialog, "cList"), GridControl)
         Dim row As Integer = Enumerable.Range(0, grid.LastRowIndex + 1).First(Function(r) grid.GetCellText(r, "ID") = CStr(id))
         Dim shown As Integer = grid.VisibleRows - 1, top As Integer = 0
-        Dim h As Integer = CInt(Field(Field(grid, "vGrid"), "RowHeight"))
+        Dim h As Integer = CInt(GameFixture.Member(GameFixture.Member(grid, "vGrid"), "RowHeight"))
         Handler(grid, "DispBox_MouseMove", Nothing, New MouseEventArgs(MouseButtons.None, 0, 5, h \ 2, 0))
         Handler(grid, "DispBox_MouseMove", Nothing, New MouseEventArgs(MouseButtons.None, 0, 5, h + h \ 2, 0))
         If row >= shown Then
@@ -114,7 +103,7 @@ Public Class ShopTests
         Dim before As Integer = messages.Count
         failure = Nothing
         If work IsNot Nothing Then Arm(work)
-        Dim icons() As GraphicalButton = CType(Field(game.Screen("m_cMain"), "cOrgManagement1"), GraphicalButton())
+        Dim icons() As GraphicalButton = CType(GameFixture.Member(game.Screen("m_cMain"), "cOrgManagement1"), GraphicalButton())
         Click(icons.First(Function(b) CStr(b.Tag) = name))
         game.OnDialog = Nothing
         Application.DoEvents()
@@ -137,7 +126,7 @@ Public Class ShopTests
     Private Sub Buy(ByVal id As Integer)
         Menu(Of PurchaseDialog)("装備購入", Sub(f)
             Pick(f, id)
-            Click(Field(f, "cCheck1"))
+            Click(GameFixture.Member(f, "cCheck1"))
             Ok(f)
         End Sub)
     End Sub
@@ -150,14 +139,14 @@ Public Class ShopTests
         Assert.Equal(40, fire)
         Menu(Of PurchaseDialog)("装備購入", Sub(f)
             Pick(f, 1)                    ' 炎の兜, price 150
-            Click(Field(f, "cCheck2"))    ' neutral: 60 needed, none held
+            Click(GameFixture.Member(f, "cCheck2"))    ' neutral: 60 needed, none held
             Assert.False(OkEnabled(f))
-            Click(Field(f, "cCheck1"))    ' fire: 30 needed
+            Click(GameFixture.Member(f, "cCheck1"))    ' fire: 30 needed
             Assert.True(OkEnabled(f))
             Ok(f)
             Assert.True(f.Visible)
             Pick(f, 1)
-            Click(Field(f, "cCheck1"))    ' 10 left
+            Click(GameFixture.Member(f, "cCheck1"))    ' 10 left
             Assert.False(OkEnabled(f))
         End Sub)
         Assert.Equal(10, Globals.Monsters.GetGaugeValue(GameDataStore.Element.Fire))
@@ -213,7 +202,7 @@ Public Class ShopTests
             Pick(f, item)
             Arm(Of ItemUsePanel)(Sub(p)
                 Pick(p, 101)
-                Dim counts() As GraphicalButton = CType(Field(p, "btGroupCk1"), GraphicalButton())
+                Dim counts() As GraphicalButton = CType(GameFixture.Member(p, "btGroupCk1"), GraphicalButton())
                 Assert.True(counts(4).Enabled)
                 Assert.False(counts(5).Enabled)    ' only 5 held
                 Click(counts(2))
@@ -248,9 +237,9 @@ Public Class ShopTests
                         Pick(m, 101)
                         Ok(m)
                     End Sub)
-                    Handler(c, "Slot_MouseClick", CType(Field(c, "slotBoxes"), PictureBox())(slot), New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+                    Handler(c, "Slot_MouseClick", CType(GameFixture.Member(c, "slotBoxes"), PictureBox())(slot), New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
                 Next
-                Assert.Equal({101, 101}, CType(Field(c, "slotMaterials"), Integer()).Take(2))
+                Assert.Equal({101, 101}, CType(GameFixture.Member(c, "slotMaterials"), Integer()).Take(2))
                 Ok(c)
             End Sub)
             Ok(f)
@@ -294,13 +283,13 @@ Public Class ShopTests
         Dim lists As New List(Of String)
         Dim battles, shown As Integer
         Menu(Of TrophyScreen)("情報", Sub(f)
-            Dim grid As GridControl = CType(Field(f, "cList"), GridControl)
-            For Each tab As GraphicalButton In CType(Field(f, "cSButton"), GraphicalButton())
+            Dim grid As GridControl = CType(GameFixture.Member(f, "cList"), GridControl)
+            For Each tab As GraphicalButton In CType(GameFixture.Member(f, "cSButton"), GraphicalButton())
                 Click(tab)
                 lists.Add(If(grid.Visible, CStr(grid.LastRowIndex + 1), "-"))
                 If grid.Visible Then Pick(f, CInt(grid.GetCellText(0, "ID")), False)   ' its details
             Next
-            Arm(Of BattleHistoryDialog)(Sub(b) battles = CType(Field(b, "cList"), GridControl).LastRowIndex + 1)
+            Arm(Of BattleHistoryDialog)(Sub(b) battles = CType(GameFixture.Member(b, "cList"), GridControl).LastRowIndex + 1)
             Pick(f, 1)
             shown = messages.Count
             Pick(f, 2)                                                ' no battles: its (blank) message
@@ -320,10 +309,10 @@ Public Class ShopTests
         Globals.Monsters.AddGauge(GameDataStore.Element.None, 35)
         Menu(Of PurchaseDialog)("装備購入", Sub(f)
             Pick(f, 1)
-            Click(Field(f, "cCheck1"))    ' 30 fire needed, 25 held
+            Click(GameFixture.Member(f, "cCheck1"))    ' 30 fire needed, 25 held
             Assert.False(OkEnabled(f))
-            Click(Field(f, "cCheck2"))    ' 60 neutral: the other box is released
-            Assert.False(CType(Field(f, "cCheck1"), GraphicalButton).ShowPressedImage)
+            Click(GameFixture.Member(f, "cCheck2"))    ' 60 neutral: the other box is released
+            Assert.False(CType(GameFixture.Member(f, "cCheck1"), GraphicalButton).ShowPressedImage)
             Ok(f)
         End Sub)
         Assert.Equal(0, Globals.Monsters.GetGaugeValue(GameDataStore.Element.None))
@@ -361,13 +350,13 @@ Public Class ShopTests
         Menu(Of AppraisalForm)("モンスター作成", Sub(f)
             Pick(f, 2)
             Arm(Of CraftingForm)(Sub(c)
-                Handler(c, "Slot_MouseClick", CType(Field(c, "slotBoxes"), PictureBox())(0), New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+                Handler(c, "Slot_MouseClick", CType(GameFixture.Member(c, "slotBoxes"), PictureBox())(0), New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
                 Arm(Of MonsterSelectForm)(Sub(m)
                     Pick(m, 1)     ' the recipe of 鬼火, known from the first monster
                     Ok(m)
                 End Sub)
-                Click(Field(c, "cGuide"))
-                guided = CType(Field(c, "slotRecipes"), Integer()).Take(2).ToArray()
+                Click(GameFixture.Member(c, "cGuide"))
+                guided = CType(GameFixture.Member(c, "slotRecipes"), Integer()).Take(2).ToArray()
             End Sub)
             Ok(f)
         End Sub)

@@ -18,28 +18,10 @@ Public Class TowerTests
         If screenError IsNot Nothing Then Throw New Exception("a screen's work failed", screenError)
     End Sub
 
-    Private ReadOnly Property Tower As Object
-        Get
-            Return game.Screen("m_cMain")
-        End Get
-    End Property
-
-    ''' <summary>A private field declared anywhere up the object's class chain.</summary>
-    Private Shared Function F(ByVal target As Object, ByVal name As String) As Object
-        Dim t As Type = target.GetType()
-        Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly
-        Do Until t Is Nothing
-            Dim fi As FieldInfo = If(t.GetField(name, flags), t.GetField("_" & name, flags))
-            If fi IsNot Nothing Then Return fi.GetValue(target)
-            t = t.BaseType
-        Loop
-        Return Nothing
-    End Function
-
     ''' <summary>Points at the grid row whose ID is id (wheeling down to it) and clicks it.</summary>
     Private Shared Sub ClickRow(ByVal grid As GridControl, ByVal id As Integer)
         Dim row As Integer = Enumerable.Range(0, grid.LastRowIndex + 1).First(Function(r) grid.GetCellText(r, "ID") = CStr(id))
-        Dim top As Func(Of Integer) = Function() CInt(F(F(grid, "vGrid"), "TopRow"))
+        Dim top As Func(Of Integer) = Function() CInt(GameFixture.Member(GameFixture.Member(grid, "vGrid"), "TopRow"))
         Dim point As Action(Of Integer) = Sub(r) GameFixture.Run(grid, "DispBox_MouseMove", grid, New MouseEventArgs(MouseButtons.None, 0, 5, r * grid.RowHeight + 2, 0))
         point(1)
         Do While row - top() + 1 >= grid.VisibleRows
@@ -50,12 +32,12 @@ Public Class TowerTests
     End Sub
 
     Private Shared Function OkEnabled(ByVal dialog As Form) As Boolean
-        Return CBool(GameFixture.Run(F(dialog, "cmdOK"), "get_Interactive"))
+        Return CBool(GameFixture.Run(GameFixture.Member(dialog, "cmdOK"), "get_Interactive"))
     End Function
 
     ''' <summary>Clicks OK; a dialog left open (OK off) is closed with ×. True when OK closed it.</summary>
     Private Shared Function PressOk(ByVal dialog As Form) As Boolean
-        Dim ok As Object = F(dialog, "cmdOK")
+        Dim ok As Object = GameFixture.Member(dialog, "cmdOK")
         GameFixture.Run(ok, "DisplayPicture_MouseUp", ok, New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
         If Not dialog.Visible Then Return True
         dialog.DialogResult = DialogResult.Cancel
@@ -84,14 +66,14 @@ Public Class TowerTests
     End Sub
 
     Private Function SlotPoint(ByVal floor As Integer, ByVal slot As Integer) As Point
-        Return New Point(25 + (slot - 1) * 70 + 35, CType(F(Tower, "PictureInfoTower"), Bitmap).Height - floor * 90 + 45 - CInt(F(Tower, "SelectF")))
+        Return New Point(25 + (slot - 1) * 70 + 35, CType(GameFixture.Member(game.Tower, "PictureInfoTower"), Bitmap).Height - floor * 90 + 45 - CInt(GameFixture.Member(game.Tower, "SelectF")))
     End Function
 
     ''' <summary>Moves the pointer onto a tower slot and clicks it.</summary>
     Private Sub ClickSlot(ByVal floor As Integer, ByVal slot As Integer, ByVal button As MouseButtons)
         Dim p As Point = SlotPoint(floor, slot)
-        GameFixture.Run(Tower, "Id_Tower_MouseMove", F(Tower, "Tower"), New MouseEventArgs(MouseButtons.None, 0, p.X, p.Y, 0))
-        GameFixture.Run(Tower, "Id_Tower_MouseClick", F(Tower, "Tower"), New MouseEventArgs(button, 1, p.X, p.Y, 0))
+        GameFixture.Run(game.Tower, "Id_Tower_MouseMove", GameFixture.Member(game.Tower, "Tower"), New MouseEventArgs(MouseButtons.None, 0, p.X, p.Y, 0))
+        GameFixture.Run(game.Tower, "Id_Tower_MouseClick", GameFixture.Member(game.Tower, "Tower"), New MouseEventArgs(button, 1, p.X, p.Y, 0))
     End Sub
 
     Private Function Kind(ByVal floor As Integer, ByVal slot As Integer) As Integer
@@ -101,7 +83,7 @@ Public Class TowerTests
     ''' <summary>Installs facility type id in an empty slot through the 施設設置 window.</summary>
     Private Sub Install(ByVal floor As Integer, ByVal slot As Integer, ByVal id As Integer)
         OnScreen(Of FacilityWindow)(Sub(w)
-                                        ClickRow(CType(F(w, "cList"), GridControl), id)
+                                        ClickRow(CType(GameFixture.Member(w, "cList"), GridControl), id)
                                         PressOk(w)
                                     End Sub)
         ClickSlot(floor, slot, MouseButtons.Left)
@@ -109,21 +91,21 @@ Public Class TowerTests
 
     ''' <summary>Drags a monster over a tower slot and drops it there when the slot accepts it.</summary>
     Private Sub DropOnSlot(ByVal floor As Integer, ByVal slot As Integer, ByVal monsterId As Integer)
-        Dim box As PictureBox = CType(F(Tower, "Tower"), PictureBox)
+        Dim box As PictureBox = CType(GameFixture.Member(game.Tower, "Tower"), PictureBox)
         Dim p As Point = box.PointToScreen(SlotPoint(floor, slot))
         Dim e As New DragEventArgs(New DataObject("魔術師の塔:" & monsterId), 0, p.X, p.Y, DragDropEffects.All, DragDropEffects.None)
-        GameFixture.Run(Tower, "Id_Tower_DragOver", box, e)
-        CType(F(Tower, "MoveTimer"), Timer).Enabled = False
-        If e.Effect <> DragDropEffects.None Then GameFixture.Run(Tower, "Id_Tower_DragDrop", box, e)
+        GameFixture.Run(game.Tower, "Id_Tower_DragOver", box, e)
+        CType(GameFixture.Member(game.Tower, "MoveTimer"), Timer).Enabled = False
+        If e.Effect <> DragDropEffects.None Then GameFixture.Run(game.Tower, "Id_Tower_DragDrop", box, e)
     End Sub
 
     ''' <summary>Hovers a monster panel (the pop-up opens) and clicks one of its labels.</summary>
     Private Sub ClickPopup(ByVal labels As String, ByVal index As Integer, Optional ByVal button As MouseButtons = MouseButtons.Left, Optional ByVal panel As Integer = 0)
-        GameFixture.Run(Tower, "id_Disp_Monster_Enter", CType(F(Tower, "panDisp_Monsters"), PictureBox())(panel), EventArgs.Empty)
-        Dim label As Label = CType(F(Tower, labels), Label())(index)
+        GameFixture.Run(game.Tower, "id_Disp_Monster_Enter", CType(GameFixture.Member(game.Tower, "panDisp_Monsters"), PictureBox())(panel), EventArgs.Empty)
+        Dim label As Label = CType(GameFixture.Member(game.Tower, labels), Label())(index)
         Dim handler As String = If(labels = "cLine_TowerOwnDataValue", "id_Disp_InfoTower_8f_Detail_Click",
                                    If(labels = "cLine_TowerAbilityName", "id_Disp_InfoTower_6f_Detail_Click", "id_Disp_InfoTower_3f_Detail_Click"))
-        GameFixture.Run(Tower, handler, label, New MouseEventArgs(button, 1, 1, 1, 0))
+        GameFixture.Run(game.Tower, handler, label, New MouseEventArgs(button, 1, 1, 1, 0))
     End Sub
 
     ''' <summary>
@@ -132,15 +114,15 @@ Public Class TowerTests
     ''' any other screen is closed and counts 100.
     ''' </summary>
     Private Function Messages(ByVal act As Action, Optional ByVal pick As Integer = 0) As Integer
-        Dim answerer As Timer = CType(F(game, "answerer"), Timer)
+        Dim answerer As Timer = CType(GameFixture.Member(game, "answerer"), Timer)
         Dim before As Form() = Application.OpenForms.Cast(Of Form)().ToArray()
         Dim count As Integer
         Dim mine As New Timer With {.Interval = 50}
         AddHandler mine.Tick, Sub()
                                   For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Modal AndAlso x.Visible AndAlso Not before.Contains(x)).ToList()
                                       count += If(TypeOf box Is MessageForm, 1, 100)
-                                      If pick > 0 AndAlso F(box, "cList") IsNot Nothing Then
-                                          ClickRow(CType(F(box, "cList"), GridControl), pick)
+                                      If pick > 0 AndAlso GameFixture.Member(box, "cList") IsNot Nothing Then
+                                          ClickRow(CType(GameFixture.Member(box, "cList"), GridControl), pick)
                                           PressOk(box)
                                       Else
                                           box.DialogResult = If(game.Answer AndAlso TypeOf box Is MessageForm, DialogResult.OK, DialogResult.Cancel)
@@ -156,13 +138,13 @@ Public Class TowerTests
     End Function
 
     Private Function AdvanceWeek() As String
-        GameFixture.Run(Tower, "cTurn_Pressed")
-        Return CStr(F(Tower, "WorkingMsg"))
+        GameFixture.Run(game.Tower, "cTurn_Pressed")
+        Return CStr(GameFixture.Member(game.Tower, "WorkingMsg"))
     End Function
 
     Private Function PopupText(ByVal labels As String, ByVal index As Integer) As String
-        GameFixture.Run(Tower, "id_Disp_Monster_Enter", CType(F(Tower, "panDisp_Monsters"), PictureBox())(0), EventArgs.Empty)
-        Return CType(F(Tower, labels), Label())(index).Text
+        GameFixture.Run(game.Tower, "id_Disp_Monster_Enter", CType(GameFixture.Member(game.Tower, "panDisp_Monsters"), PictureBox())(0), EventArgs.Empty)
+        Return CType(GameFixture.Member(game.Tower, labels), Label())(index).Text
     End Function
 
     <Fact>
@@ -177,7 +159,7 @@ Public Class TowerTests
         Globals.Items.RecordPetEvent(id, 2, 1)
         Dim history As String = Nothing
         OnScreen(Of BattleHistoryDialog)(Sub(d)
-                                             history = CType(F(d, "cList"), GridControl).GetCellText(0, "大会名")
+                                             history = CType(GameFixture.Member(d, "cList"), GridControl).GetCellText(0, "大会名")
                                              d.DialogResult = DialogResult.Cancel
                                          End Sub)
         ClickPopup("cLine_TowerOwnDataValue", 7)
@@ -185,7 +167,7 @@ Public Class TowerTests
 
         Dim skill As String = Nothing
         OnScreen(Of SkillListDialog)(Sub(d)
-                                         skill = CType(F(d, "cList"), GridControl).GetCellText(0, "技名")
+                                         skill = CType(GameFixture.Member(d, "cList"), GridControl).GetCellText(0, "技名")
                                          PressOk(d)
                                      End Sub)
         ClickPopup("cLine_TowerAbilityName", 0)
@@ -223,7 +205,7 @@ Public Class TowerTests
         Dim okBeforePick As Boolean = True
         OnScreen(Of ItemEquipDialog)(Sub(d)
                                          okBeforePick = OkEnabled(d)
-                                         ClickRow(CType(F(d, "cList"), GridControl), helm)
+                                         ClickRow(CType(GameFixture.Member(d, "cList"), GridControl), helm)
                                          PressOk(d)
                                      End Sub)
         ClickPopup("cLine_TowerOwnNamePlateValue", 0)
@@ -238,14 +220,14 @@ Public Class TowerTests
     <Fact>
     Public Sub BuildsAFloorOnlyWithTheMoney()
         game.NewGame(element:=1, bonus:=0)
-        Assert.Equal(1, Messages(Sub() GameFixture.Run(Tower, "ExecManageJob", "フロア建設")))
+        Assert.Equal(1, Messages(Sub() GameFixture.Run(game.Tower, "ExecManageJob", "フロア建設")))
         Assert.Equal(2, Globals.Trophies.GetFloorCount())
         Globals.Trophies.SetMoney(1000)
         game.Answer = False
-        GameFixture.Run(Tower, "ExecManageJob", "フロア建設")
+        GameFixture.Run(game.Tower, "ExecManageJob", "フロア建設")
         game.Answer = True
         Assert.Equal(2, Globals.Trophies.GetFloorCount())
-        GameFixture.Run(Tower, "ExecManageJob", "フロア建設")
+        GameFixture.Run(game.Tower, "ExecManageJob", "フロア建設")
         Assert.Equal(3, Globals.Trophies.GetFloorCount())
         Assert.Equal(500, Globals.Trophies.Money)
         Assert.Equal(0, Kind(3, 5))
@@ -257,7 +239,7 @@ Public Class TowerTests
         game.NewGame(element:=1, bonus:=4)
         Dim okShort As Boolean = True
         OnScreen(Of FacilityWindow)(Sub(w)
-                                        Dim grid As GridControl = CType(F(w, "cList"), GridControl)
+                                        Dim grid As GridControl = CType(GameFixture.Member(w, "cList"), GridControl)
                                         ClickRow(grid, 7)
                                         okShort = OkEnabled(w)
                                         ClickRow(grid, 2)
@@ -315,12 +297,12 @@ Public Class TowerTests
         Dim pickMaterial As Action(Of MaterialResearchDialog, MouseButtons) =
             Sub(d, b)
                 OnScreen(Of MaterialSelectForm)(Sub(m)
-                                                    ClickRow(CType(F(m, "cList"), GridControl), 1)
+                                                    ClickRow(CType(GameFixture.Member(m, "cList"), GridControl), 1)
                                                     texts.Add("OK " & OkEnabled(m))
                                                     PressOk(m)
                                                 End Sub)
-                GameFixture.Run(d, "Event_SelectItemMouseClick", CType(F(d, "mlblMonsterInfo"), Label())(0), New MouseEventArgs(b, 1, 1, 1, 0))
-                texts.Add(CType(F(d, "mlblMonsterInfo"), Label())(0).Text)
+                GameFixture.Run(d, "Event_SelectItemMouseClick", CType(GameFixture.Member(d, "mlblMonsterInfo"), Label())(0), New MouseEventArgs(b, 1, 1, 1, 0))
+                texts.Add(CType(GameFixture.Member(d, "mlblMonsterInfo"), Label())(0).Text)
             End Sub
         OnScreen(Of MaterialResearchDialog)(Sub(d)
                                                 ' Nothing researched to 100% yet: nothing to make.
@@ -349,24 +331,24 @@ Public Class TowerTests
     <Fact>
     Public Sub ResearchesAMaterialChosenInAMonthsFirstWeek()
         game.NewGame(element:=1, bonus:=0)
-        Assert.Equal(1, Messages(Sub() GameFixture.Run(Tower, "ExecManageJob", "研究")))
+        Assert.Equal(1, Messages(Sub() GameFixture.Run(game.Tower, "ExecManageJob", "研究")))
         game.NewGame(element:=1, bonus:=3)
         Dim enabled As Boolean() = Nothing
         OnScreen(Of UsagePanel)(Sub(p)
-                                    ClickRow(CType(F(p, "cList"), GridControl), 1)
-                                    Dim counts As GraphicalButton() = CType(F(p, "aList"), GraphicalButton())
+                                    ClickRow(CType(GameFixture.Member(p, "cList"), GridControl), 1)
+                                    Dim counts As GraphicalButton() = CType(GameFixture.Member(p, "aList"), GraphicalButton())
                                     enabled = counts.Select(Function(c) c.Enabled).ToArray()
-                                    If counts(4).Enabled Then GameFixture.Run(counts(4), "Display_Click", F(counts(4), "Display"), EventArgs.Empty)
+                                    If counts(4).Enabled Then GameFixture.Run(counts(4), "Display_Click", GameFixture.Member(counts(4), "Display"), EventArgs.Empty)
                                     PressOk(p)
                                 End Sub)
-        GameFixture.Run(Tower, "ExecManageJob", "研究")
+        GameFixture.Run(game.Tower, "ExecManageJob", "研究")
         Assert.Equal({True, True, True, True, True, False, False, False, False, False}, enabled)
         Assert.Equal(1, Globals.Monsters.GetResearchTargetId())
         Assert.Equal(0, Globals.Monsters.GetCompanionValue(1, ItemState.StatKind.Count))
-        Assert.Equal(1, Messages(Sub() GameFixture.Run(Tower, "ExecManageJob", "研究")))
+        Assert.Equal(1, Messages(Sub() GameFixture.Run(game.Tower, "ExecManageJob", "研究")))
         Assert.Contains("の研究が進んでいます", AdvanceWeek())
         Assert.InRange(Globals.Monsters.GetCompanionValue(1, ItemState.StatKind.Health), 1, 99)
-        Assert.Equal(1, Messages(Sub() GameFixture.Run(Tower, "ExecManageJob", "研究")))
+        Assert.Equal(1, Messages(Sub() GameFixture.Run(game.Tower, "ExecManageJob", "研究")))
         AdvanceWeek()
         AdvanceWeek()
         ' The month's last week ends the research: done by now, and a new one may be chosen.

@@ -6,18 +6,12 @@ Public Class WeekTests
         game = fixture
     End Sub
 
-    Private ReadOnly Property Tower As Object
-        Get
-            Return game.Screen("m_cMain")
-        End Get
-    End Property
-
     Private Function Control(Of T)(ByVal name As String) As T
-        Return CType(GameFixture.Member(Tower, name), T)
+        Return CType(GameFixture.Member(game.Tower, name), T)
     End Function
 
     Private Sub PressTurn()
-        GameFixture.Run(Tower, "cTurn_Pressed")
+        GameFixture.Run(game.Tower, "cTurn_Pressed")
         Application.DoEvents()
     End Sub
 
@@ -29,19 +23,19 @@ Public Class WeekTests
     Public Sub TowerScreenShowsPopupsAndScrolls()
         game.NewGame()
         Assert.True(Control(Of PictureBox)("Disp").Visible)
-        GameFixture.Run(Tower, "id_Disp_Monster_Enter", Control(Of PictureBox())("panDisp_Monsters")(0), EventArgs.Empty)
+        GameFixture.Run(game.Tower, "id_Disp_Monster_Enter", Control(Of PictureBox())("panDisp_Monsters")(0), EventArgs.Empty)
         Assert.True(Control(Of PictureBox)("infoMonster").Visible)
         Assert.Contains("歳(", Control(Of Label())("cLine_TowerOwnDataValue")(0).Text)
         Assert.Contains("(", Control(Of Label())("cLine_TowerParameterValue")(0).Text)
         Dim towerBox As PictureBox = Control(Of PictureBox)("Tower")
         ' the first floor's first slot, with the view at the tower's foot
-        GameFixture.Run(Tower, "Id_Tower_MouseMove", towerBox, New MouseEventArgs(MouseButtons.None, 0, 60, 430, 0))
+        GameFixture.Run(game.Tower, "Id_Tower_MouseMove", towerBox, New MouseEventArgs(MouseButtons.None, 0, 60, 430, 0))
         Assert.True(Control(Of PictureBox)("infoTower").Visible)
-        Dim bottom As Integer = CInt(GameFixture.Member(Tower, "SelectF"))
-        GameFixture.Run(Tower, "Id_Tower_MouseWheel", towerBox, New MouseEventArgs(MouseButtons.None, 0, 60, 430, 120))
-        Assert.Equal(bottom - 10, CInt(GameFixture.Member(Tower, "SelectF")))
-        GameFixture.Run(Tower, "Id_Panorama_MouseClick", Control(Of PictureBox)("Panorama"), New MouseEventArgs(MouseButtons.Left, 1, 50, 0, 0))
-        Assert.Equal(0, CInt(GameFixture.Member(Tower, "SelectF")))
+        Dim bottom As Integer = CInt(GameFixture.Member(game.Tower, "SelectF"))
+        GameFixture.Run(game.Tower, "Id_Tower_MouseWheel", towerBox, New MouseEventArgs(MouseButtons.None, 0, 60, 430, 120))
+        Assert.Equal(bottom - 10, CInt(GameFixture.Member(game.Tower, "SelectF")))
+        GameFixture.Run(game.Tower, "Id_Panorama_MouseClick", Control(Of PictureBox)("Panorama"), New MouseEventArgs(MouseButtons.Left, 1, 50, 0, 0))
+        Assert.Equal(0, CInt(GameFixture.Member(game.Tower, "SelectF")))
     End Sub
 
     <Fact>
@@ -52,7 +46,7 @@ Public Class WeekTests
         PressTurn()
         Assert.Equal(1, Globals.Trophies.TurnIndex)
         Assert.Equal(money - cost, Globals.Trophies.Money)
-        Assert.Contains("今週開催される大会です", CStr(GameFixture.Member(Tower, "WorkingMsg")))
+        Assert.Contains("今週開催される大会です", CStr(GameFixture.Member(game.Tower, "WorkingMsg")))
         Dim seasons As New List(Of String)
         Do While Globals.Trophies.TurnIndex <= Globals.Localizer.ReadValue()
             PressTurn()
@@ -92,7 +86,7 @@ Public Class WeekTests
     Public Sub TrophyShowsItsBannerAndIsListed()
         game.NewGame()
         Globals.Trophies.SetMoney(Globals.Trophies.GetBuildCost())
-        GameFixture.Run(Tower, "ExecManageJob", "フロア建設")
+        GameFixture.Run(game.Tower, "ExecManageJob", "フロア建設")
         Assert.Equal(3, Globals.Trophies.GetFloorCount())
         Assert.True(Control(Of PictureBox)("ShadowBox").Visible)
         Assert.True(Globals.Sounds.IsPlaying("トロフィ"))
@@ -102,7 +96,7 @@ Public Class WeekTests
                             listed = grid(0, 1)
                             f.DialogResult = DialogResult.OK
                         End Sub
-        GameFixture.Run(Tower, "ExecManageJob", "情報")
+        GameFixture.Run(game.Tower, "ExecManageJob", "情報")
         Assert.Equal("三階建ての塔", listed)
     End Sub
 End Class
