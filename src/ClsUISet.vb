@@ -336,8 +336,8 @@ Public Class SkillForgetDialog
     End Sub
     Private Sub Event_cListItemLeave() Handles cList.MouseLeft
 
-        ' Covers the heading at y=300 and the upper part of the effect text drawn below it.
-        CopyBackground(50, 300, 250, 150)
+        ' Covers the heading at y=300 and the effect text drawn below it.
+        CopyBackground(50, 300, 250, 170)
         DisplayPicture.Refresh()
 
     End Sub
