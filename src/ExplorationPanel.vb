@@ -140,6 +140,10 @@ Public Class ExplorationPanel
             'フィールドの直接選択を解除する
             done = 0
             done2 = 0
+            If p1 = 3 Then
+                p1 = 0
+                SelectOption(p1)
+            End If
             CopyBackground(600, 200, 200, 25)
         End If
         DisplayPicture.Refresh()
