@@ -139,10 +139,11 @@ Public Class Formation
     ''' <summary>コメット追加</summary>
     ''' <param name="kind">コメット</param>
     Private Sub AddCondition(ByVal kind As Formation.ConditionKind, ByVal value As Integer)
-        ' The key "ID" & kind allows one entry per kind, and Collection.Add throws
-        ' ArgumentException when that kind is already held. RemoveCondition and TickConditions
+        ' The key "ID" & kind allows one entry per kind, and a kind that is already held is
+        ' replaced by the new entry. RemoveCondition and TickConditions
         ' remove by the same key format, so all three must match.
         Dim entry As New UnitSlot(kind, value)
+        If Me.conditions.Contains("ID" & CInt(entry.Unit)) Then Me.conditions.Remove("ID" & CInt(entry.Unit))
         Me.conditions.Add(entry, "ID" & CInt(entry.Unit))
     End Sub
 
@@ -397,8 +398,8 @@ Public Class Formation
                 Me.modifiers(0).Advance(value)
 
             Case Formation.ConditionKind.Condition3, Formation.ConditionKind.Condition4, Formation.ConditionKind.Condition5, Formation.ConditionKind.Condition6, Formation.ConditionKind.Condition7, Formation.ConditionKind.Condition8, Formation.ConditionKind.Condition9, Formation.ConditionKind.Condition23, Formation.ConditionKind.Condition24
-                ' Applying a kind that is already held throws through AddCondition's duplicate
-                ' key.
+                ' Applying a kind that is already held replaces it with the new value in
+                ' AddCondition.
                 Me.AddCondition(kind, value)
         End Select
     End Sub
