@@ -18,9 +18,9 @@ Public Class SettingsStore
                 ' Key and value are taken by child position, not by element name.
                 Dim key As String = xmlNode.ChildNodes.Item(0).InnerText
                 Dim value As String = xmlNode.ChildNodes.Item(1).InnerText
-                ' Entries are never cleared, so a key repeated in the file or across Loads makes
-                ' Add throw.
-                key_value.Add(key, value)
+                ' Entries are never cleared; a key repeated in the file or across Loads keeps
+                ' the last value read.
+                key_value(key) = value
             Next
 
         Else
