@@ -70,6 +70,10 @@ Public Class GraphView
         InitializeComponent()
 
         ' InitializeComponent() 呼び出しの後で初期化を追加します。
+        Me.Display.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
+        state.Primary.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
+        state.Secondary.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
+        InitializeDefaults()
     End Sub
     Sub New(ByVal position As Point, ByVal controlSize As Size)
 
@@ -77,13 +81,12 @@ Public Class GraphView
         InitializeComponent()
         Me.Location = position
         Me.Size = controlSize
-        ' Only this constructor creates the bitmaps, sized to the control at this moment. Drawing
+        ' Both constructors create the bitmaps, sized to the control at this moment. Drawing
         ' needs them, and they are not resized later.
         Me.Display.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
         state.Primary.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
         state.Secondary.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
-        ' Limits, colours and flags are only set here. The parameterless constructor leaves them
-        ' at their type defaults.
+        ' Limits, colours and flags are set here, as in the parameterless constructor.
         InitializeDefaults()
     End Sub
     ''' <summary>
@@ -157,10 +160,10 @@ Public Class GraphView
         ' The primary image is drawn full size first, so the secondary image drawn next covers its
         ' left part.
         cl.DrawImage(state.Primary.Image, 0, 0, r, GraphicsUnit.Pixel)
-        ' The truncated percentage is used directly as a crop width in pixels. For example, Value
-        ' 30, Minimum 0, Maximum 100 gives 30 pixels of the secondary image, whatever the control
-        ' width.
-        Dim rr As Integer = Fix(state.Progress.Value / (state.Progress.Maximum - state.Progress.Minimum) * 100)
+        ' The filled fraction of the range is scaled to the control width in pixels. For example,
+        ' Value 30, Minimum 0, Maximum 100 on a 300 pixel wide control gives 90 pixels of the
+        ' secondary image.
+        Dim rr As Integer = Fix((state.Progress.Value - state.Progress.Minimum) / (state.Progress.Maximum - state.Progress.Minimum) * Me.Size.Width)
         If (rr > 0) Then
             r = New Rectangle(0, 0, rr, Me.Size.Height)
             cl.DrawImage(state.Secondary.Image, 0, 0, r, GraphicsUnit.Pixel)
@@ -179,7 +182,7 @@ Public Class GraphView
         Dim s As String
         ' Worked example: Value 45, Minimum 0, Maximum 200 gives 22 (22.5 truncated). With Label
         ' "HP" the text is "HP 22％".
-        Dim percent As Integer = Fix(state.Progress.Value / (state.Progress.Maximum - state.Progress.Minimum) * 100)
+        Dim percent As Integer = Fix((state.Progress.Value - state.Progress.Minimum) / (state.Progress.Maximum - state.Progress.Minimum) * 100)
         ' With ShowLabel set, the text is the label plus a percentage, or empty when ShowValue is
         ' off. With ShowLabel off, the text is the label plus the raw Value, or the label alone.
         If (state.Progress.ShowLabel) Then
