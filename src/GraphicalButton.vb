@@ -126,7 +126,7 @@ Public Class GraphicalButton
                     ' Text wider than 1000 pixels wraps, which caps the width that AutoSize can
                     ' reach.
                     requestSize = Gr.MeasureString(ste.CaptionState.Text, pen1, 1000, ste.CaptionState.Format)
-                    s = CInt(ste.CaptionState.TextOffset + requestSize.Width)
+                    s = CInt(ste.CaptionState.TextOffset + requestSize.Width + 1.0F)
                     Me.Size = New System.Drawing.Size(s, Me.Size.Height)
                     Gr.Dispose()
                     pen1.Dispose()
@@ -271,6 +271,7 @@ Public Class GraphicalButton
     Public Sub New()
         ' This call is required by the Windows Form Designer.
         InitializeComponent()
+        Call initProperty()
         AddHandler Display.Click, AddressOf Display_Click
     End Sub
     Public Sub New(ByVal Loc As Point, ByVal cSize As System.Drawing.Size, ByVal st As ButtonMode, Optional ByVal ic As Integer = 0)
@@ -306,6 +307,7 @@ Public Class GraphicalButton
         fgGraphic.DrawImage(spriteBG, 0, 0, New Rectangle(posX * Width, posY * Height, Width, Height), GraphicsUnit.Pixel)
         fgGraphic.Dispose()
         spriteBG.Dispose()
+        spriteBGImage.Dispose()
 
         ste.Buffers.PressedImage = New Bitmap(Width, Height)
         Dim fgGraphic2 As Graphics = Graphics.FromImage(ste.Buffers.PressedImage)
@@ -427,6 +429,7 @@ Public Class GraphicalButton
     ''' SourceImage and SpriteSheet.
     ''' </summary>
     Private Sub isMouseIn(ByVal drawBorder As Boolean)
+        If ste.CaptionState.SpriteSheet Is Nothing Then Exit Sub
         Dim spliceString2 As Bitmap
         Dim bgImage As New Bitmap(ste.SourceImage)
         spliceString2 = New Bitmap(Me.Size.Width, Me.Size.Height)
@@ -479,7 +482,9 @@ Public Class GraphicalButton
 
         Display.Image = spliceString2
         pen.Dispose()
+        penFont.Dispose()
         gCount.Dispose()
+        bgImage.Dispose()
     End Sub
     ''' <summary>
     ''' Redraws the sprite look using the normal or pressed buffer, and it requires SetImages to
