@@ -492,6 +492,11 @@ Public Class GraphicalLabelControl
             CreateBaseImage()
             CreateHoverImage()
             CreateActiveImage()
+
+            ' Caption.Background is drawn only while Interactive is False. It is a black tint at
+            ' 50% over the same area.
+            Helpers.OverlayColorMatrix(Me.std.Source, Me.std.Caption.Background, Me.Location, Me.Size, Color.Black, 50) '文字列表示用イメージを作成する
+
             ' 本体を作成する
 
             Dim ag As Graphics = Graphics.FromImage(Me.DisplayPicture.Image)
@@ -499,11 +504,6 @@ Public Class GraphicalLabelControl
             Call DrawBody(ag)
             Call DrawCaption(ag)
             Call DrawBorder(ag)
-
-
-            ' Caption.Background is drawn only while Interactive is False. It is a black tint at
-            ' 50% over the same area.
-            Helpers.OverlayColorMatrix(Me.std.Source, Me.std.Caption.Background, Me.Location, Me.Size, Color.Black, 50) '文字列表示用イメージを作成する
 
             ag.Dispose()
         End If
