@@ -225,9 +225,9 @@ Public Class GraphicalMovieView
                 SourceWidth = i : SourceHeight = Me.Size.Height - i : DrawOriginY = 0
             Else
                 ' Once the text fills the view, a full view height of rows is drawn at y = 0,
-                ' starting at source row i - height + 1. For example, with height 160 and i = 200,
-                ' rows start at 41.
-                SourceWidth = Me.Size.Height : SourceHeight = 0 : DrawOriginY = i - SourceWidth + 1
+                ' starting at source row i - height. For example, with height 160 and i = 200,
+                ' rows start at 40.
+                SourceWidth = Me.Size.Height : SourceHeight = 0 : DrawOriginY = i - SourceWidth
             End If
             gr.DrawImage(TempGraphics, 0, SourceHeight, New Rectangle(0, DrawOriginY, TempGraphics.Width, SourceWidth), GraphicsUnit.Pixel)
             ' The background draw above covers the border, so it is drawn again on every frame.
