@@ -159,6 +159,7 @@ Public Class GraphicalReportControl
         ' \ 20 = 10 lines. A later FontSize change alters the glyphs but not this count until
         ' SetImage runs again.
         state.VisibleLines = Me.Size.Height \ (buf.Height + 2)
+        buf.Dispose()
         ' BackColor and Padding are read only here, when the background buffer is built, so set
         ' them before SetImage.
         Helpers.OverlayColorMatrix(state.Image, state.Text.Buffer, Me.Location, Me.Size, state.Text.BorderColor, state.Text.Padding)
@@ -265,6 +266,8 @@ Public Class GraphicalReportControl
                 End If
             End If
         Next i
+        reportFont.Dispose()
+        textFormat.Dispose()
         ' Drawing runs on the UI thread between Sleep calls, so the message loop cannot paint.
         ' Refresh forces each frame onto the screen before the next pause.
         DisplayBox.Refresh()
@@ -283,7 +286,7 @@ Public Class GraphicalReportControl
         zou.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
         ' A message shorter than half a screen plus one line is drawn once, without pauses.
         If state.VisibleLines \ 2 > elm.Length - 1 Then
-            描画(zou, 0, state.VisibleLines - (elm.Length - 1))
+            描画(zou, 0, state.VisibleLines - elm.Length)
         Else
             描画(zou, 0, state.VisibleLines \ 2)
             Call Sleep(state.Delay)
@@ -366,6 +369,8 @@ Public Class GraphicalReportControl
             lines(j) = elm(j)
         Next j
         描画(zou, 0)
+        state.Scroll.Position = 0
+        state.Scroll.LastPosition = 0
         ' The scrollbar appears only when the lines outnumber the visible rows.
         If state.VisibleLines < state.LineCount Then
             state.IsScrollable = True
@@ -499,12 +504,12 @@ Public Class GraphicalReportControl
         ' Each wheel event moves one line whatever the size of Delta, and the thumb is placed from
         ' ScrollStep so it matches the drag mapping.
         If e.Delta < 0 Then
-            If state.Scroll.Position = state.LineCount - state.VisibleLines + 1 Then
+            If state.Scroll.Position = state.LineCount - state.VisibleLines Then
                 Exit Sub
             End If
             If state.LineCount <= state.VisibleLines + state.Scroll.Position + 1 Then
                 state.Scroll.Position = state.LineCount - state.VisibleLines
-                ScrollBox.Location = New Point(ScrollBox.Location.X, Me.Size.Height - ScrollBox.Size.Height)
+                ScrollBox.Location = New Point(ScrollBox.Location.X, Me.Size.Height - ScrollBox.Size.Height - state.Highlight.Margin)
             Else
                 state.Scroll.Position = state.Scroll.Position + 1
                 ScrollBox.Location = New Point(ScrollBox.Location.X, state.Highlight.Margin + Fix(state.ScrollStep * state.Scroll.Position))
