@@ -360,6 +360,9 @@ Public Class GraphicalSlider
 
     Public Sub New()
         InitializeComponent()
+        Display.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
+        state.Track.Background = New Bitmap(Me.Size.Width, Me.Size.Height)
+        Call InitializeDefaults()
     End Sub
     ''' <summary>
     ''' スライダ作成に必要な設定（ｸﾗｯｼｭ等で利用可）
@@ -600,6 +603,7 @@ Public Class GraphicalSlider
             atB4.MakeTransparent(Drawing.Color.Black)
             g.DrawImage(atB4, Me.Size.Width - state.EndCaps.EndCapWidth, 0, rect, GraphicsUnit.Pixel)
             atB4.Dispose()
+            atBs.Dispose()
             '-------------------------------------------------------------------
         Else
             'ボタンを読込んで描画する場合
@@ -809,12 +813,12 @@ Public Class GraphicalSlider
         Dim rect As Rectangle
         Dim pen As Pen
         If state.Layout.CurrentZone = HitZone.DecreaseArea Then
-            rect = New Rectangle(0, 0, state.Layout.ThumbWidth - 1, Me.Size.Height - 1)
+            rect = New Rectangle(0, 0, state.EndCaps.EndCapWidth - 1, Me.Size.Height - 1)
             pen = New Pen(Drawing.Color.Aqua, 1)
             G.DrawRectangle(pen, rect)
             pen.Dispose()
         ElseIf state.Layout.CurrentZone = HitZone.IncreaseArea Then
-            rect = New Rectangle(Me.Size.Width - state.Layout.ThumbWidth - 1, 0, state.Layout.ThumbWidth, Me.Size.Height - 1)
+            rect = New Rectangle(Me.Size.Width - state.EndCaps.EndCapWidth - 1, 0, state.EndCaps.EndCapWidth, Me.Size.Height - 1)
             pen = New Pen(Drawing.Color.Aqua, 1)
             G.DrawRectangle(pen, rect)
             pen.Dispose()
