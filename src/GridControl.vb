@@ -116,7 +116,7 @@ Public Class GridControl
             Dim G As Graphics = Graphics.FromImage(pBMP)
             Try
                 G.DrawImage(DispBox.Image, 0, 0, New Rectangle(0, 0, pBMP.Width, pBMP.Height), GraphicsUnit.Pixel)
-                If ScrollBar.Visible Then
+                If ScrollBar.Visible AndAlso ScrollBar.Image IsNot Nothing Then
                     G.DrawImage(ScrollBar.Image, ScrollBar.Location.X, ScrollBar.Location.Y, _
                     New Rectangle(0, 0, ScrollBar.ClientSize.Width, ScrollBar.ClientSize.Height), GraphicsUnit.Pixel)
                 End If
@@ -476,7 +476,9 @@ Public Class GridControl
         End If
 
 #Region "BackImage"
+        Dim pOldDispImage As Image = DispBox.Image
         DispBox.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
+        If pOldDispImage IsNot Nothing Then pOldDispImage.Dispose()
         If vGrid.Base.Image IsNot Nothing Then
             vGrid.Base.Image.Dispose()
         End If
@@ -505,10 +507,10 @@ Public Class GridControl
             Dim Herp As Integer = 0
             For Each arr As SortableRow In pValues
 
-                ' The first checked row is the first record whose column 0 text is "1".
+                ' The first checked row is the first record whose check column text is "1".
                 ' SelectedIndex stays -1 when no record matches, or when the grid is read-only or
                 ' has no check column.
-                If arr.GetText(0) = "1" Then
+                If arr.GetText(vGrid.CheckColumn) = "1" Then
                     vGrid.SelectedIndex = Herp
                     Exit For
                 End If
@@ -559,6 +561,7 @@ Public Class GridControl
         pG.DrawString(pStr, f, b, pRectf, pStrTalet) '文字入れ
         f.Dispose()
         b.Dispose()
+        pStrTalet.Dispose()
     End Sub
 
 #Region "scroll"
@@ -616,9 +619,9 @@ Public Class GridControl
     Private Sub DrawGrid(ByVal DataLeft As Integer, ByVal DataRight As Integer, ByVal FirstRow As Integer)
         Dim pRect, SrcRect As Rectangle
         Dim TextRect As RectangleF
-        Dim G As Graphics = Graphics.FromImage(DispBox.Image)
         If DataLeft < 0 Then Exit Sub
         If DataRight > vGrid.VisibleRows Then Exit Sub
+        Dim G As Graphics = Graphics.FromImage(DispBox.Image)
 
 #Region "Inside"
 
@@ -825,8 +828,10 @@ Public Class GridControl
             If vGrid.ScrollBarState.Image Is Nothing Then
                 ScrollBar.BackColor = vGrid.ScrollBarState.BackColor
             Else
+                Dim pOldScrImage As Image = ScrollBar.Image
                 ScrBuff = New Bitmap(ScrollBar.Width, ScrollBar.Height)
                 ScrollBar.Image = ScrBuff
+                If pOldScrImage IsNot Nothing Then pOldScrImage.Dispose()
                 ScrReys = Graphics.FromImage(ScrollBar.Image)
                 ScrRect = New Rectangle(0, 0, ScrollBar.Width, ScrollBar.Height)
                 ' Draws the top-left part of the scroll image at its own size, cropped to the
@@ -995,7 +1000,7 @@ Public Class GridControl
         Dim ClickImageRect As Rectangle
         If vGrid.IsReadOnly = False Then
             If vGrid.SelectedIndex <> -1 Then
-                LibArary.SetText(vGrid.CheckColumn, "0")
+                CType(pValues(vGrid.SelectedIndex), SortableRow).SetText(vGrid.CheckColumn, "0")
             End If
             If vGrid.SelectedIndex >= vGrid.TopRow AndAlso vGrid.SelectedIndex <= (vGrid.TopRow + (vGrid.VisibleRows - vGrid.HeaderRows)) Then
                 ClickImageRect = GridCellRectangle(vGrid.SelectedIndex - vGrid.TopRow, vGrid.CheckColumn)
@@ -1005,6 +1010,7 @@ Public Class GridControl
                 vGrid.SelectedIndex = -1
             Else
                 LibArary.SetText(vGrid.CheckColumn, "1")
+                vGrid.SelectedIndex = SlctRow
             End If
 
         Else
@@ -1018,7 +1024,7 @@ Public Class GridControl
 
         End If
         If SlctRow >= vGrid.TopRow AndAlso SlctRow <= (vGrid.TopRow + (vGrid.VisibleRows - vGrid.HeaderRows)) Then
-            ClickImageRect = GridCellRectangle(SlctRow - vGrid.TopRow + vGrid.HeaderRows, vGrid.CheckColumn)
+            ClickImageRect = GridCellRectangle(SlctRow - vGrid.TopRow, vGrid.CheckColumn)
             If value = True Then
                 DrawGridPic(G, pHeader.GetImage(), ClickImageRect)
             Else
