@@ -398,6 +398,7 @@ Module Helpers
 
         'リソースを解放する
         targetGraphics.Dispose()
+        attributes.Dispose()
 
         overlay.Dispose()
         sourceCopy.Dispose()
@@ -493,7 +494,9 @@ Module Helpers
         data = sourceBitmap.LockBits(rect, Imaging.ImageLockMode.ReadOnly, Imaging.PixelFormat.Format32bppArgb)
 
         '配列にピクセルデータを転送
-        System.Runtime.InteropServices.Marshal.Copy(data.Scan0, pixels, 0, pixels.Length)
+        For row As Integer = 0 To height - 1
+            System.Runtime.InteropServices.Marshal.Copy(IntPtr.Add(data.Scan0, row * data.Stride), pixels, row * width * 4, width * 4)
+        Next
 
         'ビットマップのロックを解除
         source.UnlockBits(data)
@@ -547,7 +550,7 @@ Module Helpers
         Dim g As Graphics
         Dim capture As Bitmap
         '画像を格納する解像度1.0xの原寸のサイズのBitmapの作成
-        bounds = target.RectangleToScreen(target.Bounds)
+        bounds = If(target.Parent Is Nothing, target.Bounds, target.Parent.RectangleToScreen(target.Bounds))
         capture = New Bitmap(bounds.Width, bounds.Height)
 
         'ImageオブジェクトのGraphicsオブジェクトを作成する
@@ -662,7 +665,10 @@ Module Helpers
     Public Function BytesToBitmap(ByRef data() As Byte) As Bitmap
         Dim stream As IO.MemoryStream = New IO.MemoryStream(data)
 
-        BytesToBitmap = New Bitmap(stream)
+        Using decoded As Bitmap = New Bitmap(stream)
+            BytesToBitmap = New Bitmap(decoded)
+            BytesToBitmap.SetResolution(decoded.HorizontalResolution, decoded.VerticalResolution)
+        End Using
 
         stream.Close()
         stream.Dispose()
@@ -682,6 +688,10 @@ Module Helpers
             g.MeasureCharacterRanges(text, textFont, _
             New Drawing.RectangleF(0, 0, 500, 100), layout)
         Dim bounds As RectangleF = regions(0).GetBounds(g)
+        layout.Dispose()
+        For Each measured As Drawing.Region In regions
+            measured.Dispose()
+        Next
         MeasureTextWidth = bounds.Width
     End Function
     ''' <summary>"HH:MM:SS"から"HH時間MM分"形式に変換して返す</summary>
@@ -717,8 +727,12 @@ Module Helpers
         stream = New System.IO.FileStream(path, System.IO.FileMode.Open, System.IO.FileAccess.Read)
 
         sha = New System.Security.Cryptography.SHA256CryptoServiceProvider()
-        hash = sha.ComputeHash(stream)
-        stream.Close()
+        Try
+            hash = sha.ComputeHash(stream)
+        Finally
+            stream.Close()
+            sha.Clear()
+        End Try
         ComputeFileHash = hash
     End Function
     ''' <summary>まとめる物の値を区切り文字でつないで返す</summary>
