@@ -12,7 +12,7 @@ Public Class ImageCache
     Dim entry As CachedImage
     For Each entry In Me.mycoImages
 
-      If entry.Key = imageKey Then
+      If String.Equals(entry.Key, imageKey, StringComparison.OrdinalIgnoreCase) Then
         found = True
         Exit For
       End If
