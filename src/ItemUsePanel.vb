@@ -135,6 +135,7 @@ Public Class ItemUsePanel : Inherits MessageDialog
         Else
             For mI = 0 To 9
                 btGroupCk1(mI).ShowPressedImage = False
+                btGroupCk1(mI).Enabled = False
             Next
         End If
         ' Any row check or uncheck requires a fresh count pick before OK can be pressed.
