@@ -98,8 +98,8 @@ Public Class MainForm
 
             'ゲームデータクラス読み込み
             Dim gdata As New TrialDataLoader
-            ' The result of LoadGameData is not checked, so it never changes res.
-            gdata.LoadGameData("体験版　魔術師の塔")
+            ' The result of LoadGameData decides whether the later stages run.
+            res = gdata.LoadGameData("体験版　魔術師の塔")
         End If
         'ゲームの画像をセット
         If res Then
