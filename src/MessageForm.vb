@@ -100,7 +100,7 @@ Public Class MessageForm
                 .Visible = True
             End With
             picBack.Controls.Add(cText)
-            cmdOK.Interactive = False
+            cmdOK.Interactive = (_r <> "")
         End If
 
 
@@ -160,7 +160,7 @@ Public Class MessageForm
 
         ' A start at or below the minimum leaves OK off until the slider moves above it.
         If FR <= minV Then
-            cmdOK.Enabled = False
+            cmdOK.Interactive = False
         End If
 
     End Sub
