@@ -54,11 +54,15 @@ Public Class BattleTests
                                    Dim f As BattleForm2 = Application.OpenForms.OfType(Of BattleForm2)().FirstOrDefault(Function(b) b.Visible)
                                    If busy OrElse f Is Nothing OrElse Side(f, "_win_ai").HasNoActiveUnits() OrElse Side(f, "_eny_ai").HasNoActiveUnits() Then Exit Sub
                                    busy = True
-                                   Dim y As Integer = 40 + 60 * Enumerable.Range(0, 6).First(Function(i) Side(f, "_win_ai").GetCharges(i) > 0)
-                                   GameFixture.Run(f, "Display_MouseMove", f, New MouseEventArgs(MouseButtons.None, 0, 100, y, 0))
-                                   GameFixture.Run(f, "Display_MouseClick", f, New MouseEventArgs(MouseButtons.Left, 1, 100, y, 0))
-                                   turn += 1
-                                   If afterTurn IsNot Nothing Then afterTurn(f, turn)
+                                   Dim row As Integer = Enumerable.Range(0, 6).First(Function(i) Side(f, "_win_ai").GetCharges(i) > 0)
+                                   Dim uses As Integer = Side(f, "_win_ai").GetCharges(row)
+                                   GameFixture.Run(f, "Display_MouseMove", f, New MouseEventArgs(MouseButtons.None, 0, 100, 40 + 60 * row, 0))
+                                   GameFixture.Run(f, "Display_MouseClick", f, New MouseEventArgs(MouseButtons.Left, 1, 100, 40 + 60 * row, 0))
+                                   ' A click while the screen is still opening starts no turn.
+                                   If Side(f, "_win_ai").GetCharges(row) < uses Then
+                                       turn += 1
+                                       If afterTurn IsNot Nothing Then afterTurn(f, turn)
+                                   End If
                                    busy = False
                                End Sub
             t.Start()
