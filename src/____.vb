@@ -163,7 +163,7 @@ Public Class TrophyScreen : Inherits MessageDialog
                 CopyBackground(600, 30, 200, 470)
                 DisplayPicture.Refresh()
             Case "技"
-                CopyBackground(610, 50, 200, 400)
+                CopyBackground(610, 50, 200, 420)
                 DisplayPicture.Refresh()
             Case "コア"
                 CopyBackground(600, 50, 200, 400)
