@@ -448,6 +448,12 @@ Public Class GraphicalLabelControl
     Public Sub New()
         '初期化
         InitializeComponent()
+        DisplayPicture.Image = New Bitmap(Size.Width, Size.Height)
+        std.BaseLayer.BaseImage = New Bitmap(Size.Width, Size.Height)
+        std.HoverLayer.HoverImage = New Bitmap(Size.Width, Size.Height)
+        std.ActiveLayer.Image = New Bitmap(Size.Width, Size.Height)
+        std.Caption.Background = New Bitmap(Size.Width, Size.Height)
+        InitializeProperties()
     End Sub
 
     '    @param  point座標

@@ -113,6 +113,9 @@ Public Class GraphicalMovieView
         InitializeComponent()
 
         ' InitializeComponent() 呼び出しの後で初期化を追加します。
+        Display.Image = New Bitmap(Size.Width, Size.Height)
+        GlobalMatrix.Text.TextLayer = New Bitmap(Size.Width, Size.Height)
+        Call ClearGlobalMatrix()
         AddHandler Display.Click, AddressOf Display_Click
     End Sub
     Public Sub New(tLocation As Point, tSize As Size)

@@ -132,7 +132,10 @@ Public Class GraphicalReportControl
         Call InitializeComponent()
 
         ' InitializeComponent() 呼び出しの後で初期化を追加します。
-
+        DisplayBox.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
+        state.Text.Buffer = New Bitmap(Me.Size.Width, Me.Size.Height)
+        Me.DisplayBox.Controls.Add(Me.ScrollBox)
+        Call 初期設定()
     End Sub
     ''' <summary>
     ''' Creates the display image and the background buffer at the control size. SetImage, SetText

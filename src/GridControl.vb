@@ -308,6 +308,8 @@ Public Class GridControl
     Public Sub New()
         ' この呼び出しは、コンポーネント デザイナで必要です。
         InitializeComponent()
+        Me.DispBox.Controls.Add(ScrollBar)
+        PropertyDefaultInit()
     End Sub
     ''' <summary>
     ''' Location must be given here because LoadData cuts the background at that point. BaseImage is
