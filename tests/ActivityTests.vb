@@ -219,11 +219,19 @@ Public Class ActivityTests
         game.NewGame(element:=1, bonus:=3)                          ' マテリアル: 古びた木片 (found in はじまりの森)
         Dim id As Integer = Globals.Items.GetPlayerIdByKey(0)
         Dim owned As Integer = Globals.Monsters.GetCompanionValue(1, ItemState.StatKind.Count)
+        Dim dropped As Boolean
         OnNext(Of ExplorationPanel)(Sub(f)
-                                        ClickRow(CType(GameFixture.Member(f, "cList"), GridControl), 0)
+                                        Dim list As GridControl = CType(GameFixture.Member(f, "cList"), GridControl)
+                                        Dim chk() As GraphicalButton = CType(GameFixture.Member(f, "chk"), GraphicalButton())
+                                        ClickRow(list, 0)
                                         OnNext(Of MaterialSelectForm)(Sub(m) PickAndOk(m, 1))
                                         f.BeginInvoke(Sub()
-                                                          Toggle(CType(GameFixture.Member(f, "chk"), GraphicalButton())(3))   ' 指定マテリアル
+                                                          Toggle(chk(3))                                    ' 指定マテリアル
+                                                          ClickRow(list, 0)                                 ' the area unchecked drops its material
+                                                          dropped = chk(0).ShowPressedImage AndAlso Not chk(3).ShowPressedImage
+                                                          ClickRow(list, 0)
+                                                          OnNext(Of MaterialSelectForm)(Sub(m) PickAndOk(m, 1))
+                                                          Toggle(chk(3))
                                                           PressOk(f)
                                                       End Sub)
                                     End Sub)
@@ -235,6 +243,7 @@ Public Class ActivityTests
                               Assert.Contains("はじまりの森</color>を探索中", AdvanceWeek())
                               Assert.Contains("はじまりの森</color>から帰還" & vbCrLf & "<color=#ff69b4>古びた木片</color>を2個入手しました", AdvanceWeek())
                           End Sub)
+        Assert.True(dropped)
         Assert.Equal(owned + 2, Globals.Monsters.GetCompanionValue(1, ItemState.StatKind.Count))
         Assert.Equal(CharacterStats.Phase2.Stage0, Status(id))
         Assert.Equal(id, Occupant(1, 1))

@@ -201,8 +201,11 @@ Public Class ShopTests
         Menu(Of AlchemyDialog)("錬金", Sub(f)
             Pick(f, item)
             Arm(Of ItemUsePanel)(Sub(p)
-                Pick(p, 101)
                 Dim counts() As GraphicalButton = CType(GameFixture.Member(p, "btGroupCk1"), GraphicalButton())
+                Pick(p, 101)
+                Pick(p, 101)
+                Assert.False(counts(0).Enabled)    ' unchecked: no count to give
+                Pick(p, 101)
                 Assert.True(counts(4).Enabled)
                 Assert.False(counts(5).Enabled)    ' only 5 held
                 Click(counts(2))
