@@ -383,7 +383,7 @@ Public Class SessionData
     ''' Combat the facility kind (Energy), Support the occupant (Hunger) and Special the reserved
     ''' occupant (Sleep). The id (Morale) has no member, and any other number returns 0.
     ''' </summary>
-    Public Function cnz(ByVal field As ActionType) As Integer
+    Public Function GetField(ByVal field As ActionType) As Integer
         Dim result As Integer = 0
         Select Case field
             Case ActionType.Physical
@@ -419,7 +419,7 @@ Public Class MaterialInfo
     Private levelValue As Integer
     ''' <summary>
     ''' There is no member with value 2. FacilityWindow passes Fire (4) and Dark (8) to
-    ''' Trophies.blf, so renumbering these members changes what that window reads.
+    ''' Trophies.GetMaterialStat, so renumbering these members changes what that window reads.
     ''' </summary>
     Enum Element
         Neutral = 1
@@ -504,7 +504,7 @@ Public Class MaterialInfo
     ''' Returns the field that an Element member numbers (the Parse field index plus one). The name
     ''' and any unlisted number return 0.
     ''' </summary>
-    Public Function cpm(ByVal field As Element) As Integer
+    Public Function GetField(ByVal field As Element) As Integer
         Dim result As Integer = 0
         Select Case field
             Case Element.Neutral

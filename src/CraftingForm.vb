@@ -338,7 +338,7 @@ Partial Public Class CraftingForm
             Dim name As String = ""
 
             Dim flag As Boolean = False
-            ' The only way out is btr returning True for the name. A cancelled dialog leaves name
+            ' The only way out is IsPetNameFree returning True for the name. A cancelled dialog leaves name
             ' at its previous value, and that value is checked again.
             Do
                 'メッセージウィンドウの描画
@@ -353,7 +353,7 @@ Partial Public Class CraftingForm
                 ' it is freed only after the loop.
                 form.Dispose()
 
-                If Globals.Items.HasPetNamed(name) = False Then
+                If Globals.Items.IsPetNameFree(name) = False Then
                     flag = False
                     ConfirmDialog.ShowMessage(Me.DisplayPicture, name & "はすでに使われています", "", "", 50)
                 Else

@@ -251,8 +251,8 @@ Partial Public Class CreatureRoster
 
 
                 Dim slot As Integer
-                ' All six slots go to azv. A slot whose TryGetBuff fails is sent as 0/0, so
-                ' nothing left from an earlier slot's buff is passed on. This loop runs before azs
+                ' All six slots go to SetFacilityBonus. A slot whose TryGetBuff fails is sent as 0/0, so
+                ' nothing left from an earlier slot's buff is passed on. This loop runs before UpgradeFacility
                 ' reads .Bonus.
                 For slot = 0 To 5
                     If .TryGetBuff(slot, buffId, buffValue) = False Then
@@ -263,8 +263,8 @@ Partial Public Class CreatureRoster
                 Next
 
                 Dim chaosValue As Integer
-                ' Integer division truncates before the sum: epx 200, mana 40, elementScore 5,
-                ' level 10 gives 20 + 5 + 10 = 35. Mana above epx makes the first term negative.
+                ' Integer division truncates before the sum: TurnIndex 200, mana 40, elementScore 5,
+                ' level 10 gives 20 + 5 + 10 = 35. Mana above TurnIndex makes the first term negative.
                 chaosValue = (Globals.Trophies.TurnIndex - .GetMana()) \ 8 + elementScore + .Level
                 'if + addが0とかだとカオスパラメーターのランダムが0～になる
 

@@ -227,7 +227,7 @@ Partial Public Class CreatureRoster
 		For Each pet As CharacterStats2 In Attributes
 			With pet
 				If .Generation = id Then
-					' Records the action at the current epx tick.
+					' Records the action at the current TurnIndex tick.
 					.AddAction(Globals.Trophies.TurnIndex, slot, itemId)
 					Exit Sub
 				End If
@@ -275,7 +275,7 @@ Partial Public Class CreatureRoster
 		Next
 		Return result
 	End Function
-	Public Function HasPetNamed(ByVal petName As String) As Boolean
+	Public Function IsPetNameFree(ByVal petName As String) As Boolean
 		' True means no pet has this exact name yet; the comparison is case-sensitive under the
 		' default Option Compare Binary.
 		Dim result As Boolean = True
@@ -352,7 +352,7 @@ Partial Public Class CreatureRoster
 		Dim speciesId As Integer
 		Dim weeks As Integer
 		speciesId = GetPlayerCategoryValue(id, CharacterStats2.StatusField.Focus)
-		' Age counts whole spans of 48 ticks of epx since the _9 value, and weeks holds the
+		' Age counts whole spans of 48 ticks of TurnIndex since the Mana value, and weeks holds the
 		' remainder (0 to 47). With 100 ticks elapsed, age is 2 and weeks is 4.
 		age = (Globals.Trophies.TurnIndex - (GetPlayerCategoryValue(id, CharacterStats2.StatusField.Mana))) \ 48
 		weeks = (Globals.Trophies.TurnIndex - GetPlayerCategoryValue(id, CharacterStats2.StatusField.Mana) - age * 48)
@@ -694,7 +694,7 @@ Partial Public Class CreatureRoster
 		' id.
 		Try
 			Dim item As ItemData = CType(Cooldowns.Item("ID" & itemId), ItemData)
-			value = item.dpr(category)
+			value = item.GetField(category)
 		Catch ex As Exception
 			value = 0
 		End Try

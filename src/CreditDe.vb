@@ -133,10 +133,10 @@ Public Class PurchaseDialog
         ' Charges the same gauge and amount that 素材画像 checked. OK is only enabled after a
         ' check passed with one box pressed, so the Else branch is the element-less payment.
         If cCheck1.ShowPressedImage Then
-            Globals.Monsters.SetGaugeMax(Globals.Monsters.GetManuscriptValue(素材ID, ItemDefinition.DefinitionStat.Cost), Globals.Monsters.GetManuscriptValue(素材ID, ItemDefinition.DefinitionStat.Price) \ 5)
+            Globals.Monsters.ReduceGauge(Globals.Monsters.GetManuscriptValue(素材ID, ItemDefinition.DefinitionStat.Cost), Globals.Monsters.GetManuscriptValue(素材ID, ItemDefinition.DefinitionStat.Price) \ 5)
         Else
             ' CInt rounds to the nearest integer with halves to even, so Price 12 charges 5.
-            Globals.Monsters.SetGaugeMax(0, CInt(Globals.Monsters.GetManuscriptValue(素材ID, ItemDefinition.DefinitionStat.Price) / 2.5))
+            Globals.Monsters.ReduceGauge(0, CInt(Globals.Monsters.GetManuscriptValue(素材ID, ItemDefinition.DefinitionStat.Price) / 2.5))
         End If
         Globals.Monsters.AddEquipment(素材ID)
         Globals.Sounds.Play("お金")
@@ -291,7 +291,7 @@ Public Class ItemDefinition
     ''' 種類を指定して値を獲得
     ''' </summary>
     ''' <param name="種類"></param>
-    Public Function bea(ByVal 種類 As DefinitionStat) As Integer
+    Public Function GetStat(ByVal 種類 As DefinitionStat) As Integer
         ' A kind with no case (2, the name) returns 0.
         Dim 値 As Integer = 0
         Select Case 種類

@@ -61,7 +61,7 @@ Partial Public Class DojoWindow
     End Sub
 
     Private Sub RegisterSchedule() Handles MyBase.Confirmed
-        ' The fourth argument is bsg of the selected skill with DojoStat.Endurance. The last
+        ' The fourth argument is GetEquipmentValue of the selected skill with DojoStat.Endurance. The last
         ' argument is always 0.
         Globals.Items.SetSlotAssignment(facilityId, CharacterStats.Phase2.Stage7, selectedId, Globals.Items.GetEquipmentValue(selectedId, DojoRecord.DojoStat.Endurance), ownerId, 0)
     End Sub

@@ -17,8 +17,8 @@ Partial Public Class FacilityWindow
             .[ReadOnly] = False
             .VisibleRows = 21
             .SetScrollImage(Globals.Images.GetImage("スクロール"))
-            ' The rows come from blo(blj(facility, Physical)), and PlaceFacility passes that
-            ' same blj value to bll.
+            ' The rows come from GetFacilityRows(GetFacilityStat(facility, Physical)), and PlaceFacility passes
+            ' that same value to SetFacilityKind.
             .LoadData(Globals.Table.GetHeadersNamed("施設設置"), Globals.Trophies.GetFacilityRows(Globals.Trophies.GetFacilityStat(facility, SessionData.ActionType.Physical)))
             .Enabled = True
             .Visible = True
@@ -66,7 +66,7 @@ Partial Public Class FacilityWindow
         If cList.IsRowChecked(row) Then
             selectedId = cList.GetCellText(row, "ID")
 
-            ' OK is enabled only when the gauge value is at least the second blf value, so an
+            ' OK is enabled only when the gauge value is at least the second GetMaterialStat value, so an
             ' equal amount is enough. The check runs again on every row selection.
             If Globals.Monsters.GetGaugeValue(Globals.Trophies.GetMaterialStat(selectedId, MaterialInfo.Element.Fire)) >= Globals.Trophies.GetMaterialStat(selectedId, MaterialInfo.Element.Dark) Then
                 OkButtonEnabled = True
@@ -82,7 +82,7 @@ Partial Public Class FacilityWindow
 
     Private Sub PlaceFacility() Handles MyBase.Confirmed
         '素材減少
-        Globals.Monsters.SetGaugeMax(Globals.Trophies.GetMaterialStat(selectedId, MaterialInfo.Element.Fire), Globals.Trophies.GetMaterialStat(selectedId, MaterialInfo.Element.Dark))
+        Globals.Monsters.ReduceGauge(Globals.Trophies.GetMaterialStat(selectedId, MaterialInfo.Element.Fire), Globals.Trophies.GetMaterialStat(selectedId, MaterialInfo.Element.Dark))
         '施設追加
         Globals.Trophies.SetFacilityKind(Globals.Trophies.GetFacilityStat(facility, SessionData.ActionType.Physical), Globals.Trophies.GetFacilityStat(facility, SessionData.ActionType.Mental), selectedId)
     End Sub

@@ -367,7 +367,7 @@ Partial Public Class GameDataStore
 
     Public Function GetManuscriptValue(ByVal manuscriptId As Integer, ByVal stat As ItemDefinition.DefinitionStat) As Integer
         Dim definition As ItemDefinition = CType(manuscripts("ID" & manuscriptId), ItemDefinition)
-        Dim result As Integer = definition.bea(stat)
+        Dim result As Integer = definition.GetStat(stat)
         Return result
     End Function
 
@@ -1067,7 +1067,7 @@ Partial Public Class GameDataStore
 
     Public Sub AddResearchPoints(ByVal points As Integer)
         Dim companion As ItemState = CType(companions("ID" & researchTarget.ReadValue()), ItemState)
-        companion.bbj(points)
+        companion.AdvanceResearch(points)
     End Sub
 
     Public Sub SetResearchProgress(ByVal targetId As Integer, ByVal level As Integer)
@@ -1283,7 +1283,7 @@ Partial Public Class GameDataStore
         End Select
     End Sub
 
-    Public Sub SetGaugeMax(ByVal kind As Element, ByVal amount As Integer)
+    Public Sub ReduceGauge(ByVal kind As Element, ByVal amount As Integer)
         Select Case kind
             Case Element.None
                 noneGauge.Retreat(amount)
@@ -1434,7 +1434,7 @@ Partial Public Class GameDataStore
     ''' <summary>
     ''' 空いている施設番号で新しい施設(コア)を追加する
     ''' </summary>
-    Public Sub bac(ByVal grade As Integer)
+    Public Sub AddFacility(ByVal grade As Integer)
         Dim facility As CoreData
         Dim id As Integer = GetFreeFacilityId()
         facility = New CoreData(id, grade, "ID" & id)
@@ -1673,7 +1673,7 @@ Partial Public Class GameDataStore
         researchTarget.WriteValue(0)
         researchLevel.WriteValue(0)
 
-        bac(mode)
+        AddFacility(mode)
     End Sub
 
     Public Sub New()

@@ -1463,7 +1463,7 @@ Public Class GameSession
         Dim material As MaterialInfo
         material = DirectCast(bookDefinitions("ID" & materialId), MaterialInfo)
 
-        Dim result As Integer = material.cpm(field)
+        Dim result As Integer = material.GetField(field)
         Return result
     End Function
     Public Function GetMaterialStatForKind(ByVal floor As Integer, ByVal slot As Integer, ByVal field As MaterialInfo.Element) As Integer
@@ -1473,7 +1473,7 @@ Public Class GameSession
         If facilityId > 0 Then
             Dim material As MaterialInfo
             material = DirectCast(bookDefinitions("ID" & Me.GetFacilityStat(facilityId, SessionData.ActionType.Combat)), MaterialInfo)
-            result = material.cpm(field)
+            result = material.GetField(field)
         Else
             result = 0
 
@@ -1513,7 +1513,7 @@ Public Class GameSession
         Dim facility As SessionData
         facility = DirectCast(towerRooms("ID" & facilityId), SessionData)
 
-        Dim result As Integer = facility.cnz(field)
+        Dim result As Integer = facility.GetField(field)
         Return result
     End Function
 

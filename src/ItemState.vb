@@ -75,7 +75,7 @@ Public Class ItemState
     ''' 鑑定クラス（研究度）を進める
     ''' </summary>
     ''' <param name="値"></param>
-    Public Sub bbj(ByVal 値 As Integer)
+    Public Sub AdvanceResearch(ByVal 値 As Integer)
         ' Research points raise Health, which the counter keeps at its Maximum of 100.
         鑑定クラス.Advance(値)
     End Sub

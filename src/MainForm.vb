@@ -36,7 +36,7 @@ Public Class MainForm
     ''' <summary>
     ''' Blocks closing only while m_isOnColse is set; MinimizeBox is turned off over the same span.
     ''' </summary>
-    Private Sub cmp(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub MainForm_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         If m_isOnColse Then
             e.Cancel = True
         End If
@@ -105,7 +105,7 @@ Public Class MainForm
         If res Then
             m_cTitle.SetProgressText("画像データ読み込み")
 
-            Dim imges As New ReservedSlot
+            Dim imges As New TrialImageLoader
             res = imges.ImageCreate()
             Dim testF As New ReservedEntry
         End If

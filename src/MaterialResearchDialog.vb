@@ -104,9 +104,9 @@ Public Class MaterialResearchDialog
                 Dim clsSelect As New MaterialSelectForm(Me.Location, Me.Size, col, "選択", "加工装置")
 
                 If clsSelect.ShowDialog = Windows.Forms.DialogResult.OK Then
-                    ' The gauge is set from the chosen entry's completion cost before the slot is
+                    ' The chosen entry's completion cost is taken from the gauge before the slot is
                     ' filled. The right-click path gives that cost back through AddGauge.
-                    Globals.Monsters.SetGaugeMax(CType(mMaterialID, GameDataStore.Element), Globals.Monsters.GetCompanionCompletionCost(clsSelect.GetSelectedId()))
+                    Globals.Monsters.ReduceGauge(CType(mMaterialID, GameDataStore.Element), Globals.Monsters.GetCompanionCompletionCost(clsSelect.GetSelectedId()))
 
                     Globals.Monsters.AddProduction(mProduceID, clsSelect.GetSelectedId(), i, False)
 

@@ -326,7 +326,7 @@ Public Class ItemData
     ''' 種類を指定して値を返す
     ''' </summary>
     ''' <param name="category">ItemCategory, the ParseLine column plus one</param>
-    Public Function dpr(ByVal category As ItemCategory) As Integer
+    Public Function GetField(ByVal category As ItemCategory) As Integer
         ' Column 1, the name, has no member. A value with no case returns 0.
         Dim value As Integer = 0
         Select Case category
@@ -865,7 +865,7 @@ Public Class Viewport
     End Property
 
 End Class
-Public Class ReservedSlot
+Public Class TrialImageLoader
 
     Public Function ImageCreate() As Boolean
         Dim ReturnBool As Boolean

@@ -121,7 +121,7 @@ Public Class TicketShopDialog
                     ConfirmDialog.ShowMessage(DisplayPicture, Globals.Items.GetCreatureName(recipeIndex) & "のレシピを入手しました", "", "", 50)
                     _resultText = Helpers.AppendLine(_resultText, Globals.Trophies.ClaimTrophy(GameSession.TrophyType.RecipesAcquired, Globals.Items.CountActive()))
                 Case 4
-                    Globals.Monsters.bac(rewardId)
+                    Globals.Monsters.AddFacility(rewardId)
                     _resultText = Helpers.AppendLine(_resultText, Globals.Monsters.BuildFacilityStatSummary())
                 Case 5
                     skillBookId = Globals.Items.GetSkillIdsByKind(rewardId, False)

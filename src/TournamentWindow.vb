@@ -29,7 +29,7 @@ Public Class TournamentWindow
 
         '項目リスト
         DrawCaption("大会スケジュール", 620, 250, 180, 20, Color.White, StringAlignment.Near, StringAlignment.Center, True)
-        ' Passes True to bjm, while DojoWindow passes False for the same caption.
+        ' Passes True to BuildTournamentSchedule, while DojoWindow passes False for the same caption.
         DrawCaption(Globals.Trophies.BuildTournamentSchedule(facilityId, True), 620, 270, 180, 400, Color.White, StringAlignment.Near, StringAlignment.Near, True)
 
     End Sub
@@ -66,7 +66,7 @@ Public Class TournamentWindow
     End Sub
 
     Private Sub RegisterSchedule() Handles MyBase.Confirmed
-        ' The fourth argument is bse of the selected skill with ProgressKind.Tier. The last
+        ' The fourth argument is GetSkillLevelValue of the selected skill with ProgressKind.Tier. The last
         ' argument is always 0.
         Globals.Items.SetSlotAssignment(facilityId, CharacterStats.Phase2.Stage6, selectedId, Globals.Items.GetSkillLevelValue(selectedId, TrainingProgress.ProgressKind.Tier), ownerId, 0)
     End Sub

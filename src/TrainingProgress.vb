@@ -11,7 +11,7 @@ Public Class TrainingProgress
     Private tierValue As Integer
     Private counter As BoundedCounter
     ''' <summary>
-    ''' TournamentWindow passes Tier (7) to bse, so these values must stay fixed.
+    ''' TournamentWindow passes Tier (7) to GetSkillLevelValue, so these values must stay fixed.
     ''' </summary>
     Enum ProgressKind
         Stage = 1

@@ -348,7 +348,7 @@ Public Class ShopTests
             Pick(f, CInt(CType(Globals.Monsters.GetEquippedRows()(0), SortableRow).GetText(12)))
             Assert.False(OkEnabled(f))     ' 錬金に使うマテリアルがありません
         End Sub)
-        Globals.Monsters.bac(1)                                ' a second fire core
+        Globals.Monsters.AddFacility(1)                                ' a second fire core
         Dim guided() As Integer = Nothing, shown As Integer = messages.Count
         Menu(Of AppraisalForm)("モンスター作成", Sub(f)
             Pick(f, 2)
@@ -366,10 +366,10 @@ Public Class ShopTests
         Assert.Equal(shown + 1, messages.Count)                ' 使用できるマテリアルがありません
         Assert.Equal({1, 5}, guided)                           ' a fire material, then any
         For Each name As String In {"二", "三", "四"}
-            Globals.Monsters.bac(1)
+            Globals.Monsters.AddFacility(1)
             Globals.Items.CreateCompanion(CInt(CType(Globals.Monsters.GetFacilityEffectRows()(0), SortableRow).GetText(5)), 1, name)
         Next
-        Globals.Monsters.bac(1)
+        Globals.Monsters.AddFacility(1)
         Assert.Equal(1, Menu(Of AppraisalForm)("モンスター作成", Sub(f) Assert.Fail("opened with four monsters")))
         Do While Globals.Trophies.GetAvailablePerkRows().Count > 0
             Globals.Trophies.ActivatePerk(CInt(CType(Globals.Trophies.GetAvailablePerkRows()(0), SortableRow).GetText(4)))
