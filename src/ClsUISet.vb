@@ -297,8 +297,7 @@ Public Class SkillForgetDialog
     ''' </summary>
     Private mSelectIndex As Integer
     Public Function GetSelectedSkillId() As Integer
-        Dim int As Integer = mSelectIndex
-        Return (int)
+        Return mSelectIndex
     End Function
     Public Sub New(ByVal pos As Point, ByVal sz As Size, ByVal MonsterNo As Integer, ByVal str1 As String, Optional ByVal str As String = "閉じる")
         MyBase.New(pos, sz, str)

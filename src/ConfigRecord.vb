@@ -73,8 +73,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Label() As String
         Get
-            Dim result As String = _label
-            Return result
+            Return _label
         End Get
         Set(ByVal value As String)
             ' Any string, including Nothing, is stored as given.
@@ -86,8 +85,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Id() As Integer
         Get
-            Dim result As Integer = _id
-            Return result
+            Return _id
         End Get
         Set(ByVal value As Integer)
             ' Setters store the value without checks, so negative numbers and out-of-range numbers
@@ -100,8 +98,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Value1() As Integer
         Get
-            Dim result As Integer = _value1
-            Return result
+            Return _value1
         End Get
         Set(ByVal value As Integer)
             _value1 = value
@@ -112,8 +109,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Value2() As Integer
         Get
-            Dim result As Integer = _value2
-            Return result
+            Return _value2
         End Get
         Set(ByVal value As Integer)
             _value2 = value
@@ -124,8 +120,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Value3() As Integer
         Get
-            Dim result As Integer = _value3
-            Return result
+            Return _value3
         End Get
         Set(ByVal value As Integer)
             _value3 = value
@@ -136,8 +131,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Value4() As Integer
         Get
-            Dim result As Integer = _value4
-            Return result
+            Return _value4
         End Get
         Set(ByVal value As Integer)
             _value4 = value
@@ -148,8 +142,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Value5() As Integer
         Get
-            Dim result As Integer = _value5
-            Return result
+            Return _value5
         End Get
         Set(ByVal value As Integer)
             _value5 = value
@@ -160,8 +153,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Value6() As Integer
         Get
-            Dim result As Integer = _value6
-            Return result
+            Return _value6
         End Get
         Set(ByVal value As Integer)
             _value6 = value
@@ -172,8 +164,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Value7() As Integer
         Get
-            Dim result As Integer = _value7
-            Return result
+            Return _value7
         End Get
         Set(ByVal value As Integer)
             _value7 = value
@@ -184,8 +175,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Value8() As Integer
         Get
-            Dim result As Integer = _value8
-            Return result
+            Return _value8
         End Get
         Set(ByVal value As Integer)
             _value8 = value
@@ -196,8 +186,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Value9() As Integer
         Get
-            Dim result As Integer = _value9
-            Return result
+            Return _value9
         End Get
         Set(ByVal value As Integer)
             _value9 = value
@@ -208,8 +197,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Value10() As Integer
         Get
-            Dim result As Integer = _value10
-            Return result
+            Return _value10
         End Get
         Set(ByVal value As Integer)
             _value10 = value
@@ -220,8 +208,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Value11() As Integer
         Get
-            Dim result As Integer = _value11
-            Return result
+            Return _value11
         End Get
         Set(ByVal value As Integer)
             _value11 = value
@@ -232,8 +219,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Value12() As Integer
         Get
-            Dim result As Integer = _value12
-            Return result
+            Return _value12
         End Get
         Set(ByVal value As Integer)
             _value12 = value
@@ -244,8 +230,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Value13() As Integer
         Get
-            Dim result As Integer = _value13
-            Return result
+            Return _value13
         End Get
         Set(ByVal value As Integer)
             _value13 = value
@@ -256,8 +241,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Value14() As Integer
         Get
-            Dim result As Integer = _value14
-            Return result
+            Return _value14
         End Get
         Set(ByVal value As Integer)
             _value14 = value
@@ -268,8 +252,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Value15() As Integer
         Get
-            Dim result As Integer = _value15
-            Return result
+            Return _value15
         End Get
         Set(ByVal value As Integer)
             _value15 = value
@@ -280,8 +263,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Value16() As Integer
         Get
-            Dim result As Integer = _value16
-            Return result
+            Return _value16
         End Get
         Set(ByVal value As Integer)
             _value16 = value
@@ -292,8 +274,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Value17() As Integer
         Get
-            Dim result As Integer = _value17
-            Return result
+            Return _value17
         End Get
         Set(ByVal value As Integer)
             _value17 = value
@@ -304,8 +285,7 @@ Public Class ConfigRecord
     ''' </summary>
     Public Property Value18() As Integer
         Get
-            Dim result As Integer = _value18
-            Return result
+            Return _value18
         End Get
         Set(ByVal value As Integer)
             _value18 = value

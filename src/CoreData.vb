@@ -75,8 +75,7 @@ Public Class CoreData
         s(7) = Helpers.RemoveLastChar(s(7))
         s(8) = Helpers.RemoveLastChar(s(8))
         s(9) = Me.coreLv.ReadValue
-        Dim detadata As String = Join(s, ";") '文字列連結
-        Return detadata
+        Return Join(s, ";") '文字列連結
     End Function
     Public Sub New(ByVal datadata As String) 'ロードなど既存のデータを初期化する
         Dim d As String = datadata
@@ -275,20 +274,17 @@ Public Class CoreData
     End Property
     Public ReadOnly Property Id As Integer
         Get
-            Dim s As Integer = Me.coreId
-            Return s
+            Return Me.coreId
         End Get
     End Property
     Public ReadOnly Property Grade As Integer
         Get
-            Dim i As Integer = Me.coreGrade
-            Return i
+            Return Me.coreGrade
         End Get
     End Property
     Public ReadOnly Property Rank As Integer
         Get
-            Dim s As Integer = Me.coreRank.ReadValue
-            Return s
+            Return Me.coreRank.ReadValue
         End Get
     End Property
     Public ReadOnly Property ProgressPercent As Integer
@@ -308,8 +304,7 @@ Public Class CoreData
 
     Public ReadOnly Property Level As Integer
         Get
-            Dim s As Integer = Me.coreLv.ReadValue
-            Return s
+            Return Me.coreLv.ReadValue
         End Get
     End Property
 

@@ -97,32 +97,27 @@ Public Class CounterRecord
     End Property
     Public ReadOnly Property Id() As Integer
         Get
-            Dim result As Integer = _id
-            Return result
+            Return _id
         End Get
     End Property
     Public ReadOnly Property Value1() As Integer
         Get
-            Dim result As Integer = _value1
-            Return result
+            Return _value1
         End Get
     End Property
     Public ReadOnly Property Value2() As Integer
         Get
-            Dim result As Integer = _value2
-            Return result
+            Return _value2
         End Get
     End Property
     Public ReadOnly Property Value3() As Integer
         Get
-            Dim result As Integer = _value3
-            Return result
+            Return _value3
         End Get
     End Property
     Public ReadOnly Property Value4() As Integer
         Get
-            Dim result As Integer = _value4
-            Return result
+            Return _value4
         End Get
     End Property
     Public Function GetValue(ByVal slot As CounterRecord.CounterSlot) As Integer

@@ -54,8 +54,7 @@ Partial Public Class CreatureRoster
         'ブック名称を返す
         Dim book As CharacterStats3
         book = DirectCast(Flags.Item("ID" + id.ToString), CharacterStats3)
-        Dim title As String = book.Title2
-        Return title
+        Return book.Title2
     End Function
 
     Public Function GetCreatureStat(ByVal id As Integer, ByVal kind As CharacterStats3.StatKind) As Integer

@@ -555,13 +555,11 @@ Partial Public Class CreatureRoster
     End Function
 
     Public Function GetPlayerCount() As Integer
-        Dim result As Integer = Me.Attributes.Count
-        Return result
+        Return Me.Attributes.Count
     End Function
 
     Public Function GetSlotCount() As Integer
-        Dim result As Integer = 4
-        Return result
+        Return 4
     End Function
 
     Public Function FindFirstUnusedValue() As Integer

@@ -134,68 +134,57 @@ Public Class EnergyRecord
 #Region "プロパティ"
     Public ReadOnly Property Id() As Integer
         Get
-            Dim result As Integer = _id
-            Return result
+            Return _id
         End Get
     End Property
     Public ReadOnly Property Label() As String
         Get
-            Dim result As String = _label
-            Return result
+            Return _label
         End Get
     End Property
     Public ReadOnly Property Value1() As Integer
         Get
-            Dim result As Integer = _value1
-            Return result
+            Return _value1
         End Get
     End Property
     Public ReadOnly Property Value2() As Integer
         Get
-            Dim result As Integer = _value2
-            Return result
+            Return _value2
         End Get
     End Property
     Public ReadOnly Property Value3() As Integer
         Get
-            Dim result As Integer = _value3
-            Return result
+            Return _value3
         End Get
     End Property
     Public ReadOnly Property Value4() As Integer
         Get
-            Dim result As Integer = _value4
-            Return result
+            Return _value4
         End Get
     End Property
     Public ReadOnly Property Value5() As Integer
         Get
-            Dim result As Integer = _value5
-            Return result
+            Return _value5
         End Get
     End Property
     Public ReadOnly Property Value6() As Integer
         Get
-            Dim result As Integer = _value6
-            Return result
+            Return _value6
         End Get
     End Property
     Public ReadOnly Property Value7() As Integer
         Get
-            Dim result As Integer = _value7
-            Return result
+            Return _value7
         End Get
     End Property
     Public ReadOnly Property Value8() As Integer
         Get
-            Dim result As Integer = _value8
-            Return result
+            Return _value8
         End Get
     End Property
     Public ReadOnly Property Value9() As Integer
         Get
-            Dim result As Integer = _value9
-            Return result
+            Return _value9
         End Get
     End Property
     ''' <summary>

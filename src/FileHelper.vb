@@ -64,8 +64,7 @@ Public Class FileHelper
   ''' </summary>
   ''' <param name="filePath">パスとファイル名(拡張子含む)</param>
   Public Function FileExists(ByVal filePath As String) As Boolean
-    Dim exists As Boolean = System.IO.File.Exists(filePath)
-    Return exists
+    Return System.IO.File.Exists(filePath)
   End Function
 
   ''' <summary>
@@ -73,8 +72,7 @@ Public Class FileHelper
   ''' </summary>
   ''' <param name="folderPath">存在を確認したいフォルダのフルパス</param>
   Public Function DirectoryExists(ByVal folderPath As String) As Boolean
-    Dim exists As Boolean = System.IO.Directory.Exists(folderPath)
-    Return exists
+    Return System.IO.Directory.Exists(folderPath)
   End Function
 
  

@@ -56,56 +56,47 @@ Public Class FlagRecord
 #Region "プロパティ"
     Public ReadOnly Property Id() As Integer
         Get
-            Dim result As Integer = _id
-            Return result
+            Return _id
         End Get
     End Property
     Public ReadOnly Property Label() As String
         Get
-            Dim result As String = _label
-            Return result
+            Return _label
         End Get
     End Property
     Public ReadOnly Property Flag1() As Boolean
         Get
-            Dim result As Boolean = _flag1
-            Return result
+            Return _flag1
         End Get
     End Property
     Public ReadOnly Property Flag2() As Boolean
         Get
-            Dim result As Boolean = _flag2
-            Return result
+            Return _flag2
         End Get
     End Property
     Public ReadOnly Property Flag3() As Boolean
         Get
-            Dim result As Boolean = _flag3
-            Return result
+            Return _flag3
         End Get
     End Property
     Public ReadOnly Property Flag4() As Boolean
         Get
-            Dim result As Boolean = _flag4
-            Return result
+            Return _flag4
         End Get
     End Property
     Public ReadOnly Property Flag5() As Boolean
         Get
-            Dim result As Boolean = _flag5
-            Return result
+            Return _flag5
         End Get
     End Property
     Public ReadOnly Property Flag6() As Boolean
         Get
-            Dim result As Boolean = _flag6
-            Return result
+            Return _flag6
         End Get
     End Property
     Public ReadOnly Property Flag7() As Boolean
         Get
-            Dim result As Boolean = _flag7
-            Return result
+            Return _flag7
         End Get
     End Property
     ''' <summary>

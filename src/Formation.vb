@@ -132,8 +132,7 @@ Public Class Formation
 
     ''' <summary>魔法石IDを取得する</summary>
     Public Function GetShape() As Integer
-        Dim result As Integer = Me.stoneId.ReadValue()
-        Return result
+        Return Me.stoneId.ReadValue()
     End Function
 
     ''' <summary>コメット追加</summary>
@@ -535,8 +534,7 @@ Public Class Formation
     End Function
     ''' <summary>体力返す</summary>
     Public Function GetMaxValue() As Integer
-        Dim result As Integer = Me.gauges(0).ReadValue()
-        Return result
+        Return Me.gauges(0).ReadValue()
     End Function
 
     ''' <summary>行動速度計算</summary>
@@ -842,15 +840,13 @@ Public Class Formation
     ''' <summary>力の魔石IDを返す</summary>
     ''' <param name="slot">ループ番号</param>
     Public Function GetUnitId(ByVal slot As Integer) As Integer
-        Dim result As Integer = Me.stones(slot).ReadValue()
-        Return result
+        Return Me.stones(slot).ReadValue()
     End Function
 
     ''' <summary>力の魔石の解放段階を返す</summary>
     ''' <param name="slot">ループ番号</param>
     Public Function GetTotal(ByVal slot As Integer) As Integer
-        Dim result As Integer = Me.stoneFinalLevels(slot).ReadValue()
-        Return result
+        Return Me.stoneFinalLevels(slot).ReadValue()
     End Function
 
     ''' <summary>速が有効であるか返す</summary>
@@ -1110,8 +1106,7 @@ Public Class Formation
     ''' <summary>力の魔石のレベルを返す</summary>
     ''' <param name="slot">ID</param>
     Public Function GetCharges(ByVal slot As Integer) As Integer
-        Dim result As Integer = Me.stoneLevels(slot).ReadValue()
-        Return result
+        Return Me.stoneLevels(slot).ReadValue()
     End Function
 
     ''' <summary>各力の魔石のマスター率アップ値を設定</summary>
@@ -1140,8 +1135,7 @@ Public Class Formation
 
     ''' <summary>マスター率を返す</summary>
     Public Function GetPower() As Integer
-        Dim result As Integer = Me.masteryRate.ReadValue()
-        Return result
+        Return Me.masteryRate.ReadValue()
     End Function
 
     ''' <summary>課題の段階を設定</summary>
@@ -1152,8 +1146,7 @@ Public Class Formation
 
     ''' <summary>課題の段階を返す</summary>
     Public Function GetRank() As Integer
-        Dim result As Integer = Me.rankCounter.ReadValue()
-        Return result
+        Return Me.rankCounter.ReadValue()
     End Function
 
 

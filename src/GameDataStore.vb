@@ -181,14 +181,12 @@ Partial Public Class GameDataStore
 
     Public Function GetResearchValue(ByVal researchId As Integer, ByVal field As ItemDefinition2.ItemField) As Integer
         Dim research As ItemDefinition2 = CType(researchData("ID" & researchId), ItemDefinition2)
-        Dim result As Integer = research.GetField(field)
-        Return result
+        Return research.GetField(field)
     End Function
 
     Public Function GetResearchName(ByVal researchId As Integer) As String
         Dim research As ItemDefinition2 = CType(researchData("ID" & researchId), ItemDefinition2)
-        Dim result As String = research.Name
-        Return result
+        Return research.Name
     End Function
 
     Private Function CountResearchCompanions(ByVal researchId As Integer, ByVal element As Integer) As Integer
@@ -361,19 +359,16 @@ Partial Public Class GameDataStore
 #Region "装備"
     Public Function GetManuscriptName(ByVal manuscriptId As Integer) As String
         Dim definition As ItemDefinition = CType(manuscripts("ID" & manuscriptId), ItemDefinition)
-        Dim result As String = definition.Name
-        Return result
+        Return definition.Name
     End Function
 
     Public Function GetManuscriptValue(ByVal manuscriptId As Integer, ByVal stat As ItemDefinition.DefinitionStat) As Integer
         Dim definition As ItemDefinition = CType(manuscripts("ID" & manuscriptId), ItemDefinition)
-        Dim result As Integer = definition.GetStat(stat)
-        Return result
+        Return definition.GetStat(stat)
     End Function
 
     Public Function GetEquipmentCount() As Integer
-        Dim result As Integer = equipment.Count
-        Return result
+        Return equipment.Count
     End Function
 
     Public Sub AddEquipment(ByVal manuscriptId As Integer)
@@ -671,8 +666,7 @@ Partial Public Class GameDataStore
 
     Public Function GetEquipmentFlag(ByVal equipmentId As Integer, ByVal flag As SaveData.ItemFlag) As Boolean
         Dim equip As SaveData = CType(equipment("ID" & equipmentId), SaveData)
-        Dim result As Boolean = equip.HasFlag(flag)
-        Return result
+        Return equip.HasFlag(flag)
     End Function
 
     ''' <summary>
@@ -1076,8 +1070,7 @@ Partial Public Class GameDataStore
     End Sub
 
     Public Function GetResearchTargetId() As Integer
-        Dim result As Integer = CInt(researchTarget.ReadValue())
-        Return result
+        Return CInt(researchTarget.ReadValue())
     End Function
 
     Public Function HasTrainingCompanion() As Boolean
@@ -1105,8 +1098,7 @@ Partial Public Class GameDataStore
 
     Public Function GetCompanionValue(ByVal companionId As Integer, ByVal kind As ItemState.StatKind) As Integer
         Dim companion As ItemState = CType(companions("ID" & companionId), ItemState)
-        Dim result As Integer = companion.GetStat(kind)
-        Return result
+        Return companion.GetStat(kind)
     End Function
 
     Public Sub ApplyCompanionGain(ByVal companionId As Integer, ByVal amount As Integer)
@@ -1474,18 +1466,15 @@ Partial Public Class GameDataStore
 
     Public Function GetFacilityValue(ByVal facilityId As Integer, ByVal attribute As CoreData.CoreAttribute) As Integer
         Dim facility As CoreData = CType(facilities("ID" & facilityId), CoreData)
-        Dim result As Integer = facility.GetStatValue(attribute)
-        Return result
+        Return facility.GetStatValue(attribute)
     End Function
 
     Public Function GetFacilityCount() As Integer
-        Dim result As Integer = facilities.Count
-        Return result
+        Return facilities.Count
     End Function
 
     Public Function GetFacilityCapacity() As Integer
-        Dim result As Integer = MaxFacilityCount
-        Return result
+        Return MaxFacilityCount
     End Function
 
     Public Sub RemoveFacility(ByVal facilityId As Integer)
@@ -1493,8 +1482,7 @@ Partial Public Class GameDataStore
     End Sub
 
     Public Function GetFacility(ByVal facilityId As Integer) As CoreData
-        Dim facility As CoreData = CType(facilities("ID" & facilityId), CoreData)
-        Return facility
+        Return CType(facilities("ID" & facilityId), CoreData)
     End Function
 
     Public Sub EnableFacility(ByVal facilityId As Integer)

@@ -174,16 +174,14 @@ Public Class GameSession
         Dim memo As SlotRecord
         memo = DirectCast(materialMemos("ID" & id), SlotRecord)
 
-        Dim result As Integer = memo.GetValue(field)
-        Return result
+        Return memo.GetValue(field)
     End Function
 
     Public Function GetItemName(ByVal id As Integer) As String
         Dim memo As SlotRecord
         memo = DirectCast(materialMemos("ID" & id), SlotRecord)
 
-        Dim result As String = memo.Label
-        Return result
+        Return memo.Label
     End Function
 
     Public Function GetRankLabel(ByVal rank As Integer) As String
@@ -391,16 +389,14 @@ Public Class GameSession
         Dim tournament As ProgressRecord
         tournament = DirectCast(contestDefinitions("ID" & tournamentId), ProgressRecord)
 
-        Dim result As Object = tournament.GetValue(slot)
-        Return result
+        Return tournament.GetValue(slot)
     End Function
 
     Public Function GetTournamentName(ByVal tournamentId As Integer) As String
         Dim tournament As ProgressRecord
         tournament = DirectCast(contestDefinitions("ID" & tournamentId), ProgressRecord)
 
-        Dim result As String = tournament.Label
-        Return result
+        Return tournament.Label
     End Function
 
     Public Function IsTournamentDone(ByVal tournamentId As Integer) As Boolean
@@ -432,8 +428,7 @@ Public Class GameSession
     End Sub
     Public Function GetPoints() As Integer
 
-        Dim result As Integer = pointsCounter.ReadValue()
-        Return result
+        Return pointsCounter.ReadValue()
     End Function
 
     Public Function GetTrophyReward(ByVal kind As TrophyType) As String
@@ -818,16 +813,14 @@ Public Class GameSession
         Dim perk As ItemRecord
         perk = DirectCast(abilityDefinitions("ID" & perkId), ItemRecord)
 
-        Dim result As String = perk.Name
-        Return result
+        Return perk.Name
     End Function
 
     Public Function GetPerkValue(ByVal perkId As Integer, ByVal field As ItemRecord.RecordField) As Integer
         Dim perk As ItemRecord
         perk = DirectCast(abilityDefinitions("ID" & perkId), ItemRecord)
 
-        Dim result As Integer = perk.GetField(field)
-        Return result
+        Return perk.GetField(field)
     End Function
 
     Public Sub ActivatePerk(ByVal perkId As Integer)
@@ -841,8 +834,7 @@ Public Class GameSession
         Dim perk As ItemRecord
         perk = DirectCast(abilityDefinitions("ID" & perkId), ItemRecord)
 
-        Dim result As Boolean = perk.IsEnabled
-        Return result
+        Return perk.IsEnabled
 
     End Function
 
@@ -1454,8 +1446,7 @@ Public Class GameSession
         Dim material As MaterialInfo
         material = DirectCast(bookDefinitions("ID" & materialId), MaterialInfo)
 
-        Dim result As String = material.Name
-        Return result
+        Return material.Name
 
     End Function
 
@@ -1463,8 +1454,7 @@ Public Class GameSession
         Dim material As MaterialInfo
         material = DirectCast(bookDefinitions("ID" & materialId), MaterialInfo)
 
-        Dim result As Integer = material.GetField(field)
-        Return result
+        Return material.GetField(field)
     End Function
     Public Function GetMaterialStatForKind(ByVal floor As Integer, ByVal slot As Integer, ByVal field As MaterialInfo.Element) As Integer
         Dim result As Integer
@@ -1497,8 +1487,7 @@ Public Class GameSession
         Next
     End Sub
     Public Function GetFloorCount() As Integer
-        Dim result As Integer = Me.towerCounter.ReadValue()
-        Return result
+        Return Me.towerCounter.ReadValue()
     End Function
     Public Function GetBuildCost() As Integer
         Dim reduction As Integer = Me.SumPerkValues(ItemRecord.Grade.Grade6)
@@ -1513,8 +1502,7 @@ Public Class GameSession
         Dim facility As SessionData
         facility = DirectCast(towerRooms("ID" & facilityId), SessionData)
 
-        Dim result As Integer = facility.GetField(field)
-        Return result
+        Return facility.GetField(field)
     End Function
 
     Public Function GetFacilityIdByUse(ByVal monsterId As Integer) As Integer
@@ -1803,8 +1791,7 @@ Public Class GameSession
     End Function
 
     Public Function GetTicketCount(ByVal color As TicketColor) As Integer
-        Dim result As Integer = ticketCounters(color).ReadValue
-        Return result
+        Return ticketCounters(color).ReadValue
     End Function
     Public Sub SetTicket(ByVal color As TicketColor, ByVal amount As Integer)
         ticketCounters(color).Advance(amount)
@@ -1820,8 +1807,7 @@ Public Class GameSession
         Dim costume As StatDefinition
         costume = DirectCast(costumeDefinitions("ID" & costumeId), StatDefinition)
 
-        Dim result As Integer = costume.GetValue(field)
-        Return result
+        Return costume.GetValue(field)
     End Function
 
 
@@ -1908,51 +1894,43 @@ Public Class GameSession
         abilityCounter.Advance(amount)
     End Sub
     Public Function GetAbility() As Integer
-        Dim result As Integer = Me.abilityCounter.ReadValue
-        Return result
+        Return Me.abilityCounter.ReadValue
     End Function
 
 
     Public ReadOnly Property SaveName() As String
         Get
-            Dim result As String = Me.saveNameText
-            Return result
+            Return Me.saveNameText
         End Get
     End Property
     Public ReadOnly Property Year() As Integer
         Get
-            Dim result As Integer = Me.turnCounter.ReadValue \ 48 + 1
-            Return result
+            Return Me.turnCounter.ReadValue \ 48 + 1
         End Get
     End Property
     Public ReadOnly Property Month() As Integer
         Get
-            Dim result As Integer = (Me.turnCounter.ReadValue Mod 48) \ 4 + 1
-            Return result
+            Return (Me.turnCounter.ReadValue Mod 48) \ 4 + 1
         End Get
     End Property
     Public ReadOnly Property Week() As Integer
         Get
-            Dim result As Integer = Me.turnCounter.ReadValue Mod 4 + 1
-            Return result
+            Return Me.turnCounter.ReadValue Mod 4 + 1
         End Get
     End Property
     Public ReadOnly Property TurnIndex() As Integer
         Get
-            Dim result As Integer = Me.turnCounter.ReadValue
-            Return result
+            Return Me.turnCounter.ReadValue
         End Get
     End Property
     Public ReadOnly Property Seed() As Integer
         Get
-            Dim result As Integer = seedCounter.ReadValue
-            Return result
+            Return seedCounter.ReadValue
         End Get
     End Property
     Public ReadOnly Property Money() As Integer
         Get
-            Dim result As Integer = Me.moneyCounter.ReadValue
-            Return result
+            Return Me.moneyCounter.ReadValue
         End Get
     End Property
     Public Sub SetMoney(ByVal amount As Integer)

@@ -30,8 +30,7 @@ Public Class GridRecord
 #Region "プロパティ"
     Public Property Value1() As Integer
         Get
-            Dim result As Integer = _value1
-            Return result
+            Return _value1
         End Get
         Set(ByVal value As Integer)
             _value1 = value
@@ -39,8 +38,7 @@ Public Class GridRecord
     End Property
     Public Property Value2() As Integer
         Get
-            Dim result As Integer = _value2
-            Return result
+            Return _value2
         End Get
         Set(ByVal value As Integer)
             _value2 = value
@@ -48,8 +46,7 @@ Public Class GridRecord
     End Property
     Public Property Value3() As Integer
         Get
-            Dim result As Integer = _value3
-            Return result
+            Return _value3
         End Get
         Set(ByVal value As Integer)
             _value3 = value
@@ -57,8 +54,7 @@ Public Class GridRecord
     End Property
     Public Property Value4() As Integer
         Get
-            Dim result As Integer = _value4
-            Return result
+            Return _value4
         End Get
         Set(ByVal value As Integer)
             _value4 = value

@@ -196,8 +196,7 @@ Public Class Cell
         parts(2) = _column
         parts(3) = _weight
         parts(4) = _counter.ReadValue()
-        Dim result As String = Join(parts, ";")
-        Return result
+        Return Join(parts, ";")
     End Function
     Public Sub New(ByVal line As String)
         Dim text As String = line

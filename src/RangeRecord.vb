@@ -62,8 +62,7 @@ Public Class RangeRecord
     ''' </summary>
     Public ReadOnly Property Value1() As Integer
         Get
-            Dim result As Integer = _value1
-            Return result
+            Return _value1
         End Get
     End Property
     ''' <summary>
@@ -71,8 +70,7 @@ Public Class RangeRecord
     ''' </summary>
     Public ReadOnly Property Value2() As Integer
         Get
-            Dim result As Integer = _value2
-            Return result
+            Return _value2
         End Get
     End Property
     ''' <summary>
@@ -80,8 +78,7 @@ Public Class RangeRecord
     ''' </summary>
     Public ReadOnly Property Value3() As Integer
         Get
-            Dim result As Integer = _value3
-            Return result
+            Return _value3
         End Get
     End Property
     ''' <summary>
@@ -89,8 +86,7 @@ Public Class RangeRecord
     ''' </summary>
     Public ReadOnly Property Value4() As Integer
         Get
-            Dim result As Integer = _value4
-            Return result
+            Return _value4
         End Get
     End Property
     ''' <summary>
@@ -98,8 +94,7 @@ Public Class RangeRecord
     ''' </summary>
     Public ReadOnly Property Value5() As Integer
         Get
-            Dim result As Integer = _value5
-            Return result
+            Return _value5
         End Get
     End Property
 #End Region

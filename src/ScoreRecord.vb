@@ -51,26 +51,22 @@ Public Class ScoreRecord
 #Region "プロパティ"
     Public ReadOnly Property Value1() As Integer
         Get
-            Dim result As Integer = _value1
-            Return result
+            Return _value1
         End Get
     End Property
     Public ReadOnly Property Value2() As Integer
         Get
-            Dim result As Integer = _value2
-            Return result
+            Return _value2
         End Get
     End Property
     Public ReadOnly Property Value3() As Integer
         Get
-            Dim result As Integer = _value3
-            Return result
+            Return _value3
         End Get
     End Property
     Public ReadOnly Property Value4() As Integer
         Get
-            Dim result As Integer = _value4
-            Return result
+            Return _value4
         End Get
     End Property
     ''' <summary>

@@ -98,38 +98,32 @@ Public Class SlotRecord
 #Region "プロパティ()"
     Public ReadOnly Property Id() As Integer
         Get
-            Dim result As Integer = _id
-            Return result
+            Return _id
         End Get
     End Property
     Public ReadOnly Property Label() As String
         Get
-            Dim result As String = _label
-            Return result
+            Return _label
         End Get
     End Property
     Public ReadOnly Property Flag1() As Boolean
         Get
-            Dim result As Boolean = _flag1
-            Return result
+            Return _flag1
         End Get
     End Property
     Public ReadOnly Property Flag2() As Boolean
         Get
-            Dim result As Boolean = _flag2
-            Return result
+            Return _flag2
         End Get
     End Property
     Public ReadOnly Property Flag3() As Boolean
         Get
-            Dim result As Boolean = _flag3
-            Return result
+            Return _flag3
         End Get
     End Property
     Public ReadOnly Property Flag4() As Boolean
         Get
-            Dim result As Boolean = _flag4
-            Return result
+            Return _flag4
         End Get
     End Property
     ''' <summary>
@@ -137,8 +131,7 @@ Public Class SlotRecord
     ''' </summary>
     Public ReadOnly Property Value1() As Integer
         Get
-            Dim result As Integer = _value1
-            Return result
+            Return _value1
         End Get
     End Property
     ''' <summary>
@@ -146,8 +139,7 @@ Public Class SlotRecord
     ''' </summary>
     Public ReadOnly Property Value2() As Integer
         Get
-            Dim result As Integer = _value2
-            Return result
+            Return _value2
         End Get
     End Property
     ''' <summary>
@@ -155,8 +147,7 @@ Public Class SlotRecord
     ''' </summary>
     Public ReadOnly Property Value3() As Integer
         Get
-            Dim result As Integer = _value3
-            Return result
+            Return _value3
         End Get
     End Property
     ''' <summary>
@@ -164,8 +155,7 @@ Public Class SlotRecord
     ''' </summary>
     Public ReadOnly Property Value4() As Integer
         Get
-            Dim result As Integer = _value4
-            Return result
+            Return _value4
         End Get
     End Property
     ''' <summary>
@@ -173,8 +163,7 @@ Public Class SlotRecord
     ''' </summary>
     Public ReadOnly Property Value5() As Integer
         Get
-            Dim result As Integer = _value5
-            Return result
+            Return _value5
         End Get
     End Property
     ''' <summary>
@@ -182,8 +171,7 @@ Public Class SlotRecord
     ''' </summary>
     Public ReadOnly Property Value6() As Integer
         Get
-            Dim result As Integer = _value6
-            Return result
+            Return _value6
         End Get
     End Property
     ''' <summary>

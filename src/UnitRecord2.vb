@@ -136,92 +136,77 @@ Public Class UnitRecord2
     ''' </summary>
     Public ReadOnly Property Value1() As Integer
         Get
-            Dim result As Integer = _value1
-            Return result
+            Return _value1
         End Get
     End Property
     Public ReadOnly Property Value2() As Integer
         Get
-            Dim result As Integer = _value2
-            Return result
+            Return _value2
         End Get
     End Property
     Public ReadOnly Property Value3() As Integer
         Get
-            Dim result As Integer = _value3
-            Return result
+            Return _value3
         End Get
     End Property
     Public ReadOnly Property Value4() As Integer
         Get
-            Dim result As Integer = _value4
-            Return result
+            Return _value4
         End Get
     End Property
     Public ReadOnly Property Value5() As Integer
         Get
-            Dim result As Integer = _value5
-            Return result
+            Return _value5
         End Get
     End Property
     Public ReadOnly Property Value6() As Integer
         Get
-            Dim result As Integer = _value6
-            Return result
+            Return _value6
         End Get
     End Property
     Public ReadOnly Property Name() As String
         Get
-            Dim result As String = _name
-            Return result
+            Return _name
         End Get
     End Property
     Public ReadOnly Property Value7() As Integer
         Get
-            Dim result As Integer = _value7
-            Return result
+            Return _value7
         End Get
     End Property
     Public ReadOnly Property Value8() As Integer
         Get
-            Dim result As Integer = _value8
-            Return result
+            Return _value8
         End Get
     End Property
     Public ReadOnly Property Value9() As Integer
         Get
-            Dim result As Integer = _value9
-            Return result
+            Return _value9
         End Get
     End Property
     Public ReadOnly Property Value10() As Integer
         Get
-            Dim result As Integer = _value10
-            Return result
+            Return _value10
         End Get
     End Property
     Public ReadOnly Property Value11() As Integer
         Get
-            Dim result As Integer = _value11
-            Return result
+            Return _value11
         End Get
     End Property
     Public ReadOnly Property Value12() As Integer
         Get
-            Dim result As Integer = _value12
-            Return result
+            Return _value12
         End Get
     End Property
     Public ReadOnly Property Value13() As Integer
         Get
-            Dim result As Integer = _value13
-            Return result
+            Return _value13
         End Get
     End Property
     Public ReadOnly Property Value14() As Integer
         Get
-            Dim result As Integer = _value14
-            Return result
+            Return _value14
         End Get
     End Property
 #End Region
