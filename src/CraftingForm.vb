@@ -210,7 +210,7 @@ Partial Public Class CraftingForm
             With Me.slotBoxes(i)
                 ' Slots fill column by column: i \ 4 picks the column and i Mod 4 the row. Slot 5
                 ' lands at (10 + 210, 50 + 110) = (220, 160).
-                .Location = New Point(10 + (i \ 4) * 210, 50 + (i Mod 4) * 110)
+                .Location = New Point(SlotLeft + (i \ 4) * SlotPitchX, SlotTop + (i Mod 4) * SlotPitchY)
                 .Size = New Size(200, 100)
                 .Image = b(i)
                 .Visible = True
@@ -417,13 +417,13 @@ Partial Public Class CraftingForm
         Dim slot As Integer = CType(CType(sender, PictureBox).Tag, Integer)
         ' The highlight position repeats the constructor's layout formula and must match it, or
         ' the frame drifts off the slot.
-        Me.DrawOverlay(Globals.Images.GetImage("作成枠over"), 10 + (slot \ 4) * 210 - 3, 50 + (slot Mod 4) * 110 - 3, 0, 0, 101 * 2 + 4, 106, False)
+        Me.DrawOverlay(Globals.Images.GetImage("作成枠over"), SlotLeft + (slot \ 4) * SlotPitchX - 3, SlotTop + (slot Mod 4) * SlotPitchY - 3, 0, 0, 101 * 2 + 4, 106, False)
         Me.DisplayPicture.Refresh()
     End Sub
 
     Private Sub Slot_MouseLeave(ByVal sender As Object, ByVal e As EventArgs)
         Dim slot As Integer = CType(CType(sender, PictureBox).Tag, Integer)
-        Me.DrawOverlay(Globals.Images.GetImage("作成枠base"), 10 + (slot \ 4) * 210 - 3, 50 + (slot Mod 4) * 110 - 3, 0, 0, 101 * 2 + 4, 106, False)
+        Me.DrawOverlay(Globals.Images.GetImage("作成枠base"), SlotLeft + (slot \ 4) * SlotPitchX - 3, SlotTop + (slot Mod 4) * SlotPitchY - 3, 0, 0, 101 * 2 + 4, 106, False)
         Me.DisplayPicture.Refresh()
     End Sub
 

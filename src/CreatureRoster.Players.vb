@@ -559,7 +559,7 @@ Partial Public Class CreatureRoster
     End Function
 
     Public Function GetSlotCount() As Integer
-        Return 4
+        Return SlotCount
     End Function
 
     Public Function FindFirstUnusedValue() As Integer

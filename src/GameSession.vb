@@ -1740,12 +1740,12 @@ Public Class GameSession
     End Function
 
     Public Function GetRoomLimit() As Integer
-        Dim result As Integer = 10
+        Dim result As Integer = BaseLimitSmall
         Dim facility As SessionData
         For Each facility In towerRooms
             With facility
                 If .Energy = 41 Then
-                    result += 10
+                    result += BaseLimitSmall
                 End If
             End With
         Next
@@ -1753,12 +1753,12 @@ Public Class GameSession
     End Function
 
     Public Function GetRoomLimitLarge() As Integer
-        Dim result As Integer = 100
+        Dim result As Integer = BaseLimitLarge
         Dim facility As SessionData
         For Each facility In towerRooms
             With facility
                 If .Energy = 42 Then
-                    result += 100
+                    result += BaseLimitLarge
                 End If
             End With
         Next
