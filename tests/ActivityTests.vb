@@ -1,7 +1,7 @@
 Imports System.Reflection
 
 ''' <summary>
-''' A monster's activities (JOBS.md J13-J19), each started as a player does: drag the monster onto
+''' A monster's activities, each started as a player does: drag the monster onto
 ''' the tower's icon or facility, work the pop-up, and advance weeks with 進行.
 ''' </summary>
 <Collection("game")>
@@ -188,7 +188,7 @@ Public Class ActivityTests
         Return Globals.Trophies.GetFacilityStat(Globals.Trophies.FindFacilityId(floor, slot), SessionData.ActionType.Support)
     End Function
 
-    ' ---- J13 アルバイト ----
+    ' ---- アルバイト ----
     <Fact>
     Public Sub PartTimeJobPaysItsWageEachWeek()
         game.NewGame(element:=1)
@@ -213,7 +213,7 @@ Public Class ActivityTests
         Assert.Equal(id, Occupant(1, 1))
     End Sub
 
-    ' ---- J14 探索 ----
+    ' ---- 探索 ----
     <Fact>
     Public Sub ExplorationBringsTheChosenMaterialHome()
         game.NewGame(element:=1, bonus:=3)                          ' マテリアル: 古びた木片 (found in はじまりの森)
@@ -303,7 +303,7 @@ Public Class ActivityTests
         Assert.Equal(id, Occupant(1, 1))
     End Sub
 
-    ' ---- J15 訓練 ----
+    ' ---- 訓練 ----
     <Fact>
     Public Sub TrainingInAFacilityLastsThePeriodChosen()
         Dim id As Integer = NewGameWithStock(1)
@@ -353,7 +353,7 @@ Public Class ActivityTests
         Assert.Equal(6, Slot(id, CharacterStats.StatKind.Defense))
     End Sub
 
-    ' ---- J16 特訓 ----
+    ' ---- 特訓 ----
     <Fact>
     Public Sub SpecialTrainingTeachesASkillTheTowerKnows()
         Dim id As Integer = NewGameWithStock(1)
@@ -400,7 +400,7 @@ Public Class ActivityTests
         Assert.Equal(6, Globals.Items.GetPlayerCikValue(id))
     End Sub
 
-    ' ---- J17 道場 ----
+    ' ---- 道場 ----
     <Fact>
     Public Sub DojoRaisesASkillsUses()
         Dim id As Integer = NewGameWithStock(1)
@@ -422,7 +422,7 @@ Public Class ActivityTests
         Assert.Equal(CharacterStats.Phase2.Stage0, Status(id))
     End Sub
 
-    ' ---- J18 個室・育成 ----
+    ' ---- 個室・育成 ----
     <Fact>
     Public Sub AMonsterMovesToAnotherRoomAndANewbornRestsInTheNursery()
         Dim id As Integer = NewGameWithStock(1)
@@ -459,7 +459,7 @@ Public Class ActivityTests
         Assert.Equal(CharacterStats.Phase2.Stage5, Status(baby))
     End Sub
 
-    ' ---- J19 取り消し ----
+    ' ---- 取り消し ----
     <Fact>
     Public Sub AnAssignmentNotYetStartedCanBeCalledBack()
         Dim id As Integer = NewGameWithStock(1)

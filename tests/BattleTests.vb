@@ -1,5 +1,5 @@
 ''' <summary>
-''' Tournaments and battles (JOBS.md J10, J11): a monster is dropped on the 大会 icon, the rounds are
+''' Tournaments and battles: a monster is dropped on the 大会 icon, the rounds are
 ''' fought at the week's end in BattleForm2, whose action rows are pointed at and clicked as a player does.
 ''' </summary>
 <Collection("game")>

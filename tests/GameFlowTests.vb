@@ -1,5 +1,5 @@
 ''' <summary>
-''' A game from its start to its end (J2-J6, J34): the opening and the ending, saving and loading
+''' A game from its start to its end: the opening and the ending, saving and loading
 ''' through the save screen, the week's autosave, the way back to the title, the settings and
 ''' setting.xml. Screens are worked through their own handlers, as a player clicks them.
 ''' </summary>

@@ -1,7 +1,7 @@
 Imports System.Reflection
 
 ''' <summary>
-''' The tower menu's shops and records (J27-J33): each screen is opened from its menu icon and
+''' The tower menu's shops and records: each screen is opened from its menu icon and
 ''' worked through its own handlers while it is shown, as a player clicks it.
 ''' </summary>
 <Collection("game")>
@@ -132,7 +132,7 @@ Public Class ShopTests
     End Sub
 
     <Fact>
-    Public Sub J27_BuysEquipmentWithTheElementsOrNeutral素材()
+    Public Sub BuysEquipmentWithTheElementsOrNeutral素材()
         game.NewGame(element:=1, bonus:=2)
         Exchange(5, 5)                                       ' 2 yellow tickets -> 40 fire 素材
         Dim fire As Integer = Globals.Monsters.GetGaugeValue(GameDataStore.Element.Fire)
@@ -155,7 +155,7 @@ Public Class ShopTests
     End Sub
 
     <Fact>
-    Public Sub J28_SellsEquipmentForItsPriceAndClosesWhenNoneIsLeft()
+    Public Sub SellsEquipmentForItsPriceAndClosesWhenNoneIsLeft()
         game.NewGame(element:=1, bonus:=2)
         Assert.Equal(1, Menu(Of SellPanel)("装備売却"))         ' nothing to sell: its (blank) message
         Exchange(5, 5)
@@ -172,7 +172,7 @@ Public Class ShopTests
     End Sub
 
     <Fact>
-    Public Sub J30_ExchangesTicketsToOpenAnArea()
+    Public Sub ExchangesTicketsToOpenAnArea()
         game.NewGame(element:=1, bonus:=2)
         Assert.DoesNotContain(Globals.Monsters.GetAvailableResearchList().Cast(Of SortableRow)(), Function(r) r.GetText(0) = "さざなみの湖")
         Menu(Of TicketShopDialog)("チケット交換", Sub(f)
@@ -190,7 +190,7 @@ Public Class ShopTests
     End Sub
 
     <Fact>
-    Public Sub J29_EnhancesEquipmentWithMaterialsByAlchemy()
+    Public Sub EnhancesEquipmentWithMaterialsByAlchemy()
         game.NewGame(element:=1, bonus:=3)                     ' 5 古びた木片 (neutral), 5 火の粉石 (fire)
         Assert.Equal(1, Menu(Of AlchemyDialog)("錬金"))         ' no equipment: its (blank) message
         Globals.Monsters.AddGauge(GameDataStore.Element.Fire, 30)   ' as found on the weeks' walks
@@ -224,7 +224,7 @@ Public Class ShopTests
     End Function
 
     <Fact>
-    Public Sub J31_CreatesAndNamesAMonsterFromACoreAndMaterials()
+    Public Sub CreatesAndNamesAMonsterFromACoreAndMaterials()
         game.NewGame(element:=1, bonus:=3)                     ' 5 古びた木片 (neutral), 5 火の粉石 (fire)
         Assert.Equal(1, Menu(Of AppraisalForm)("モンスター作成"))  ' the only core is in use: its (blank) message
         Globals.Trophies.SetTicket(GameSession.TicketColor.Blue, 2)   ' as a D-rank tournament pays
@@ -255,7 +255,7 @@ Public Class ShopTests
     End Sub
 
     <Fact>
-    Public Sub J32_TakesAnAbilityWithThePointsEarned()
+    Public Sub TakesAnAbilityWithThePointsEarned()
         game.NewGame()
         Menu(Of AbilityListForm)("アビリティ", Sub(f)
             Pick(f, 1)                  ' 敵技看破・壱 needs 2 pt; none held
@@ -273,7 +273,7 @@ Public Class ShopTests
     End Sub
 
     <Fact>
-    Public Sub J33_BrowsesTheTenInformationTabsAndAHallOfFameMonstersBattles()
+    Public Sub BrowsesTheTenInformationTabsAndAHallOfFameMonstersBattles()
         game.NewGame(element:=1, bonus:=3)
         Dim first As Integer = Globals.Items.GetPlayerIdByKey(0)      ' enters the hall of fame as ProcessHarvest records it
         For Each id As Integer In {1, 2}

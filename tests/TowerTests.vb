@@ -1,7 +1,7 @@
 Imports System.Reflection
 
 ''' <summary>
-''' The monster pop-up's menu (J20, J21) and the tower's own jobs (J22-J26), each worked from a new
+''' The monster pop-up's menu and the tower's own jobs, each worked from a new
 ''' game through the tower's handlers, with weeks advanced by 進行.
 ''' </summary>
 <Collection("game")>
