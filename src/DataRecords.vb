@@ -1144,14 +1144,14 @@ Public Class TrialDataLoader
 
         ReturnBool = Globals.Files.FileExists(DataFilePath)
         If ReturnBool Then
-            Dim yomuData() As Byte = Globals.Files.ReadAllBytes(DataFilePath)
+            Dim fileBytes() As Byte = Globals.Files.ReadAllBytes(DataFilePath)
             Dim GameData() As String
-            Dim WaRaWaRa As Byte() = Helpers.DecodeWithKey(yomuData, Key)
+            Dim decodedBytes As Byte() = Helpers.DecodeWithKey(fileBytes, Key)
             ' The decoded bytes are read as UTF-16 little-endian, so the data must be in that
             ' encoding once decoded.
-            Dim NihongoNi As String = System.Text.Encoding.Unicode.GetString(WaRaWaRa, 0, WaRaWaRa.Length)
+            Dim dataText As String = System.Text.Encoding.Unicode.GetString(decodedBytes, 0, decodedBytes.Length)
             ' Because the text is split on semicolons, no section may itself contain one.
-            GameData = NihongoNi.Split(";"c)
+            GameData = dataText.Split(";"c)
 
             ' The key is checked only through the section count. Any count other than 25 shows the
             ' message and returns False before any repository receives data. A result with exactly
@@ -1161,21 +1161,21 @@ Public Class TrialDataLoader
                 ' along with the text. Sections 3, 4, 7, 8, 10, 12, 13, 14 and 17 to 20 reach
                 ' Items through Case Else, so any index missing from the lists below also lands
                 ' there.
-                For Contami As Integer = 0 To GameData.Length - 1
-                    Select Case Contami
+                For section As Integer = 0 To GameData.Length - 1
+                    Select Case section
                         Case 0, 6, 15, 16
-                            Globals.Monsters.ApplyDataSection(Contami, GameData(Contami))
+                            Globals.Monsters.ApplyDataSection(section, GameData(section))
                         Case 1, 2, 5, 9, 11, 21
-                            Globals.Trophies.ImportSection(Contami, GameData(Contami))
+                            Globals.Trophies.ImportSection(section, GameData(section))
                         Case 22, 23
-                            Globals.Storage.LoadTable(Contami, GameData(Contami))
+                            Globals.Storage.LoadTable(section, GameData(section))
                         Case 24
                             ' Section 24 must be integer text, or CInt throws
                             ' InvalidCastException. Sections 0 to 23 have already been handed out
                             ' by then.
-                            Globals.Localizer.WriteValue(CInt(GameData(Contami)))
+                            Globals.Localizer.WriteValue(CInt(GameData(section)))
                         Case Else
-                            Globals.Items.LoadSection(Contami, GameData(Contami))
+                            Globals.Items.LoadSection(section, GameData(section))
                     End Select
                 Next
             Else

@@ -506,17 +506,17 @@ Public Class GridControl
 
 #End Region
         If Not vGrid.IsReadOnly AndAlso vGrid.HasCheckColumn Then
-            Dim Herp As Integer = 0
+            Dim rowIndex As Integer = 0
             For Each arr As SortableRow In pValues
 
                 ' The first checked row is the first record whose check column text is "1".
                 ' SelectedIndex stays -1 when no record matches, or when the grid is read-only or
                 ' has no check column.
                 If arr.GetText(vGrid.CheckColumn) = "1" Then
-                    vGrid.SelectedIndex = Herp
+                    vGrid.SelectedIndex = rowIndex
                     Exit For
                 End If
-                Herp += 1
+                rowIndex += 1
             Next
         End If
         If rDebug Then
@@ -557,13 +557,13 @@ Public Class GridControl
                                  ByVal pStr As String, ByVal Color As Color, ByRef T_Align As System.Drawing.StringAlignment)
         Dim f As New Font(Font.Name, vGrid.CellFontSize)
         Dim b As New SolidBrush(Color)
-        Dim pStrTalet As New StringFormat
-        pStrTalet.Alignment = T_Align
-        pStrTalet.LineAlignment = StringAlignment.Center
-        pG.DrawString(pStr, f, b, pRectf, pStrTalet) '文字入れ
+        Dim pStrFormat As New StringFormat
+        pStrFormat.Alignment = T_Align
+        pStrFormat.LineAlignment = StringAlignment.Center
+        pG.DrawString(pStr, f, b, pRectf, pStrFormat) '文字入れ
         f.Dispose()
         b.Dispose()
-        pStrTalet.Dispose()
+        pStrFormat.Dispose()
     End Sub
 
 #Region "scroll"
@@ -806,7 +806,7 @@ Public Class GridControl
         ' data rows out of 100 records gives 0.2.
         pScrollBarHeight = (vGrid.VisibleRows - vGrid.HeaderRows) / (vGrid.LastRowIndex + 1)
         With ScrollBar
-            Dim ScrBuff As Bitmap, ScrReys As Graphics
+            Dim ScrBuff As Bitmap, ScrGraphics As Graphics
             Dim ScrRect As Rectangle
             .Location = New Point(vGrid.TotalWidth + vGrid.ScrollBarStyle.Border, vGrid.HeaderRows * vGrid.RowHeight + vGrid.ScrollBarStyle.Border)
 
@@ -834,12 +834,12 @@ Public Class GridControl
                 ScrBuff = New Bitmap(ScrollBar.Width, ScrollBar.Height)
                 ScrollBar.Image = ScrBuff
                 If pOldScrImage IsNot Nothing Then pOldScrImage.Dispose()
-                ScrReys = Graphics.FromImage(ScrollBar.Image)
+                ScrGraphics = Graphics.FromImage(ScrollBar.Image)
                 ScrRect = New Rectangle(0, 0, ScrollBar.Width, ScrollBar.Height)
                 ' Draws the top-left part of the scroll image at its own size, cropped to the
                 ' thumb. It is not stretched.
-                ScrReys.DrawImage(vGrid.ScrollBarState.Image, 0, 0, ScrRect, GraphicsUnit.Pixel)
-                ScrReys.Dispose()
+                ScrGraphics.DrawImage(vGrid.ScrollBarState.Image, 0, 0, ScrRect, GraphicsUnit.Pixel)
+                ScrGraphics.Dispose()
             End If
 #End Region
             ' Top and TrackHeight bound the thumb. The wheel and drag handlers read them, so
@@ -995,7 +995,7 @@ Public Class GridControl
         End Try
     End Function
     Public Sub SetRowChecked(ByVal SlctRow As Integer, ByVal value As Boolean)
-        Dim LibArary As SortableRow = CType(pValues(SlctRow), SortableRow)
+        Dim targetRow As SortableRow = CType(pValues(SlctRow), SortableRow)
         Dim pHeader As ColumnHeader
         Dim G As Graphics = Graphics.FromImage(DispBox.Image)
         pHeader = CType(pWndows("header" & (vGrid.CheckColumn + 1)), ColumnHeader)
@@ -1011,7 +1011,7 @@ Public Class GridControl
             If vGrid.SelectedIndex = SlctRow Then
                 vGrid.SelectedIndex = -1
             Else
-                LibArary.SetText(vGrid.CheckColumn, "1")
+                targetRow.SetText(vGrid.CheckColumn, "1")
                 vGrid.SelectedIndex = SlctRow
             End If
 
@@ -1019,9 +1019,9 @@ Public Class GridControl
 
             ' When read-only, the stored text follows value directly.
             If value = True Then
-                LibArary.SetText(vGrid.CheckColumn, "1")
+                targetRow.SetText(vGrid.CheckColumn, "1")
             Else
-                LibArary.SetText(vGrid.CheckColumn, "0")
+                targetRow.SetText(vGrid.CheckColumn, "0")
             End If
 
         End If

@@ -105,8 +105,8 @@ Public Class MainForm
         If res Then
             m_cTitle.SetProgressText("画像データ読み込み")
 
-            Dim imges As New TrialImageLoader
-            res = imges.ImageCreate()
+            Dim imageLoader As New TrialImageLoader
+            res = imageLoader.ImageCreate()
             Dim testF As New ReservedEntry
         End If
         '音の読み込み
