@@ -324,8 +324,8 @@ Public Class GraphicalButton
         ste.CaptionState.AutoSize = Transform
         ste.CaptionState.Text = message
 
-        ' Kept by reference, and isMouseIn needs it, so SetCaption must run before any caption
-        ' redraw.
+        ' Kept by reference. isMouseIn draws the caption only once it is set, so SetCaption must run
+        ' before any caption redraw shows.
         ste.CaptionState.SpriteSheet = bgTextBMP
 
         If ste.CaptionState.AutoSize Then
@@ -425,8 +425,8 @@ Public Class GraphicalButton
     End Sub
 
     ''' <summary>
-    ''' Redraws the captioned look: backdrop slice, icon, text and an optional border. It requires
-    ''' SourceImage and SpriteSheet.
+    ''' Redraws the captioned look: backdrop slice, icon, text and an optional border. It needs
+    ''' SourceImage, and does nothing until SetCaption has given it a SpriteSheet.
     ''' </summary>
     Private Sub isMouseIn(ByVal drawBorder As Boolean)
         If ste.CaptionState.SpriteSheet Is Nothing Then Exit Sub

@@ -72,7 +72,7 @@ Public Class MessageForm
         picBack.Controls.Add(cmdCancel)
     End Sub
     ''' <summary>
-    ''' Text input mode. OK stays off until TextChanged sees 1 to maxC characters.
+    ''' Text input mode. OK is on only while the text (the default at first) has 1 to maxC characters.
     ''' </summary>
     Public Sub ShowMessage(ByVal msg As String, Optional hCancel As Boolean = False, Optional hinput As Boolean = False, Optional maxC As Integer = 10, Optional inputDef As String = "")
 
