@@ -279,9 +279,6 @@ Partial Public Class BattleForm2
                 Case Formation.ConditionKind.Condition3 To Formation.ConditionKind.Condition9
                     '装備の耐性があるか、既にかかっていれば効かない
                     If target.CheckConditionChance(kind) OrElse target.HasCondition(kind) Then Continue For
-                Case Formation.ConditionKind.Condition23, Formation.ConditionKind.Condition24
-                    '掛け直す
-                    target.RemoveCondition(kind)
             End Select
             target.ApplyConditionValue(kind, amount)
             Dim message As String = GetEffectMessage(kind, amount)
