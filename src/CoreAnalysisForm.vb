@@ -138,6 +138,7 @@ Partial Public Class CoreAnalysisForm
         f.ShowMessage("コアを売却しますか?" & vbNewLine & "売却値段 " & sellP, True, False, 10, "")
         If f.ShowDialog() = DialogResult.OK Then
             Globals.Trophies.SetMoney(sellP)
+            Globals.Monsters.RemoveFacility(Me.selsctCore)
             ' The screen closes only after a confirmed sale. Answering no leaves it open.
             Me.Close()
         End If
