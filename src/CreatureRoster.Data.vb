@@ -446,7 +446,7 @@ Partial Public Class CreatureRoster
                         row = New SortableRow(2)
                         row.SetText(0, .Label + "/ " + .Value2.ToString + "/ " + .Value3.ToString)
                         row.SetText(1, .Id)
-                        list.Add(row, .Label)
+                        list.Add(row)
                     End If
                 End If
             End With
